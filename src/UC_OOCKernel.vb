@@ -234,7 +234,7 @@ Public Class UC_OOCKernel
 
         For Each xOOCTheme As cOOCTheme In BaseApp.Themes
             ' Only Poly themes contribute; other themes are skipped without casting.
-            If xOOCTheme.Type = E_GeomType.Poly Then
+            If xOOCTheme.Type = OOCThemeTypes.Polygon Then
                 For Each xOOCGeom As Object In xOOCTheme.GeomObjects
                     mySumArea += TryCast(xOOCGeom, OOCGeom.OOCGeomPoly).Area
                 Next
@@ -281,7 +281,7 @@ Public Class UC_OOCKernel
 
         Dim xArray As Object
         For Each xOOCTheme As cOOCTheme In BaseApp.Themes
-            If xOOCTheme.Type = E_GeomType.Poly Then
+            If xOOCTheme.Type = OOCThemeTypes.Polygon Then
                 For Each xOOCGeom As Object In xOOCTheme.GeomObjects
                     xArray = M_Math.CenterLine(TryCast(xOOCGeom, OOCGeom.OOCGeomPoly).Vertizes)
                     If xArray IsNot Nothing Then
@@ -305,7 +305,7 @@ Public Class UC_OOCKernel
         Dim xArray As TORTERIOArray = Nothing
 
         For Each xOOCTheme As cOOCTheme In BaseApp.Themes
-            If xOOCTheme.Type = E_GeomType.Poly Then
+            If xOOCTheme.Type = OOCThemeTypes.Polygon Then
                 ' There is no error handler here, so every item in a Poly theme and in its
                 ' ChildObjects must be an OOCGeomPoly. Any other type throws InvalidCastException
                 ' from the typed For Each.
@@ -339,7 +339,7 @@ Public Class UC_OOCKernel
         ' The reply is converted to Long implicitly. Cancel, an empty reply or a non-numeric reply
         ' throws, because this method has no error handler.
         Dim ext_id As Long = InputBox("External ID (TORTERIOKey_123) --> ExternalID='123'", , , -1, -1)
-        BaseApp.GeomModified(Nothing, E_OOCKernelMessage.GeomModified, ext_id, xLine, Nothing, False)
+        BaseApp.GeomModified(Nothing, 12, ext_id, xLine, Nothing, False)
 
     End Sub
 

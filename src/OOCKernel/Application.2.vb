@@ -86,7 +86,7 @@ Partial Public Class Application
                 ' GeomObject_Add. Only this branch passes SetAnnPnt together with an offset.
                 If GetObjectByExternalID(CLng(ExternalIDs(I))) Is Nothing Then
                     'neu hinzufügen
-                    If tTheme.Type = ThemeTypesEnum.Polygon Then
+                    If tTheme.Type = OOCThemeTypes.Polygon Then
                         ' Polygons with fewer than three vertices are skipped without a message.
                         If VertizeARs(I) IsNot Nothing AndAlso DirectCast(VertizeARs(I), TORTERIOArray).Count > 2 Then
 
@@ -163,7 +163,7 @@ Partial Public Class Application
                             End If
 
                         End If
-                    ElseIf tTheme.Type = ThemeTypesEnum.Line Then
+                    ElseIf tTheme.Type = OOCThemeTypes.Arc Then
                         ' The ring test must use the raw end points, before segmenting and
                         ' alignment change them. The vertex list must hold at least one point,
                         ' otherwise the index lookup fails and the outer Catch ends the batch.
@@ -232,7 +232,7 @@ Partial Public Class Application
                 End If
 
                 If pGeomAdd_CalcParentEnable = True Then
-                    If tTheme.Type = ThemeTypesEnum.Polygon Then
+                    If tTheme.Type = OOCThemeTypes.Polygon Then
 
                     End If
                 End If

@@ -50,24 +50,24 @@ Partial Public Class Application
             ' attribute entry is Nothing. This keeps index i aligned with tGeoms(i) in the later
             ' pass.
             For anz = 0 To tGeoms.Count - 1
-                If tTheme.Type = cOOCTheme.ThemeTypes.Poly Then
+                If tTheme.Type = OOCThemeTypes.Polygon Then
                     If PointRemovementList Is Nothing Then PointRemovementList = New TORTERIOArray
                     PointRemovementList.Add(TryCast(tGeoms(anz), OOCGeom.OOCGeomPoly).Vertizes)
                 End If
                 If Not AttributeCols(anz) Is Nothing Then
-                    If tTheme.Type = cOOCTheme.ThemeTypes.Poly Then
+                    If tTheme.Type = OOCThemeTypes.Polygon Then
                         ' Labels are reset over the extents the area has before its outline is
                         ' replaced.
                         M_Math.ResetAnnsByArea(CType(tGeoms(anz), OOCGeom.OOCGeomBase).Theme, CType(CType(tGeoms(anz), OOCGeom.OOCGeomBase).Extents(0), OOCGeom.OOCGeomBaseXYZR), CType(CType(tGeoms(anz), OOCGeom.OOCGeomBase).Extents(1), OOCGeom.OOCGeomBaseXYZR))
                     End If
-                    If tTheme.Type = cOOCTheme.ThemeTypes.Poly Then
+                    If tTheme.Type = OOCThemeTypes.Polygon Then
                         If Not VertizeArs Is Nothing Then
                             tmpArr.Add(TryCast(tGeoms(anz), OOCGeom.OOCGeomPoly).SmallestParent)
                         End If
                     End If
                     ' Neighbours are fetched only when the new attributes differ from the current
                     ' ones. They are queued for redraw unless cutting will handle them.
-                    If UpdateNeighbours AndAlso tTheme.Type = cOOCTheme.ThemeTypes.Poly AndAlso tTheme.IsGisControlled AndAlso Not M_Math.MatchAttributes(CType(tGeoms(anz), OOCGeom.OOCGeomPoly).Attributes, CType(AttributeCols(anz), Collection)) Then
+                    If UpdateNeighbours AndAlso tTheme.Type = OOCThemeTypes.Polygon AndAlso tTheme.IsGisControlled AndAlso Not M_Math.MatchAttributes(CType(tGeoms(anz), OOCGeom.OOCGeomPoly).Attributes, CType(AttributeCols(anz), Collection)) Then
                         tParentPolys = Nothing
                         tParentPolys = M_Math.GetNeighbours(CType(tGeoms(anz), OOCGeom.OOCGeomPoly), tTheme.GeomObjects, Nothing, 1, True)
                         If Not tParentPolys Is Nothing AndAlso Not doCutting Then
@@ -97,7 +97,7 @@ Partial Public Class Application
                     End If
                     If Not VertizeArs Is Nothing AndAlso Not VertizeArs(anz) Is Nothing Then
                         Select Case tTheme.Type
-                            Case cOOCTheme.ThemeTypes.Poly
+                            Case OOCThemeTypes.Polygon
                                 ' The correction works on the supplied list itself, so that
                                 ' corrected list is what gets assigned. TreeUpdateElement
                                 ' re-indexes the area because its extents may have moved.
@@ -105,7 +105,7 @@ Partial Public Class Application
                                 CType(tGeoms(anz), OOCGeom.OOCGeomBase).Vertizes = VertizeArs(anz)
                                 tTheme.GeomObjects.TreeUpdateElement(tGeoms(anz))
                                 tmpint = 0
-                            Case cOOCTheme.ThemeTypes.Annotation
+                            Case OOCThemeTypes.Arc
                                 If Not tTheme.AnnotationObjects Is Nothing Then
                                     For Each tAnn In tTheme.AnnotationObjects
                                         If Not tAnn.ParentObject Is Nothing Then
@@ -138,18 +138,18 @@ Partial Public Class Application
                                 CType(tGeoms(anz), OOCGeom.OOCGeomBase).Vertizes = New TORTERIOArray
                                 CType(tGeoms(anz), OOCGeom.OOCGeomBase).Vertizes = M_Math.KilldoublePoints(CType(VertizeArs(anz), TORTERIOArray), False)
                                 tmpArr.Add(tGeoms(anz))
-                            Case cOOCTheme.ThemeTypes.Line
+                            Case OOCThemeTypes.Arc
                                 TryCast(tGeoms(anz), OOCGeom.OOCGeomBase).Vertizes = VertizeArs(anz)
                                 tmpArr.Add(tGeoms(anz))
-                            Case cOOCTheme.ThemeTypes.Points
+                            Case OOCThemeTypes.Node
                                 ' Point themes are not edited here; only a message is logged.
                                 TORTERIOMessaging.MessageAdd2("Unknown Themetype", Nothing, TORTERIOMessaging.MsgTypes.All, False, Nothing)
                         End Select
                     End If
                 End If
             Next
-            If tTheme.Type = cOOCTheme.ThemeTypes.Poly AndAlso tTheme.IsGisControlled Then
-                If tTheme.Type = cOOCTheme.ThemeTypes.Poly Then
+            If tTheme.Type = OOCThemeTypes.Polygon AndAlso tTheme.IsGisControlled Then
+                If tTheme.Type = OOCThemeTypes.Polygon Then
                     If Not VertizeArs Is Nothing Then
                         For i = 0 To tGeoms.Count - 1
                             If Not VertizeArs(i) Is Nothing Then
@@ -424,12 +424,12 @@ Partial Public Class Application
 
                     xl1 = CType(CType(tGeoms(0), OOCGeom.OOCGeomBase).Vertizes.Item(0), OOCGeom.OOCGeomBaseXYZR).X
                     ' All results are drawn in one event.
-                    If Not tnewgeoms Is Nothing AndAlso tnewgeoms.Count > 0 Then EventStarter_GeomDraw(MsgID, tnewgeoms, eEchoLevel.showgeom, False)
+                    If Not tnewgeoms Is Nothing AndAlso tnewgeoms.Count > 0 Then EventStarter_GeomDraw(MsgID, tnewgeoms, 1, False)
                 End If
             Else
                 ' Other themes skip splitting and draw the queued objects directly.
                 If tmpArr.Count > 0 Then
-                    EventStarter_GeomDraw(MsgID, tmpArr, eEchoLevel.showgeom, False)
+                    EventStarter_GeomDraw(MsgID, tmpArr, 1, False)
                 End If
             End If
             tmpArr = New TORTERIOArray

@@ -76,7 +76,7 @@ Err_:
         End If
         If Vertizes IsNot Nothing Then
             Select Case tTheme.Type
-                Case GeomType.Polygon
+                Case OOCThemeTypes.Polygon
                     ' The smallest parent is read before the vertices change, so that the old and
                     ' new parents can be compared afterwards.
                     Dim ParentExternalID As OOCGeomPoly = TryCast(tGeom, OOCGeomPoly).SmallestParent
@@ -120,7 +120,7 @@ Err_:
                         ParentExternalID.IsChanged = True
                         me.EventStarter_GeomDraw(MsgID, ParentExternalID, 1, False)
                     End If
-                Case GeomType.Line
+                Case OOCThemeTypes.Arc
                     '' A(Die zugehörigen Annottions auf dem entsprechendem Strichversatz halten...
                     If tTheme.AnnotationObjects IsNot Nothing Then
                         For Each tGeomBase As OOCGeomAnnotation In tTheme.AnnotationObjects
@@ -162,12 +162,12 @@ Err_:
                     tGeom.Vertizes = Vertizes
 
                     me.EventStarter_GeomDraw(MsgID, tGeom, 1, False)
-                Case GeomType.Annotation
+                Case OOCThemeTypes.Arc
                     tGeom.Vertizes = New TORTERIOArray
                     tGeom.Vertizes = Vertizes
                     me.EventStarter_GeomDraw(MsgID, tGeom, 1, False)
                 ' An unknown layer type only posts a message; nothing is assigned or drawn.
-                Case GeomType.Null
+                Case OOCThemeTypes.unknown
                     TORTERIOMessaging.MessageAdd2("Unknown Themetype", Nothing, TORTERIOMessaging.MsgTypes.All, False, Nothing)
             End Select
         End If

@@ -150,11 +150,11 @@ Error_Handler:
                 ' getAllObjects is honoured for every Geom theme, GIS-controlled or not. Without
                 ' it, GIS-controlled and non-Geom themes use the plain point search, and other
                 ' Geom themes use the full search with False.
-                If Theme.Type = OOCThemeTypes.Geom AndAlso getAllObjects Then
+                If Theme.Type = OOCThemeTypes.Polygon AndAlso getAllObjects Then
                     retVal_Theme = Theme.GeomObjects.GetAllElementsByPoint(Theme, Pnt, True)
                 Else
                     'If the theme is gis theme or gis controller. Eecute GetAllElementsByPoint for GIS Arrays.
-                    If Theme.IsGisControlled OrElse Theme.Type <> OOCThemeTypes.Geom Then
+                    If Theme.IsGisControlled OrElse Theme.Type <> OOCThemeTypes.Polygon Then
                         retVal_Theme = Theme.GeomObjects.GetElementsByPoint(Theme, Pnt)
                     Else
                         retVal_Theme = Theme.GeomObjects.GetAllElementsByPoint(Theme, Pnt, getAllObjects)
@@ -620,7 +620,7 @@ Error_Handler:
 
         Try
             liTheme = pThemes.Theme_GetByID(ThemeID)
-            If Not liTheme Is Nothing AndAlso liTheme.Type = OOCThemeTypes.Geom Then
+            If Not liTheme Is Nothing AndAlso liTheme.Type = OOCThemeTypes.Polygon Then
                 Debug.Print("Start Bilanz for OOCObjID: " & OOCObjectID.ToString)
                 ' For Each casts every element to OOCGeomPoly, and each must carry the
                 ' TORTERIOKey_OOCObjectID attribute. Otherwise an exception ends the loop, and the
@@ -693,7 +693,7 @@ Error_Handler:
         On Error Resume Next
         If Not liTheme Is Nothing Then
             Select Case liTheme.Type
-                Case OOCThemeTypes.Geom
+                Case OOCThemeTypes.Polygon
                     For Each geom As OOCGeomBase In liTheme.GeomObjects
                         isMatch = True
                         If checkIDs Then

@@ -465,7 +465,7 @@ ErrExit:
             If tTheme.IsGisControlled Then
                 If Not tTheme Is Nothing Then
                     ' Only area themes are dissolved; other geometry types are left untouched.
-                    If tTheme.Type = OOCTheme.GeomType.PolyGeometry Then
+                    If tTheme.Type = OOCThemeTypes.Polygon Then
                         CreateDissolvedPolys(MsgID, tTheme, tTheme.GeomObjects, AllAtts, MatchAttNames, Atts2Exclude)
                         ResetAnnsByArea(tTheme, CType(tTheme.Extents(0), OOCGeomBaseXYZR), CType(tTheme.Extents(1), OOCGeomBaseXYZR))
                     End If
@@ -532,7 +532,7 @@ ErrExit:
             Dim ttmaplaycol As New TORTERIOArray
             Dim tExCol As New TORTERIOArray
 
-            If Not tTheme Is Nothing AndAlso tTheme.Type = OOCTheme.GeomType.PolyGeometry Then
+            If Not tTheme Is Nothing AndAlso tTheme.Type = OOCThemeTypes.Polygon Then
                 For Each tPoly As OOCGeomPoly In tTheme.GeomObjects
                     If Not tPoly.ChildObjects Is Nothing AndAlso tPoly.ChildObjects.Count > 0 Then
                         ' Only parents whose ChildArea differs from the summed area of the
@@ -615,7 +615,7 @@ ErrExit:
             Dim FinalRetCol As New TORTERIOArray
             For Each tLoopTheme As cOOCTheme In Themes
                 ' Without a theme ID only area themes are searched.
-                If tLoopTheme.Type = OOCTheme.GeomType.PolyGeometry Then
+                If tLoopTheme.Type = OOCThemeTypes.Polygon Then
                     Dim tRetCol As TORTERIOArray = GetSmallAreas(tLoopTheme, minsize)
                     For Each tarea As TORTERIOArray In tRetCol
                         FinalRetCol.Add(tarea)

@@ -59,7 +59,7 @@ Partial Public Class Application
 
         Try
             For Each tTheme As cOOCTheme In Themes
-                If (tTheme.Type = OOCEnumGeomType.Polygon AndAlso ClipErasePolygons = True) OrElse (tTheme.Type = OOCEnumGeomType.Line AndAlso ClipEraseLines = True) OrElse (tTheme.Type = OOCEnumGeomType.Point AndAlso ClipErasePoints = True) Then
+                If (tTheme.Type = OOCThemeTypes.Polygon AndAlso ClipErasePolygons = True) OrElse (tTheme.Type = OOCThemeTypes.Arc AndAlso ClipEraseLines = True) OrElse (tTheme.Type = OOCThemeTypes.Node AndAlso ClipErasePoints = True) Then
                     ClipObjectsByTheme(tTheme.ID, ClipBoundaries, ClipEraseOutside)
                 End If
             Next
@@ -80,7 +80,7 @@ Partial Public Class Application
 
             If tTheme.GeomObjects.Count > 0 Then
                 Select Case tTheme.Type
-                    Case OOCEnumGeomType.Point
+                    Case OOCThemeTypes.Node
                         Dim tarr As TORTERIOArray = New TORTERIOArray
                         For Each tgeomNd As OOCGeomNode In tTheme.GeomObjects
                             Dim t As Boolean = False
@@ -99,14 +99,14 @@ Partial Public Class Application
                             End If
                         Next
                         EventStarter_GeomDelete(tMsgID, tarr)
-                    Case OOCEnumGeomType.Line
+                    Case OOCThemeTypes.Arc
                         Dim tarr As TORTERIOArray = New TORTERIOArray
                         For Each tBoundary As TORTERIOArray In ClipBoundaries
                             For Each tGeomArc As OOCGeomArc In tTheme.GeomObjects
                             Next
                         Next
 
-                    Case OOCEnumGeomType.Polygon
+                    Case OOCThemeTypes.Polygon
                         ' Without standard attributes no clipping is done for the polygon theme
                         ' and a message is logged.
                         If tTheme.StandardValCol IsNot Nothing AndAlso tTheme.GeomObjects.Count > 0 Then
@@ -189,7 +189,7 @@ Partial Public Class Application
 
         Dim tTheme As cOOCTheme = TORTERIOArray.Theme_GetByID(Themes, ThemeID)
 
-        If tTheme.Type = OOCEnumGeomType.Polygon Then
+        If tTheme.Type = OOCThemeTypes.Polygon Then
 
             ' The backup must be taken before GeomAdd changes the theme, so it holds the state
             ' before the split.
@@ -246,7 +246,7 @@ Partial Public Class Application
     ''' call for the same theme replaces the earlier copy, and other theme types are ignored.
     ''' </summary>
     Private Sub BackupVertsAtts(ttheme As cOOCTheme)
-        If ttheme.Type = OOCEnumGeomType.Polygon Then
+        If ttheme.Type = OOCThemeTypes.Polygon Then
             If tthemeBackAr Is Nothing Then
                 tthemeBackAr = New Collection
             End If
@@ -289,7 +289,7 @@ Partial Public Class Application
         If tBufferedDrawObjects Is Nothing = False AndAlso tBufferedDrawObjects.Count > 0 Then
 
             For Each tPO As OOCGeomBase In tBufferedDrawObjects
-                If tPO.Theme.Type = OOCEnumGeomType.Polygon AndAlso tPO.Theme.IsGisControlled = True Then
+                If tPO.Theme.Type = OOCThemeTypes.Polygon AndAlso tPO.Theme.IsGisControlled = True Then
                     Dim tPolyPO As OOCGeomPoly = tPO
                     Dim tAr As TORTERIOArray = Nothing
                     ' The backup comes from BackupVertsAtts, which must have run for this theme
@@ -381,7 +381,7 @@ Partial Public Class Application
         Try
             Dim T1 As cOOCTheme = Themes.Theme_GetByID(ThemeID1)
             Dim T2 As cOOCTheme = Themes.Theme_GetByID(ThemeID2)
-            If T1.Type = OOCEnumGeomType.Polygon AndAlso T2.Type = OOCEnumGeomType.Polygon Then
+            If T1.Type = OOCThemeTypes.Polygon AndAlso T2.Type = OOCThemeTypes.Polygon Then
                 ' The overlay theme covers the extents of the first theme, taken from its two
                 ' corner points.
                 Dim tArea(3) As Double
@@ -389,7 +389,7 @@ Partial Public Class Application
                 tArea(1) = CType(T1.Extents(0), OOCGeomBaseXYZR).Y
                 tArea(2) = CType(T1.Extents(1), OOCGeomBaseXYZR).X
                 tArea(3) = CType(T1.Extents(1), OOCGeomBaseXYZR).Y
-                Dim tErgTheme As New cOOCTheme(-45, "TEMP", String.Empty, String.Empty, OOCEnumGeomType.Polygon, tArea, Nothing, -1, Nothing, True)
+                Dim tErgTheme As New cOOCTheme(-45, "TEMP", String.Empty, String.Empty, OOCThemeTypes.Polygon, tArea, Nothing, -1, Nothing, True)
                 Dim tMsgID As New OOCKernelMessage
                 ' Drawing is off while the overlay is built.
                 GeomDrawEnable = False

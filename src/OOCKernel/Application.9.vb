@@ -118,15 +118,15 @@ Namespace OOCKernel
 			Dim PointArea1 As Integer
 			Dim I1 As Double
 			Dim I2 As Double
-			I1 = Timer
+			I1 = DateAndTime.Timer
 			Theme = pThemes.Theme_GetByID(13)
-			I1 = Timer
+			I1 = DateAndTime.Timer
 
 			If Not Pnt Is Nothing AndAlso Not Theme Is Nothing Then
 				' The tree lookup only narrows down the candidates, and each one is then tested
 				' against its own vertices before it is highlighted.
 				SelectedObjects = Theme.GeomObjects.TreeGetElementsByPoint(Pnt)
-				I2 = Timer
+				I2 = DateAndTime.Timer
 
 				' The result is the number of candidates found, not the number highlighted. If the
 				' point or the theme is missing, the result stays 0.
@@ -143,7 +143,7 @@ Namespace OOCKernel
 			End If
 			On Error GoTo 0
 
-			Dim Ia1 As Double = Timer
+			Dim Ia1 As Double = DateAndTime.Timer
 
 			Dim IaL1 As Double = I2 - I1
 			Dim IaL2 As Double = Ia1 - I1

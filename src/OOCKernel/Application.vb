@@ -464,7 +464,7 @@ Partial Public Class Application : Implements IDisposable
                             ' Area themes collect every geom of the target theme that crosses the
                             ' window given by the first two Extents entries. Other theme types
                             ' collect by a single point instead.
-                            If tmpGeom.Theme.Type = OOCAttributeEunumerations.ThemeTypes.DrawThemeArea Then
+                            If tmpGeom.Theme.Type = OOCThemeTypes.Polygon Then
                                 tmpTheme = TORTERIOArray.Theme_GetByID(pThemes, tmpGeom.Theme.SendGeomDrawToThemeID)
 
                                 If Not tmpTheme Is Nothing Then
@@ -671,7 +671,7 @@ Partial Public Class Application : Implements IDisposable
         If MsgID Is Nothing Then tMsgId = New OOCKernelMessage Else tMsgId = MsgID
         If (Not pEventGeomHighlight Is Nothing) Then
 
-            pEventGeomHighlight.Invoke(tMsgId, GeomObjects)
+            pEventGeomHighlight.Invoke(tMsgId, GeomObjects, False)
         Else
             TORTERIOMessaging.MessageAdd2("Eventhandler for Event pEventGeomHighlight not set!", , TORTERIOMessaging.MsgTypes.Err)
         End If
@@ -696,7 +696,7 @@ Partial Public Class Application : Implements IDisposable
         If MsgID Is Nothing Then tMsgId = New OOCKernelMessage Else tMsgId = MsgID
         tTmpArr.Add(GeomObject)
         If Not pEventGeomHighlight Is Nothing Then
-            pEventGeomHighlight.Invoke(tMsgId, tTmpArr)
+            pEventGeomHighlight.Invoke(tMsgId, tTmpArr, False)
         Else
             TORTERIOMessaging.MessageAdd2("Eventhandler for Event pEventGeomHighlight not set!", , TORTERIOMessaging.MsgTypes.Err)
         End If

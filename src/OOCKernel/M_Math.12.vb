@@ -338,7 +338,7 @@ Partial Public Module M_Math
       tArea.TempDbl = CalcArea(tArea)
       If SortPolysbyArea Is Nothing Then SortPolysbyArea = New TORTERIOArray
       For i = 0 To SortPolysbyArea.Count - 1
-        If CType(SortPolysbyArea(i), TORTERIOArray).TempDbl > tArea.TempDbl Then
+        If CType(SortPolysbyArea.Item(i), TORTERIOArray).TempDbl > tArea.TempDbl Then
           Exit For
         End If
       Next
@@ -357,7 +357,7 @@ Partial Public Module M_Math
       tArea.TempDbl = CalcArea(tArea.Vertizes)
       If SortPolyLinessbyArea Is Nothing Then SortPolyLinessbyArea = New TORTERIOArray
       For i = 0 To SortPolyLinessbyArea.Count - 1
-        If CType(SortPolyLinessbyArea(i), OOCGeomPoly).TempDbl > tArea.TempDbl Then
+        If CType(SortPolyLinessbyArea.Item(i), OOCGeomPoly).TempDbl > tArea.TempDbl Then
           Exit For
         End If
       Next
@@ -376,7 +376,7 @@ Partial Public Module M_Math
       If SortPntsByTempStr Is Nothing Then SortPntsByTempStr = New TORTERIOArray
 
       For i = 0 To SortPntsByTempStr.Count - 1
-        If Val(CType(SortPntsByTempStr(i), OOCGeomBaseXYZR).TempStr) > Val(tPnt.TempStr) Then
+        If Val(CType(SortPntsByTempStr.Item(i), OOCGeomBaseXYZR).TempStr) > Val(tPnt.TempStr) Then
           Exit For
         End If
 
@@ -474,8 +474,8 @@ Partial Public Module M_Math
 
         If tOutLine Is Nothing Then
           If tFreeLinesAr IsNot Nothing Then
-            TORTERIOArray.ArrayAdd(CType(GetIslandMarkPoints(0), TORTERIOArray), CType(tFreeLinesAr(0), TORTERIOArray))
-            TORTERIOArray.ArrayAdd(CType(GetIslandMarkPoints(1), TORTERIOArray), CType(tFreeLinesAr(1), TORTERIOArray))
+            TORTERIOArray.ArrayAdd(CType(GetIslandMarkPoints.Item(0), TORTERIOArray), CType(tFreeLinesAr(0), TORTERIOArray))
+            TORTERIOArray.ArrayAdd(CType(GetIslandMarkPoints.Item(1), TORTERIOArray), CType(tFreeLinesAr(1), TORTERIOArray))
           End If
         ElseIf tFreeLinesAr IsNot Nothing Then
           For tNum As Integer = 0 To CType(tFreeLinesAr(0), TORTERIOArray).Count - 1
@@ -491,8 +491,8 @@ Partial Public Module M_Math
             Next
 
             If Not tRemove Then
-              CType(GetIslandMarkPoints(0), TORTERIOArray).Add(CType(tFreeLinesAr(0), TORTERIOArray)(tNum))
-              CType(GetIslandMarkPoints(1), TORTERIOArray).Add(CType(tFreeLinesAr(1), TORTERIOArray)(tNum))
+              CType(GetIslandMarkPoints.Item(0), TORTERIOArray).Add(CType(tFreeLinesAr(0), TORTERIOArray)(tNum))
+              CType(GetIslandMarkPoints.Item(1), TORTERIOArray).Add(CType(tFreeLinesAr(1), TORTERIOArray)(tNum))
             End If
           Next
         End If
@@ -501,7 +501,7 @@ Partial Public Module M_Math
       Return Nothing
     End If
 
-    MABaseApp.Eventstarter_DebugDrawIslandLines(CType(GetIslandMarkPoints(0), TORTERIOArray), CType(GetIslandMarkPoints(1), TORTERIOArray), 14)
+    MABaseApp.Eventstarter_DebugDrawIslandLines(CType(GetIslandMarkPoints.Item(0), TORTERIOArray), CType(GetIslandMarkPoints.Item(1), TORTERIOArray), 14)
   End Function
 
   ''' <summary>

@@ -4,7 +4,6 @@ Imports System.Linq
 
 Namespace OOCKernel
 Partial Public Module M_Math
-    Public Const FarEnd As Double = 99999999999999.0# 'Punkte die >= eine 1 an der 13. Stelle vor dem KOmma stehen haben werden bei der dxf-Ausgabe nur mit 4 NAchkommaStellen ausgegeben...
 
     Public Function RemoveSpikesFromPoly(tVertizes As TORTERIOArray, Optional closed As Boolean = True) As TORTERIOArray
         Try

@@ -10,9 +10,7 @@ Imports TORTERIO.XML.XMLIO
 Namespace OOCKernel
 Partial Public Module M_Math
 
-    Public Const FarEnd As Double = 99999999999999.0#
 
-    Private Const PI2 As Double = PI * 2
 
     Private Const tWasDbl As String = "DBL"
 

@@ -9,12 +9,9 @@ Partial Public Module M_Math
     ''' <summary>
     ''' These constants wrap angle differences into (-PI, PI].
     ''' </summary>
-    Private Const PI2 As Double = 2 * PI
-    Private Const PI2Neg As Double = -2 * PI
-    Private Const PINeg As Double = -PI
 
     'Loescht alle Flaechen die doppelt geclippt wurden
-    Function KillDoubleAreasVert(ByRef tAreas As TORTERIOArray, ByRef OriPolys As TORTERIOArray, ByVal NewVertizes As TORTERIOArray) As TORTERIOArray
+    Function KillDoubleAreasVert(ByRef tAreas As TORTERIOArray, ByRef OriPolys As TORTERIOArray, Optional ByVal NewVertizes As TORTERIOArray = Nothing) As TORTERIOArray
         Dim ta As TORTERIOArray
         Dim tb As TORTERIOArray
         Dim find As Boolean

@@ -16,7 +16,6 @@ Partial Public Module M_Math
 	''' Sentinel for "nothing found yet": minimum searches start here, and a result still equal to
 	''' it means no hit.
 	''' </summary>
-	Public Const FarEnd As Double = 99999999999999.0#
 	Private Const NearEnd As Double = 0.001
 	''' <summary>
 	''' Largest turn in radians allowed between consecutive centre-line segments in GetNextPoint.
@@ -25,7 +24,6 @@ Partial Public Module M_Math
 	''' <summary>
 	''' A full turn in radians, used to wrap angle differences.
 	''' </summary>
-	Private Const PI2 As Double = 6.283185307179586
 
 #End Region
 

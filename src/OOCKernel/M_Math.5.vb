@@ -3,7 +3,6 @@ Imports TORTERIO.Classes
 
 Namespace OOCKernel
 Partial Public Module M_Math
-	Const PI2 = Math.PI * 2
 	Public Function CalcNeighbours(ByRef tBase As OOCGeomPoly, ByRef tGeomObjects As TORTERIOArray, Optional ByVal AttributesMatch As TORTERIOArray = Nothing, Optional ByVal depth As Int32 = 1, Optional ByVal MatchingAttributes As Boolean = True, Optional WriteNeiIds As Boolean = False, Optional ByVal InnerIDs As String = "") As TORTERIOArray
 		On Error GoTo CalcNeighbours_Error
 

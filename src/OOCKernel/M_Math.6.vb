@@ -9,7 +9,6 @@ Partial Public Module M_Math
     ''' Start value for the shortest-distance searches in LineConnect and LineCut, so any real
     ''' distance replaces it on the first comparison.
     ''' </summary>
-    Public Const FarEnd As Double = 99999999999999.0#
     '***************************************************************************
 
     '***************************************************************************

@@ -12,9 +12,7 @@ Partial Public Module M_Math
     ''' <summary>
     ''' Start value for nearest-distance searches, larger than any expected distance.
     ''' </summary>
-    Public Const FarEnd As Double = 99999999999999.0#
 
-    Private Const PI2 As Double = PI * 2.0#
 
     ''' <summary>
     ''' Segmentiert eine Polygon-Kante (Area) indem Koordinaten-Punkte Entlang des Polygon-Randes erzeugt werden.
@@ -498,7 +496,7 @@ Partial Public Module M_Math
             Dim tmpARDISO As OOCGeom.OOCGeomPoly
 
             Dim eID As Int64
-            Dim dos As Double = Timer
+            Dim dos As Double = DateAndTime.Timer
 
             ' Works on a copy, so the caller's tOriPolys keeps all entries.
             For Each tmpARDISO In tOriPolys
@@ -621,7 +619,7 @@ Partial Public Module M_Math
             MABaseApp.GeomDrawEnable = tRedraw
 
             Call ResetAnnsByArea(tTheme, CType(tTheme.Extents(0), OOCGeom.OOCGeomBaseXYZR), CType(tTheme.Extents(1), OOCGeom.OOCGeomBaseXYZR))
-            tDisoTime = Timer
+            tDisoTime = DateAndTime.Timer
 
             Call MABaseApp.EventStarter_GeomDraw(msgid, DPOLY, 1, False)
         Catch ex As Exception

@@ -614,7 +614,7 @@ err_P:
                 If tArr.Count > 0 Then
                     Dim tti As Double
                     Select Case Theme.Type
-                        Case ot_Node
+                        Case OOCThemeTypes.Node
                             Dim tGeomNode As OOCGeom.OOCGeomNode
                             ' For nodes and arcs, every hit that passes the exact test is
                             ' returned.
@@ -623,14 +623,14 @@ err_P:
                                     retAr.Add(tGeomNode)
                                 End If
                             Next tGeomNode
-                        Case ot_Arc
+                        Case OOCThemeTypes.Arc
                             Dim tGeomArc As OOCGeom.OOCGeomArc
                             For Each tGeomArc In tArr
                                 If tGeomArc.PointOnArc(Point) Then
                                     retAr.Add(tGeomArc)
                                 End If
                             Next tGeomArc
-                        Case ot_Poly
+                        Case OOCThemeTypes.Polygon
                             Dim tGeomPoly As OOCGeom.OOCGeomPoly
                             ' For polygons only one result is kept: the smallest-area polygon that
                             ' contains the point, which is the innermost one where polygons nest.

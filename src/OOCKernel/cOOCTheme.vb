@@ -44,7 +44,7 @@ Public Class cOOCTheme
 
 
 #Region "Kontruktor/Destruktor"
-    Public Sub New(ByVal ID As Integer, ByVal Name As String, ByVal Description As String, ByVal Group As String, ByVal Type As Integer, ByVal GeomExtents As Double(), ByVal Options As Object, ByVal SendGeomDrawToThemeID As Integer, Optional ByVal StandardAttributeCol As Collection = Nothing, Optional ByVal tIsGisControlled As Boolean = True)
+    Public Sub New(ByVal ID As Integer, ByVal Name As String, ByVal Description As String, ByVal Group As String, ByVal Type As Integer, ByVal GeomExtents As Double(), ByVal Options As Object, Optional ByVal SendGeomDrawToThemeID As Integer = -1, Optional ByVal StandardAttributeCol As Collection = Nothing, Optional ByVal tIsGisControlled As Boolean = True)
         ' With Resume Next a failing step does not stop construction; later fields are still
         ' assigned and the object may be partly set up.
         On Error Resume Next
@@ -328,12 +328,12 @@ Public Class cOOCTheme
 
 #End Region
 
-    Friend Function GeomObject_Add(ByRef MsgID As OOCKernelMessage, ByRef ExternalID As Long, ByRef Vertizes As TORTERIOArray, ByRef Attributes As Collection, ByVal MaxBuldgeErr As Double, ByVal EnableModification As Boolean, ByRef GeomArea As Double, Optional ByVal DrawNeigbours As Boolean = True, Optional ByVal SetAnnotation As Boolean = False, Optional ByVal Offset As OOCGeomBaseXYZR = Nothing) As Integer
+    Friend Function GeomObject_Add(ByRef MsgID As OOCKernelMessage, ByRef ExternalID As Long, ByRef Vertizes As TORTERIOArray, Optional ByRef Attributes As Collection = Nothing, Optional ByVal MaxBuldgeErr As Double = 0, Optional ByVal EnableModification As Boolean = False, Optional ByRef GeomArea As Double = 0, Optional ByVal DrawNeigbours As Boolean = True, Optional ByVal SetAnnotation As Boolean = False, Optional ByVal Offset As OOCGeomBaseXYZR = Nothing) As Integer
         Dim ErrNo As Integer = 0
 
         Dim Zeit As Double
         If pType <> OOCThemeTypes.Node Then
-            Zeit = Timer
+            Zeit = DateAndTime.Timer
             ' Duplicate vertices are removed only when modification is allowed, and never for
             ' point layers.
             If Vertizes IsNot Nothing AndAlso EnableModification Then Vertizes = KilldoublePoints(Vertizes, False)

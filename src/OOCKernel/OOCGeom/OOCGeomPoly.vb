@@ -22,6 +22,10 @@ Namespace OOCKernel.OOCGeom
         Private pParentIsActive As Boolean
 #End Region
 
+        Public Sub New(ByRef Theme As cOOCTheme, ByRef ExternalID As Long, ByRef Vertizes As TORTERIOArray, Optional ByRef Attributes As Collection = Nothing, Optional ByRef GeomArea As Double = 0)
+            MyBase.New(Theme, ExternalID, Vertizes, Attributes, GeomArea)
+        End Sub
+
         Friend Shadows Sub Dispose()
             MyBase.Dispose()
         End Sub

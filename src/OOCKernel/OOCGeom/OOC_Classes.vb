@@ -16,6 +16,9 @@ Public Class OOCGeomAnnotation
     Private ParentActive As Boolean
     Private pDisplayScaleFilter As String
     Private pScaleFactor As Double
+    Public Sub New(ByRef Theme As cOOCTheme, ByRef ExternalID As Long, ByRef Vertizes As TORTERIOArray)
+        MyBase.New(Theme, ExternalID, Vertizes, Nothing)
+    End Sub
     Friend Overloads Sub Dispose()
         MyBase.Dispose()
     End Sub
@@ -123,6 +126,9 @@ Public Class OOCGeomAnnotation
 End Class
 Public Class OOCGeomArc
     Inherits OOCGeomBase
+    Public Sub New(ByRef Theme As cOOCTheme, ByRef ExternalID As Long, ByRef Vertizes As TORTERIOArray, ByRef Attributes As Collection)
+        MyBase.New(Theme, ExternalID, Vertizes, Attributes)
+    End Sub
     Friend Overloads Sub Dispose()
         MyBase.Dispose()
     End Sub
@@ -206,9 +212,9 @@ Public Class OOCGeomBase
     End Sub
     Public Function Buffer(ByRef MsgID As Long, ByRef Dist As Double) As Int32
         Select Case pTheme.Type
-            Case cOOCTheme.OOCThemeType.Point
-            Case cOOCTheme.OOCThemeType.Line
-            Case cOOCTheme.OOCThemeType.Polygon
+            Case OOCThemeTypes.Node
+            Case OOCThemeTypes.Arc
+            Case OOCThemeTypes.Polygon
         End Select
     End Function
     ''' <summary>
@@ -252,7 +258,7 @@ Public Class OOCGeomBase
             ' for every theme type.
             pVertizes = value
             If pTheme IsNot Nothing AndAlso _
-                pTheme.Type = cOOCTheme.OOCThemeType.Polygon Then
+                pTheme.Type = OOCThemeTypes.Polygon Then
                 PolygonVertizesCorrection()
                 If Vertizes IsNot Nothing Then
                     Area = CalcArea(Vertizes)
@@ -329,9 +335,9 @@ Public Class OOCGeomBase
     ''' </summary>
     Public Property LabelObjects() As TORTERIOArray
         Get
-            If pTheme.Type = cOOCTheme.OOCThemeType.Polygon Then
+            If pTheme.Type = OOCThemeTypes.Polygon Then
                 Return MABaseApp.GetAnnotations(Nothing, Theme.ID, ExternalID)
-            ElseIf pTheme.Type = cOOCTheme.OOCThemeType.Line Then
+            ElseIf pTheme.Type = OOCThemeTypes.Arc Then
                 Return MABaseApp.GetAnnotations(Nothing, Theme.ID, ExternalID)
             End If
             Return Nothing
@@ -347,7 +353,7 @@ Public Class OOCGeomBase
     Public Property Area() As Double
         Get
             If pTheme IsNot Nothing Then
-                If pTheme.Type = cOOCTheme.OOCThemeType.Polygon Then
+                If pTheme.Type = OOCThemeTypes.Polygon Then
                     Return CalcArea(Vertizes)
                 End If
             End If
@@ -362,7 +368,7 @@ Public Class OOCGeomBase
     ''' </summary>
     Public ReadOnly Property AreaNetto() As Double
         Get
-            If pTheme.Type = cOOCTheme.OOCThemeType.Polygon Then
+            If pTheme.Type = OOCThemeTypes.Polygon Then
                 pAreaNetto = Area
                 For Each Child As OOCGeomPoly In ChildObjects
                     pAreaNetto -= Child.Area
@@ -482,6 +488,9 @@ Partial Public Class OOCGeomNode
     Private pOffsetX As Double
     Private pOffsetY As Double
     Private pOffsetZ As Double
+    Public Sub New(ByRef Theme As cOOCTheme, ByRef ExternalID As Long, ByRef Vertizes As TORTERIOArray, ByRef Attributes As Collection)
+        MyBase.New(Theme, ExternalID, Vertizes, Attributes)
+    End Sub
     ''' <summary>
     ''' A missing offset leaves all three offsets at 0.
     ''' </summary>
