@@ -213,6 +213,17 @@ Public Class F_Kernel
 
             Case TB_Main_ViewTree.Text
                 ViewTree()
+            Case TB_QueryOracle.Text, TB_Main_WriteThemetoOracle.Text
+                Dim ThemeNode As cNodeTheme = TryCast(TREE_OoCObjects.SelectedNode, cNodeTheme)
+                If TREE_OoCObjects.SelectedNode Is Nothing Then
+                    TXT_Messages.Text = "Keinen Node in Tree ausgewählt"
+                ElseIf ThemeNode Is Nothing Then
+                    TXT_Messages.Text = "Keinen Theme-Node in Tree ausgewählt"
+                ElseIf e.Button Is TB_QueryOracle Then
+                    BaseApp.eventstarter_OracleLoadTheme(ThemeNode.Theme)
+                Else
+                    BaseApp.EventStarter_OracleSaveTheme(ThemeNode.Theme)
+                End If
             Case tbDissolveTheme.Text
                 ' The theme must exist under this name, or reading ID on Nothing raises.
                 OOCKernel.M_Math.MABaseApp.DissolvePolys(Nothing, OOCKernel.TORTERIOArray.Theme_GetByName(OOCKernel.M_Math.MABaseApp.Themes, "GV_A__OOE_FLWI_FLWI").ID, Nothing, True, Nothing)

@@ -26,4 +26,46 @@ Public Class KernelTests
         Assert.Equal(50.0, CType(theme.GeomObjects(0), OOCGeomBase).Area, 6)
     End Sub
 
+    ''' <summary>A kernel started as the program starts it, on a copy of the shipped settings and theme store.</summary>
+    Friend Shared Function StartKernel() As Application
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "ooc" & Guid.NewGuid.ToString("N"))
+        Dim bin As String = AppDomain.CurrentDomain.BaseDirectory
+        IO.Directory.CreateDirectory(IO.Path.Combine(dir, "ThemeStore"))
+        IO.File.Copy(IO.Path.Combine(bin, "TORTERIOOOC.settings.xml"), IO.Path.Combine(dir, "TORTERIOOOC.settings.xml"))
+        For Each f As String In IO.Directory.GetFiles(IO.Path.Combine(bin, "ThemeStore"))
+            IO.File.Copy(f, IO.Path.Combine(dir, "ThemeStore", IO.Path.GetFileName(f)))
+        Next
+        Return M_Start.StartKernel(IO.Path.Combine(dir, "TORTERIOOOC.settings.xml"))
+    End Function
+
+    Friend Shared Function Theme(app As Application, id As Integer) As cOOCTheme
+        Return TORTERIOArray.Theme_GetByID(app.Themes, id)
+    End Function
+
+    <Fact>
+    Public Sub Start_LoadsEveryConfiguredThemeWithItsObjects()
+        Dim app As Application = StartKernel()
+        Dim expected As New Dictionary(Of Integer, Integer) From {{4000001, 7}, {4000650, 1}, {3010000, 3}, {12, 3}, {11, 1}, {13, 2}, {4000100, 3}}
+        Assert.Equal(expected.Count, app.Themes.Count)
+        For Each kv In expected
+            Assert.Equal(kv.Value, Theme(app, kv.Key).GeomObjects.Count)
+        Next
+        Assert.NotNull(Theme(app, 4000001).GeomObjects.Geom_GetByExternalID(1041))
+        Assert.Equal("400065001", CType(Theme(app, 4000650).StandardValCol("TORTERIOKey_OOCObjectID"), TORTERIOAttribute).Value)
+    End Sub
+
+    <Fact>
+    Public Sub SaveThenLoad_RoundTripsAThemeThroughTheStore()
+        Dim app As Application = StartKernel()
+        Dim th As cOOCTheme = Theme(app, 12)
+        app.EventStarter_OracleSaveTheme(th)
+        app.Empty_Theme(Nothing, 12, False)
+        Assert.Equal(0, th.GeomObjects.Count)
+        app.eventstarter_OracleLoadTheme(th)
+        Assert.Equal(3, th.GeomObjects.Count)
+        Dim poly As OOCGeomBase = th.GeomObjects.Geom_GetByExternalID(1202)
+        Assert.Equal(200.0, poly.Area, 6)
+        Assert.Equal("t1202.dwg", CType(poly.Attributes("TORTERIOKey_FileNameLocal"), TORTERIOAttribute).Value)
+    End Sub
+
 End Class

@@ -21,6 +21,23 @@ Namespace OOCConfig
             Public IsGisControlled As Boolean
         End Class
 
+        Public Sub New()
+        End Sub
+
+        ''' <summary>
+        ''' Reads the Theme elements of a settings file; a theme without DefaultObject gets Nothing.
+        ''' </summary>
+        Public Sub New(ByVal SettingsFile As String)
+            For Each el As XElement In XDocument.Load(SettingsFile).Root.Element("Themes").Elements("Theme")
+                OOCThemeColl.Add(New OOCTheme With {
+                    .ID = CInt(el.Attribute("ID")), .Name = el.@Name, .Description = el.@Description, .Group = el.@Group,
+                    .DefThemeTypeVID = CInt(el.Attribute("Type")), .OOCLayerName = el.@Layer,
+                    .SendGeomDrawToThemeID = CInt(el.Attribute("SendGeomDrawToThemeID")),
+                    .DefaultObject = el.@DefaultObject, .DefaultObjectVID = If(el.@DefaultObjectVID, "0"),
+                    .IsGisControlled = CBool(el.Attribute("IsGisControlled"))})
+            Next
+        End Sub
+
     End Class
 
 End Namespace

@@ -266,6 +266,7 @@ Partial Public Class Application : Implements IDisposable
                     ' here, so a duplicate ID is only logged there and the loop goes on.
                     ThemeAdd(New OOCKernelMessage, tttheme.ID, tttheme.Name, tttheme.Description, tttheme.Group, tttheme.DefThemeTypeVID, pDWGExtents,
                              tttheme.OOCLayerName, tttheme.SendGeomDrawToThemeID, part_tmpoutcol, tttheme.IsGisControlled)
+                    eventstarter_OracleLoadTheme(TORTERIOArray.Theme_GetByID(pThemes, tttheme.ID))
 
                     'attributeCollectio could be moved to theme later ... or even better to geom 'just keep them in config data
 
