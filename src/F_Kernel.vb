@@ -176,7 +176,7 @@ Public Class F_Kernel
                     ' Next stays in effect for the rest of this handler.
                     Dim GeomNode As cNodeGeomObject = CType(TREE_OoCObjects.SelectedNode, cNodeGeomObject)
                     If Err.Number = 0 AndAlso Not GeomNode Is Nothing Then
-                        BaseApp.EventStarter_GeomDelete(Nothing, GeomNode.GeomObj)
+                        BaseApp.EventStarter_GeomDelete(Nothing, CType(GeomNode.GeomObj, OOCKernel.OOCGeom.OOCGeomBase))
                     Else
                         TXT_Messages.Text = "Keinen Geometrie-Node in Tree ausgewählt"
                     End If

@@ -124,7 +124,7 @@ Public Class UC_OOCKernel
                     ' and the message below.
                     Dim xNode As cNodeGeomObject = TREE_OoCObjects.SelectedNode
                     If Err.Number = 0 AndAlso xNode IsNot Nothing Then
-                        BaseApp.EventStarter_GeomDelete(Nothing, xNode.GeomObj)
+                        BaseApp.EventStarter_GeomDelete(Nothing, CType(xNode.GeomObj, OOCGeom.OOCGeomBase))
                     Else
                         txt_OutputShort.Text = "Keinen Geometrie-Node in Tree ausgewählt"
                     End If

@@ -488,9 +488,9 @@ Partial Public Class Application
                                  ByVal ExternalID As Long, ByVal Vertizes As TORTERIOArray, ByVal Attributes As Collection, Optional ByVal doCutting As Boolean = False) As Integer
         Dim tTheme As cOOCTheme = pThemes.Theme_GetByID(ThemeID)
         Dim tVertizes As New TORTERIOArray
-        tVertizes.Add(Vertizes)
+        tVertizes.Insert(0, Vertizes)
         Dim tAttribute As New TORTERIOArray
-        tAttribute.Add(Attributes)
+        tAttribute.Insert(0, Attributes)
         Dim tGeoms As New TORTERIOArray
 
         If tTheme IsNot Nothing Then

@@ -15,7 +15,7 @@ Partial Public Class Application
 #Region "Geom Events"
     ''' <summary>
     ''' tGeoms, AttributeCols and VertizeArs are parallel by index. A geometry whose AttributeCols
-    ''' entry is Nothing is left untouched. A Nothing VertizeArs, or a Nothing entry in it, means
+    ''' entry is Nothing keeps its attributes. A Nothing VertizeArs, or a Nothing entry in it, means
     ''' only the attributes change. The return value is never assigned, so callers always get 0.
     ''' </summary>
     Private Function GeomModified_Internal(ByRef tTheme As cOOCTheme, ByRef tGeoms As TORTERIOArray, ByVal MsgID As OOCKernelMessage, Optional ByRef AttributeCols As TORTERIOArray = Nothing, Optional ByRef VertizeArs As TORTERIOArray = Nothing, Optional ByVal UpdateNeighbours As Boolean = False, Optional ByVal doCutting As Boolean = False) As Integer
@@ -54,6 +54,7 @@ Partial Public Class Application
                     If PointRemovementList Is Nothing Then PointRemovementList = New TORTERIOArray
                     PointRemovementList.Add(TryCast(tGeoms(anz), OOCGeom.OOCGeomPoly).Vertizes)
                 End If
+                If AttributeCols(anz) Is Nothing AndAlso tGeoms(anz) IsNot Nothing Then AttributeCols(anz) = CType(tGeoms(anz), OOCGeom.OOCGeomBase).Attributes
                 If Not AttributeCols(anz) Is Nothing Then
                     If tTheme.Type = OOCThemeTypes.Polygon Then
                         ' Labels are reset over the extents the area has before its outline is
