@@ -3,6 +3,9 @@ Imports TORTERIO.OOC.OOCKernel
 Imports TORTERIO.OOC.OOCKernel.OOCGeom
 Imports Xunit
 
+' The kernel works on one global instance (M_Math.MABaseApp), so tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class KernelTests
 
     Friend Shared Function Ring(ParamArray xy As Double()) As TORTERIOArray
