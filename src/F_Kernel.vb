@@ -515,6 +515,7 @@ Public Class F_Kernel
         Dim Duration As Double
         StartTime = Microsoft.VisualBasic.DateAndTime.Timer
         If Not iTheme Is Nothing Then
+            If iTheme.GeomObjects.TreeBuilt Then iTheme.GeomObjects.TreeDelete()
             iTheme.GeomObjects.TreeInit()
         End If
         StopTime = Microsoft.VisualBasic.DateAndTime.Timer

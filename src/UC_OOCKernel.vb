@@ -354,6 +354,7 @@ Public Class UC_OOCKernel
         Dim myDiffT As Double = 0
 
         If xTheme IsNot Nothing Then
+            If xTheme.GeomObjects.TreeBuilt Then xTheme.GeomObjects.TreeDelete()
             xTheme.GeomObjects.TreeInit()
         End If
         myEndT = DateAndTime.Timer                          'is done...

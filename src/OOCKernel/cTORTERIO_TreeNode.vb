@@ -37,10 +37,11 @@ Public Class cTORTERIO_TreeNode
         pSubNodes.Item(2) = Nothing
         pSubNodes.Item(3) = Nothing
 
-        ' These counters are shared, so disposing any node zeroes them for every node; the leaf
-        ' and max counts are kept.
+        ' These counters are shared, so disposing any node zeroes them for every node.
         pElementCount = 0
         pNodeCount = 0
+        pNodeEndCount = 0
+        pMaxElementCount = 0
 
         pElements = Nothing
 
