@@ -48,7 +48,7 @@ Public Class KernelTests
     <Fact>
     Public Sub Start_LoadsEveryConfiguredThemeWithItsObjects()
         Dim app As Application = StartKernel()
-        Dim expected As New Dictionary(Of Integer, Integer) From {{4000001, 7}, {4000650, 1}, {3010000, 3}, {12, 3}, {11, 1}, {13, 2}, {4000100, 3}}
+        Dim expected As New Dictionary(Of Integer, Integer) From {{4000001, 12}, {4000650, 1}, {3010000, 3}, {12, 3}, {11, 1}, {13, 3}, {4000100, 5}}
         Assert.Equal(expected.Count, app.Themes.Count)
         For Each kv In expected
             Assert.Equal(kv.Value, Theme(app, kv.Key).GeomObjects.Count)
