@@ -535,7 +535,7 @@ AreaCutError:
                 End If
 
                 points += 1
-                If points >= tLine.Count - 2 Then first = False
+                If points >= tLine.Count - 1 Then first = False
             End While
             If true2 > 0 Then
                 LineGoesTrueArea = True
