@@ -538,7 +538,7 @@ ErrExit:
                         ' Only parents whose ChildArea differs from the summed area of the
                         ' dissolved child outline are examined further.
                         Dim tChildArea As Double = tPoly.ChildArea
-                        Dim tNuCol2 As TORTERIOArray = tPoly.GetChildDisolvedOutline(Nothing)
+                        Dim tNuCol2 As TORTERIOArray = tPoly.GetChildDisolvedOutline(Nothing, True)
                         Dim tChildDissolvedArea As Double = 0.0#
                         For Each tNuPoly As TORTERIOArray In tNuCol2
                             tChildDissolvedArea = tChildDissolvedArea + CalcArea(tNuPoly)
