@@ -439,6 +439,7 @@ Partial Public Class Application
                     End If
 
                     If b1 Then
+                        m21 = Nothing
                         rar = T2.GeomObjects.TreeGetElementsByArea(TgeoT2.Extents(0), TgeoT2.Extents(1))
                         For Each thteoT2 As OOCGeomPoly In rar
                             If M_Math.IsInOnArea(thteoT2.Vertizes, TgeoT2.Vertizes) Then
