@@ -608,7 +608,7 @@ L_Err:
                                     ' The search is framed with ";" on both sides, so id 42 does
                                     ' not match 142. Polygons already listed by an earlier
                                     ' dissolve are not dissolved again.
-                                    If InStr(tTotStr, ";" & CStr(tAKTObj.ExternalID) & ";") = 0 Then
+                                    If InStr(tTotStr, ";" & Hex(tAKTObj.ExternalID) & ";") = 0 Then
 
                                         Dim sPolyDissTempStr As OOCGeomPoly = M_Math.DisolveOutline(tAKTObj, tTheme.GeomObjects, tAKTObj.Attributes, 0, True, True, False)
 
