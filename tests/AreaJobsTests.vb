@@ -1,0 +1,223 @@
+Imports TORTERIO.OOC.OOCKernel
+Imports TORTERIO.OOC.OOCKernel.OOCGeom
+Imports Xunit
+
+''' <summary>Window jobs W18-W27 and their kernel calls, on the shipped sample data.</summary>
+Public Class AreaJobsTests
+
+    Private Shared Function Att(ByVal Geom As OOCGeomBase, ByVal Name As String) As String
+        Return CStr(CType(Geom.Attributes("TORTERIOKey_" & Name), TORTERIOAttribute).Value)
+    End Function
+
+    Private Shared Function Atts(ByVal Name As String, ByVal Value As String) As Collection
+        Dim c As New Collection
+        Dim a As New TORTERIOAttribute(Name, Value)
+        c.Add(a, a.Key)
+        Return c
+    End Function
+
+    Private Shared Function Pnt(ByVal P As Object) As String
+        Return CType(P, OOCGeomBaseXYZR).X & " " & CType(P, OOCGeomBaseXYZR).Y
+    End Function
+
+    ''' <summary>Areas of the rings in a list, rounded and sorted.</summary>
+    Private Shared Function Areas(ByVal Rings As TORTERIOArray) As Double()
+        Return Rings.Cast(Of TORTERIOArray).Select(Function(r) Math.Round(M_Math.CalcArea(r), 4)).OrderBy(Function(a) a).ToArray
+    End Function
+
+    ''' <summary>Runs Job and returns what the CAD-host stand-in printed meanwhile.</summary>
+    Private Shared Function HostOutput(ByVal Job As Action) As String
+        Dim old As IO.TextWriter = Console.Out
+        Dim sw As New IO.StringWriter
+        Console.SetOut(sw)
+        Try
+            Job()
+        Finally
+            Console.SetOut(old)
+        End Try
+        Return sw.ToString
+    End Function
+
+    <Fact>
+    Public Sub W18_Dissolve_MergesEachGroupOfEqualNeighbours()
+        Dim app As Application = KernelTests.StartKernel()
+        Dim th As cOOCTheme = KernelTests.Theme(app, 4000100)
+        Dim host As String = HostOutput(Sub() app.DissolvePolys(Nothing, th.ID, Nothing, True, Nothing))
+        Assert.Contains("DELETE msg", host)
+        Assert.Contains("DRAW msg", host)
+        ' 4101 and 4102 differ in FileNameLocal and stay apart; 4103-4105 become one polygon.
+        Dim polys As List(Of OOCGeomBase) = th.GeomObjects.Cast(Of OOCGeomBase).ToList
+        Assert.Equal({400.0, 400.0, 1200.0}, polys.Select(Function(g) g.Area).OrderBy(Function(a) a).ToArray)
+        Assert.All(polys, Sub(g) Assert.True(g.ExternalID < 0))
+        Assert.Equal("Wald", Att(polys.Single(Function(g) g.Area = 1200), "Widmung"))
+    End Sub
+
+    <Fact>
+    Public Sub W19_IslandPoints_AreTheUnsharedEdgesInsideTheOutline()
+        Dim app As Application = KernelTests.StartKernel()
+        Dim ids As New TORTERIOArray
+        ids.Add(4000001)
+        app.DebugDrawEnable = True
+        Dim res As TORTERIOArray = Nothing
+        Dim host As String = HostOutput(Sub() res = app.GetIslandPoints(New OOCKernelMessage, ids, True))
+        Dim starts As TORTERIOArray = CType(res(0), TORTERIOArray), ends As TORTERIOArray = CType(res(1), TORTERIOArray)
+        Dim edges As New List(Of String)
+        For i As Integer = 0 To starts.Count - 1
+            edges.Add(Pnt(starts(i)) & "-" & Pnt(ends(i)))
+        Next
+        ' The hole between 1070 and 1071.
+        Assert.Equal({"10 80-10 90", "10 90-20 90", "20 80-10 80", "20 90-20 80"}, edges.OrderBy(Function(e) e).ToArray)
+        Assert.Contains("4 objects", host)
+        Assert.Contains("colour 14", host)
+    End Sub
+
+    <Fact>
+    Public Sub W20_AngleSegmentedPoly_StripsAddUpToTheNetArea()
+        Dim app As Application = KernelTests.StartKernel()
+        Dim dist As New TORTERIOArray
+        dist.Add(5)
+        dist.Add(10)
+        Dim strips As TORTERIOArray = app.GetAngleSegmentedPoly(New OOCKernelMessage, 4000001, 1041, dist, Math.PI / 4)
+        Dim pieces As New TORTERIOArray
+        For Each strip As TORTERIOArray In strips
+            TORTERIOArray.ArrayAdd(pieces, strip)
+        Next
+        Assert.Equal(6, pieces.Count)
+        ' 1041 (800) less its islands 1042 (12) and 1043 (42).
+        Assert.Equal(KernelTests.Theme(app, 4000001).GeomObjects.Geom_GetByExternalID(1041).AreaNetto, Areas(pieces).Sum, 6)
+        Assert.Equal(746.0, Areas(pieces).Sum, 6)
+    End Sub
+
+    <Fact>
+    Public Sub AreaCut_RejectsACutPathWhoseLastInnerVertexLiesOutside()
+        KernelTests.StartKernel()
+        ' The path enters at (0,0), leaves the square through (10,5) and comes back to (10,10).
+        Dim pieces As TORTERIOArray = M_Math.AreaCut(KernelTests.Ring(0, 0, 10, 0, 10, 10, 0, 10, 0, 0), KernelTests.Ring(0, 0, 5, 5, 15, 5, 10, 10))
+        Assert.Null(pieces)
+    End Sub
+
+    <Fact>
+    Public Sub W21_ChildrenAndParents_OfTheBuildingFields()
+        Dim app As Application = KernelTests.StartKernel()
+        Dim th As cOOCTheme = KernelTests.Theme(app, 3010000)
+        For Each poly As OOCGeomPoly In th.GeomObjects
+            poly.SetParentChildsInActive()
+        Next
+        Dim p3001 As OOCGeomPoly = CType(th.GeomObjects.Geom_GetByExternalID(3001), OOCGeomPoly)
+        Assert.Equal({3002L, 3003L}, p3001.ChildObjects.Cast(Of OOCGeomBase).Select(Function(g) g.ExternalID).OrderBy(Function(i) i).ToArray)
+        Assert.Equal(3001L, CType(th.GeomObjects.Geom_GetByExternalID(3003), OOCGeomPoly).SmallestParent.ExternalID)
+        Assert.Empty(p3001.ParentObjects)
+    End Sub
+
+    <Fact>
+    Public Sub W22_ElementsByPoint_GivesTheSmallestPolygonAroundIt()
+        Dim app As Application = KernelTests.StartKernel()
+        Dim hits As TORTERIOArray = app.GetElementsByPoint(KernelTests.Theme(app, 4000001), New OOCGeomBaseXYZR(3, 2, 0))
+        Assert.Equal(1042L, CType(hits.Cast(Of OOCGeomBase).Single, OOCGeomBase).ExternalID)
+    End Sub
+
+    <Fact>
+    Public Sub W23_InsertChildIslands_FillsTheHoleLeftByTwoChildren()
+        Dim app As Application = KernelTests.StartKernel()
+        Dim th As cOOCTheme = KernelTests.Theme(app, 4000001)
+        Dim host As String = HostOutput(Sub() app.InsertChildIslands(New OOCKernelMessage, 4000001, True))
+        Dim added As OOCGeomBase = th.GeomObjects.Cast(Of OOCGeomBase).Single(Function(g) g.ExternalID < 0)
+        Assert.Equal(100.0, added.Area, 6)
+        Assert.Equal({65.0, 80.0, 75.0, 90.0}, {CType(added.Extents(0), OOCGeomBaseXYZR).X, CType(added.Extents(0), OOCGeomBaseXYZR).Y, CType(added.Extents(1), OOCGeomBaseXYZR).X, CType(added.Extents(1), OOCGeomBaseXYZR).Y})
+        Assert.Equal("C", Att(added, "Baulandreserve"))
+        Assert.Equal("400010201", Att(added, "OOCObjectID"))
+        Assert.Contains("4000001:" & added.ExternalID, host)
+    End Sub
+
+    <Fact>
+    Public Sub W24_TempCheckBPL_RedrawsObjectsWithoutLocalFile()
+        KernelTests.StartKernel()
+        Dim host As String = HostOutput(Sub() M_Math.TempCheckBPL())
+        Dim drawn As String() = Text.RegularExpressions.Regex.Matches(host, "\d+:-?\d+").Cast(Of Text.RegularExpressions.Match).Select(Function(m) m.Value).OrderBy(Function(s) s).ToArray
+        Assert.Equal({"3010000:3003", "4000001:1041", "4000001:1060"}, drawn)
+    End Sub
+
+    <Fact>
+    Public Sub W25_SmallAreas_FindsSmallPolygonsAndLoops()
+        Dim app As Application = KernelTests.StartKernel()
+        app.DebugDrawEnable = True
+        Dim res As TORTERIOArray = Nothing
+        Dim host As String = HostOutput(Sub() res = app.GetSmallAreas(0.01, -1))
+        Assert.Equal(2, res.Count)
+        Dim poly As TORTERIOArray = CType(res(0), TORTERIOArray), loopRing As TORTERIOArray = CType(res(1), TORTERIOArray)
+        Assert.NotEqual("V", poly.TempStr)
+        Assert.Equal(0.0025, M_Math.CalcArea(poly), 6)
+        Assert.Equal("V", loopRing.TempStr)
+        Assert.Equal(0.0025, M_Math.CalcArea(loopRing), 6)
+        Assert.Equal(13.0, loopRing.TempDbl)
+        Assert.Matches("colour 2\r?\n.*colour 1", host)
+    End Sub
+
+    <Fact>
+    Public Sub W26_CompareThemes_GivesPiecesNonStandardInBothThemes()
+        Dim app As Application = KernelTests.StartKernel()
+        ' 4000001 has no default object in the settings; give it one so its pieces can differ.
+        KernelTests.Theme(app, 4000001).StandardValCol = Atts("OOCObjectID", "400010201")
+        Dim res As TORTERIOArray = app.CompareThemes(4000001, 4000650, False)
+        ' Only the overlap of 1050 and 2001 lies in non-standard polygons of both themes.
+        Dim pieces As TORTERIOArray = CType(res(0), TORTERIOArray)
+        Assert.Equal({"60 15", "60 5", "70 15", "70 5"}, CType(pieces.Cast(Of TORTERIOArray).Single, TORTERIOArray).Cast(Of Object).Select(Function(p) Pnt(p)).Distinct.OrderBy(Function(s) s).ToArray)
+        ' Outlines of the overlay's parts other than the largest, and the hole between 1070 and 1071.
+        Assert.Equal({100.0, 900.0, 1200.0, 1200.0}, Areas(CType(res(1), TORTERIOArray)))
+    End Sub
+
+    <Fact>
+    Public Sub W27_TmpThemeSplit_CutsThePlanIntoTheUseTheme()
+        Dim app As Application = KernelTests.StartKernel()
+        Dim dest As New Collection
+        For Each a As TORTERIOAttribute In {New TORTERIOAttribute("Baulandreserve", ""), New TORTERIOAttribute("NutzungsUeberschreibung", ""), New TORTERIOAttribute("OOCObjectID", 400010202)}
+            dest.Add(a, a.Key)
+        Next
+        app.TmpThemeSplit(4000650, New TORTERIOArray, 4000001, dest)
+        Dim th As cOOCTheme = KernelTests.Theme(app, 4000001)
+        Assert.Null(th.GeomObjects.Geom_GetByExternalID(1050))
+        ' The pieces of 2001, inside and outside the former 1050; with the rest of 1050 they cover 700.
+        For Each x As Double In {65, 75}
+            Dim piece As OOCGeomBase = CType(app.GetElementsByPoint(th, New OOCGeomBaseXYZR(x, 10, 0))(0), OOCGeomBase)
+            Assert.Equal(100.0, piece.Area, 6)
+            Assert.Equal("400010202", Att(piece, "OOCObjectID"))
+            Assert.Equal("", Att(piece, "Baulandreserve"))
+        Next
+        Assert.Equal(700.0, th.GeomObjects.Cast(Of OOCGeomBase).Where(Function(g) CType(g.Extents(0), OOCGeomBaseXYZR).X >= 40 AndAlso CType(g.Extents(1), OOCGeomBaseXYZR).Y <= 20).Sum(Function(g) g.Area), 6)
+        Assert.Equal("A", Att(th.GeomObjects.Geom_GetByExternalID(1041), "Baulandreserve"))
+    End Sub
+
+    <Fact>
+    Public Sub K34_FindDoublePolys_ReportsOverlapsButNotChildren()
+        Dim app As Application = KernelTests.StartKernel()
+        Assert.Empty(app.FindDoublePolys(4000001))
+        app.GeomModifyEnable = False
+        app.GeomAdd(New OOCKernelMessage, 4000001, 1099, KernelTests.Ring(10, 50, 60, 50, 60, 55, 10, 55), Atts("OOCObjectID", "1"))
+        Dim found As TORTERIOArray = app.FindDoublePolys(4000001)
+        Assert.NotEmpty(found)
+        Assert.All(found.Cast(Of TORTERIOArray), Sub(g) Assert.Equal({1060L, 1099L}, g.Cast(Of OOCGeomBase).Select(Function(p) p.ExternalID).OrderBy(Function(i) i).ToArray))
+    End Sub
+
+    <Fact>
+    Public Sub K41_DissolvedOutlines_MergeMatchingNeighboursAndChildren()
+        Dim app As Application = KernelTests.StartKernel()
+        Dim wald As TORTERIOArray = app.GetDisolvedOutline(Nothing, 4000100, 4104, Atts("OOCObjectID", "400010002"))
+        Assert.Equal({1200.0}, Areas(wald))
+        Assert.Equal({"1007", "1008", "1009"}, wald.TempStr.Split(";"c).Where(Function(s) s <> "").OrderBy(Function(s) s).ToArray)
+        ' Body 1060 plus its two children merged into one island outline.
+        Dim withIslands As New TORTERIOArray
+        withIslands.Add(Atts("OOCObjectID", "400010201"))
+        Assert.Equal({200.0, 1200.0}, Areas(app.GetDisolvedOutlineAttributeAr(Nothing, 4000001, 1060, withIslands)))
+        ' The children of 1080 enclose a hole: their outline covers 400, the children 300.
+        Assert.Equal({400.0}, Areas(app.GetChildDisolvedOutline(Nothing, 4000001, 1080, Nothing, True)))
+    End Sub
+
+    <Fact>
+    Public Sub K41_DisolvedOutlineFromAll_DissolvesEachGroupOnce()
+        KernelTests.StartKernel()
+        Dim all As TORTERIOArray = M_Math.MABaseApp.GetDisolvedOutlineFromAll()
+        ' The Wald group 4103-4105 comes back once, not once per member.
+        Assert.Single(all.Cast(Of TORTERIOArray).Where(Function(r) r.Cast(Of OOCGeomBaseXYZR).All(Function(v) v.X >= 640 AndAlso v.X <= 700)))
+    End Sub
+
+End Class
