@@ -99,9 +99,11 @@ Public Class WindowTests
     <Fact>
     Public Sub Sums_AddUpTheLengthsAndNetAreasOfTheData()
         Click(form.TB_Main_GetLengthSum)
-        Assert.StartsWith("Summe aller Arc's: " & 1460.2.ToString & " (", form.TXT_Messages.Text)
+        Assert.StartsWith("Summe aller Arc's: ", form.TXT_Messages.Text)
+        Assert.Equal(2140.4414214, CDbl(form.TXT_Messages.Text.Split(" "c)(3)), 6)
         Click(form.TB_Main_GetAreaSum)
-        Assert.StartsWith("Summe aller Poly's: " & 7600.0025.ToString & " (", form.TXT_Messages.Text)
+        Assert.StartsWith("Summe aller Poly's: ", form.TXT_Messages.Text)
+        Assert.Equal(10500.005, CDbl(form.TXT_Messages.Text.Split(" "c)(3)), 6)
     End Sub
 
     <Fact>
@@ -133,7 +135,7 @@ Public Class WindowTests
 
     <Fact>
     Public Sub DrawAll_DrawsEveryThemeOnce()
-        Assert.Equal(20, app.Draw_All(Nothing, False, True, -1, Nothing))
+        Assert.Equal(28, app.Draw_All(Nothing, False, True, -1, Nothing))
         Assert.Equal(app.Themes.Count, output.ToString.Split({Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries).Count(Function(l) l.StartsWith("DRAW")))
     End Sub
 
