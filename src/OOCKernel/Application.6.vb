@@ -389,9 +389,9 @@ Error_Handler:
                         parts.Add(currentPart)
                     Else
                         ' Example: ring A,B,C,D,A with only edge B-C occupied gives parts [A,B]
-                        ' and an open run [C,D,A]. The run is inserted in front, giving
-                        ' [C,D,A,A,B], so the joint point appears twice.
-                        For insertIdx As Integer = 0 To currentPart.Count - 1
+                        ' and an open run [C,D,A]. The run without its last point is inserted in
+                        ' front, giving [C,D,A,B].
+                        For insertIdx As Integer = 0 To currentPart.Count - 2
                             CType(parts(0), TORTERIOArray).Insert(insertIdx, currentPart(insertIdx))
                         Next
                     End If
@@ -498,11 +498,12 @@ Error_Handler:
             Next
 
             If Not currentPart Is Nothing Then
-                ' Here the trailing run is put in front of the first part whenever the first edge
-                ' was free, without checking that the two runs meet. So an open line whose first
-                ' and last edges are both free gets its ends joined.
+                ' Here the trailing run, less its last point (a ring's start, which opens the first
+                ' part), is put in front of the first part whenever the first edge was free, without
+                ' checking that the two runs meet. So an open line whose first and last edges are
+                ' both free gets its ends joined and loses its end point.
                 If startsAtFirst AndAlso parts.Count > 0 Then
-                    For insertIdx As Integer = 0 To currentPart.Count - 1
+                    For insertIdx As Integer = 0 To currentPart.Count - 2
                         CType(parts(0), TORTERIOArray).Insert(insertIdx, currentPart(insertIdx))
                     Next
                 Else
@@ -670,9 +671,9 @@ Error_Handler:
         Dim checkAreaU As Boolean = False
         Dim isMatch As Boolean = True
 
-        ' The ID filter is switched on only when the array has an upper bound above 0, that is at
-        ' least two IDs. A single-ID array or Nothing leaves all elements unfiltered by ID.
-        If Not OoCObjectIDs Is Nothing AndAlso OoCObjectIDs.GetUpperBound(0) > 0 Then
+        ' The ID filter is switched on when the array holds at least one ID. Nothing leaves all
+        ' elements unfiltered by ID.
+        If Not OoCObjectIDs Is Nothing AndAlso OoCObjectIDs.GetUpperBound(0) >= 0 Then
             checkIDs = True
         End If
         ' -1 means "no bound". Set bounds are inclusive: an area equal to AreaL or AreaU still
@@ -697,12 +698,13 @@ Error_Handler:
                     For Each geom As OOCGeomBase In liTheme.GeomObjects
                         isMatch = True
                         If checkIDs Then
-                            ' An element passes only if its attributes match every listed ID; the
-                            ' loop stops at the first mismatch.
+                            ' An element passes if its attributes match one of the listed IDs; the
+                            ' loop stops at the first match.
+                            isMatch = False
                             For Each objectID As Long In OoCObjectIDs
                                 searchAttr = New TORTERIOAttribute("TORTERIOKey_OOCObjectID", objectID)
-                                If Not M_Math.MatchAttributes(geom.Attributes, searchAttr) Then
-                                    isMatch = False
+                                If M_Math.MatchAttributes(geom.Attributes, searchAttr) Then
+                                    isMatch = True
                                     Exit For
                                 End If
                             Next

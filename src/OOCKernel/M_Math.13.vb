@@ -138,7 +138,7 @@ Partial Public Module M_Math
 
     Public Function AddNeighborIDs2Poly(ttheme As cOOCTheme, tpoly As OOCGeom.OOCGeomPoly) As OOCGeom.OOCGeomPoly
         ' tpoly muss ggf in die tmptheme ubernommen sein.. evtl quelle der möglichen instabilitäten
-        Dim tmpNeighbors As TORTERIOArray = CalcNeighbours(tpoly, ttheme.GeomObjects, Nothing, 1,, , tpoly.TempStr)
+        Dim tmpNeighbors As TORTERIOArray = CalcNeighbours(tpoly, ttheme.GeomObjects, Nothing, 1,, True, tpoly.TempStr)
         For Each tVert As OOCGeom.OOCGeomBaseXYZR In tpoly.Vertizes
             ' Appending "" makes a Nothing TempStr count as blank. Vertices that already have a
             ' value keep it, and tpoly is changed in place.

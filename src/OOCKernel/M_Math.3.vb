@@ -192,7 +192,7 @@ exl:
         Dim inVal As OOCGeom.OOCGeomBaseXYZR
         For i = 0 To poly1.Count - 2
             For x = 0 To poly2.Count - 2
-                inVal = IntersectionVector(poly1(i), poly1(i + 1), poly2(x), poly2(x + 1), True, False, True)
+                inVal = IntersectionVector(poly1(i), poly1(i + 1), poly2(x), poly2(x + 1), False, False, True)
                 If Not inVal Is Nothing Then
                     IsCrossing = True
                     Exit Function

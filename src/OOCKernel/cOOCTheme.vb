@@ -207,6 +207,8 @@ Public Class cOOCTheme
                             End With
                             TryCast(pAreaBalance(CollectionKey), cAreaBalance).OoCKey = CollectionKey
                         End If
+                    Else
+                        Call Err.Clear()
                     End If
                 Next
             End If
