@@ -178,6 +178,7 @@ Partial Public Module M_Math
 						v1 = tVertizes(j)
 						v2 = tVertizes(j + 1)
 						InterSec = Intersection(Base, p, v1, v2, False)
+						If InterSec Is Nothing Then Continue For
 
 						bfHelpAngle = GetDist2d(p, InterSec)
 						' Distance 0 is excluded so the chain's own end point is not taken as its
@@ -428,9 +429,9 @@ ErrHandler:
 				bfHelpAngle = bfHelpAngle * bfHelpAngle * Math.Abs(HelpAngle)
 			End If
 
-			' The NearEnd floor applies to the score, not the distance, so after the first step a
-			' candidate straight ahead (turn 0) scores 0 and is never picked.
-			If bfHelpAngle < Cutter And bfHelpAngle > NearEnd Then
+			' The NearEnd floor applies to the distance, so a candidate straight ahead (turn 0)
+			' scores 0 and is the best pick.
+			If bfHelpAngle < Cutter And GetDist2d(LastPoint, NewPoint) > NearEnd Then
 				If (Not NewPoint.TempStr = "FOUND") And (Not NewPoint.TempStr = "X") Then
 					If ((Math.Abs(HelpAngle) < MaxCenterAngle) Or FirstLine) Then
 						For Cnt = 0 To tVertizes.Count - 2
@@ -449,9 +450,9 @@ ErrHandler:
 					End If
 				End If
 			End If
-			' A score below NearEnd marks the candidate "X". It is then skipped in this call and
+			' A distance below NearEnd marks the candidate "X". It is then skipped in this call and
 			' in every later call on the same candidate list.
-			If (bfHelpAngle < NearEnd) Then
+			If (GetDist2d(LastPoint, NewPoint) < NearEnd) Then
 				NewPoint.TempStr = "X"
 			End If
 		Next
@@ -649,7 +650,7 @@ ErrHandler:
 			S = True
 		End If
 
-		If Not a = b Then
+		If Not a = b OrElse R <> S Then
 			d1 = v1.Y - v1.X * a
 			d2 = w1.Y - w1.X * b
 
@@ -725,15 +726,15 @@ ErrHandler:
 		Else
 			b = 0
 		End If
-		If Not a = b Then
+		If Not a = b OrElse (v1.X = v2.X) <> (w1.X = w2.X) Then
 
 			d1 = v1.Y - v1.X * a
 			d2 = w1.Y - w1.X * b
 
 			RetVal = New OOCGeomBaseXYZR(0, 0, 0)
 
-			If (a = 0) Or (b = 0) Then
-				If a = 0 Then
+			If (v1.X = v2.X) Or (w1.X = w2.X) Then
+				If v1.X = v2.X Then
 					RetVal.X = v1.X
 					RetVal.Y = b * RetVal.X + d2
 				Else

@@ -518,9 +518,10 @@ UpdateVertizes_Error:
 		'Return 0 wenn rechts von der Linie, Return 1 wenn links
 		Dim tmpDbl0 As Double = AngleFromXAxis(gp1, gp2)
 		Dim tmpDbl1 As Double = AngleFromXAxis(gp1, Pnt)
-		' Keeps the point angle within a half turn above the line angle so the comparison holds
+		' Keeps the point angle within a half turn of the line angle so the comparison holds
 		' where angles wrap past 2π.
 		If tmpDbl1 > tmpDbl0 + Math.PI Then tmpDbl1 -= M_Math.PI2
+		If tmpDbl1 < tmpDbl0 - Math.PI Then tmpDbl1 += M_Math.PI2
 		If tmpDbl0 > tmpDbl1 Then
 			GetPointPosition = 0
 		Else
