@@ -146,7 +146,7 @@ ErrExit:
                     ' A positive count from AddAlignmentPoints leads to a real cut. Zero leads to
                     ' the check whether the cut line is a closed ring lying wholly inside the
                     ' poly.
-                    If AddAlignmentPoints(Vertizes, tCutPoly.Vertizes) > 0 Then
+                    If AddAlignmentPoints(Vertizes, tCutPoly.Vertizes, False) > 0 Then
                         tPoly = AreaCutWChilds(tCutPoly.Vertizes, Vertizes, tCutPoly.ChildObjects)
 
                         tDelCol = Nothing
@@ -262,7 +262,7 @@ ErrExit:
                         ' With RedrawParent the smallest enclosing parent of each result is drawn
                         ' as well.
                         If RedrawParent AndAlso Not tColts Is Nothing AndAlso tColts.Count > 0 Then
-                            For Each TheTmpgeo As OOCGeomPoly In tColts
+                            For Each TheTmpgeo As OOCGeomPoly In tColts.ToArray
                                 If TheTmpgeo.SmallestParent IsNot Nothing Then tNuCol2.Add(TheTmpgeo.SmallestParent)
                             Next
                         End If

@@ -209,7 +209,7 @@ Partial Public Class Application
             If Atts2Change IsNot Nothing Then
 
 
-                For Each tGeomPoly As OOCGeomPoly In tGeoms
+                For Each tGeomPoly As TORTERIOArray In tGeoms
                     Dim POlys As TORTERIOArray = tTheme.GeomObjects.GetObjsByPolygon(tGeomPoly)
                     If POlys IsNot Nothing AndAlso POlys.Count > 0 Then
 

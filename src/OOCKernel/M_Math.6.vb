@@ -271,8 +271,8 @@ NoCon:
         Dim tline1 As TORTERIOArray = New TORTERIOArray
         Dim tline2 As TORTERIOArray = New TORTERIOArray
 
-        ' If either point has no foot, both lists stay empty. Line and Line2 are then set to empty
-        ' arrays and the result is still 1.
+        ' If either point has no foot, both lists stay empty. Line and Line2 are then left as they
+        ' are and the result stays -1.
         If (Not (cp1) Is Nothing) AndAlso (Not (cp2) Is Nothing) Then
             Dim t1 As OOCGeomBaseXYZR = Nothing
             Dim t2 As OOCGeomBaseXYZR = Nothing
@@ -311,7 +311,7 @@ OOPS:
             Line2 = Nothing
             LineCut = -1
             Err.Clear()
-        Else
+        ElseIf tline1.Count > 0 Then
             Line = KilldoublePoints(tline1, False)
             Line2 = KilldoublePoints(tline2, False)
             LineCut = 1
