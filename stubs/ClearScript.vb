@@ -22,16 +22,26 @@ Namespace Global.Microsoft.ClearScript.Windows
 
         Private ReadOnly pContext As New ExpressionContext()
 
+        ''' <summary>As in VBScript, a name that is not declared reads as Empty ("[undefined]").</summary>
         Public Sub New()
             pContext.Imports.AddType(GetType(Math))
+            AddHandler pContext.Variables.ResolveVariableType, Sub(sender, e) e.VariableType = GetType(Object)
+            AddHandler pContext.Variables.ResolveVariableValue, Sub(sender, e) e.VariableValue = Nothing
         End Sub
 
         Public Sub AddHostObject(ByVal itemName As String, ByVal target As Object)
             pContext.Variables(itemName) = target
         End Sub
 
+        ''' <summary>VBScript's string operator &amp; outside string literals becomes Flee's +.</summary>
         Public Function Evaluate(ByVal code As String) As Object
-            Return pContext.CompileDynamic(code).Evaluate()
+            Dim parts As String() = code.Split(""""c)
+            For i As Integer = 0 To parts.Length - 1 Step 2
+                parts(i) = parts(i).Replace("&", "+")
+            Next
+            Dim value As Object = pContext.CompileDynamic(String.Join("""", parts)).Evaluate()
+            If value Is Nothing Then Return "[undefined]"
+            Return value
         End Function
 
     End Class

@@ -38,7 +38,7 @@ Namespace OOCKernel
                 If OOCDispRepScale > 0 AndAlso tmpFormulaStr.ToUpper.Contains("<<OOCDISPREPSCALE>>") Then
                     i1 = tmpFormulaStr.ToUpper.IndexOf("<<OOCDISPREPSCALE>>")
                     i2 = i1 + Len("<<OOCDISPREPSCALE>>")
-                    tmpFormulaStr = tmpFormulaStr.Substring(0, i1) & OOCDispRepScale.ToString & tmpFormulaStr.Substring(i2)
+                    tmpFormulaStr = tmpFormulaStr.Substring(0, i1) & OOCDispRepScale.ToString(Globalization.CultureInfo.InvariantCulture) & tmpFormulaStr.Substring(i2)
                 End If
 
                 If tmpFormulaStr.StartsWith("=") Then
@@ -69,7 +69,7 @@ Namespace OOCKernel
                                 Dim tmpAttValue As Double = Val(OOCAttribute.Value.ToString.Replace(",", "."))
                                 Dim tmpFormulaStrFormat As String = tmpFormulaStr.Substring(i1 + ("<<" & OOCAttribute.Name.ToUpper & ";").Length)
                                 tmpFormulaStrFormat = Left(tmpFormulaStrFormat, tmpFormulaStrFormat.IndexOf(">>"))
-                                Dim tmpNewValue As String = NumberFormatter & Format(tmpAttValue, tmpFormulaStrFormat).Replace(",", ".")
+                                Dim tmpNewValue As String = NumberFormatter & tmpAttValue.ToString(tmpFormulaStrFormat, Globalization.CultureInfo.InvariantCulture)
                                 tmpFormulaStr = tmpFormulaStr.Substring(0, i1) & tmpNewValue & tmpFormulaStr.Substring(i2)
                             ElseIf OOCAttribute.Name.ToUpper Like "*||||WINKEL" AndAlso tmpFormulaStr.ToUpper.Contains("<<WINKEL>>") Then
                                 'MS59 sonderregel berücksichtigen

@@ -71,7 +71,7 @@ Namespace OOCKernel
             'Replace in Strings #40596
             Public Function VBX_replace(ByVal Str As String, ByVal FromStr As String, ByVal ToStr As String) As String
 
-                Return Str.Replace(FromStr, ToStr)
+                Return addQuotes(Str.Replace(FromStr, ToStr))
 
             End Function
 
@@ -86,7 +86,7 @@ Namespace OOCKernel
                     Next
                 End If
 
-                Return RetStr.Trim
+                Return addQuotes(RetStr.Trim)
 
             End Function
 
@@ -137,7 +137,7 @@ Namespace OOCKernel
                     Next
                 End If
 
-                Return RetStr.Trim
+                Return addQuotes(RetStr.Trim)
 
             End Function
 
@@ -297,7 +297,7 @@ Namespace OOCKernel
                     bRetVal = True
                 ElseIf FormulaStr.Contains("(") AndAlso FormulaStr.Contains(")") Then
                     bRetVal = True
-                ElseIf FormulaStr.Contains("+") OrElse
+                ElseIf FormulaStr.Contains("+") OrElse FormulaStr.Contains("&") OrElse FormulaStr.Contains("<") OrElse FormulaStr.Contains(">") OrElse
                         FormulaStr.Contains("-") OrElse
                         FormulaStr.Contains("*") OrElse
                         FormulaStr.Contains("/") Then
