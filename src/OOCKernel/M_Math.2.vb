@@ -21,7 +21,7 @@ Partial Public Module M_Math
         For Each oPoly As OOCGeomPoly In oldAreas
 
             'first adding the points of the new area outline from the old picked area
-            If oPoly.Vertizes Is Nothing Then oPoly = oPoly
+            If oPoly.Vertizes Is Nothing Then Continue For
 
             UseAsBoundary = Alignpoints(NewArea, oPoly.Vertizes) 'ADD drawing points for new area outline (polygon)
 

@@ -499,6 +499,8 @@ exl:
             angle = AngleFromXAxis(tPoint, Vertizes(i + 1))
 
             diff_angle = angle - old_angle
+            ' A half turn means the point lies on this edge: inside, whatever the ring direction.
+            If Math.Abs(Math.Abs(diff_angle) - PI) < 0.000001 Then Return 1
             If diff_angle <= PINeg Then
                 diff_angle += PI2
             ElseIf diff_angle > PI Then
@@ -509,6 +511,7 @@ exl:
 
         'final tritt
         diff_angle = first_angle - angle
+        If Math.Abs(Math.Abs(diff_angle) - PI) < 0.000001 Then Return 1
         If diff_angle <= PINeg Then
             diff_angle += PI2
         ElseIf diff_angle > PI Then

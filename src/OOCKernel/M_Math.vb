@@ -39,16 +39,18 @@ Partial Public Module M_Math
                 'Alle Polypunkte durchlaufen
                 For i = 0 To vertizes.Count - 2
                     ' The bulge of vertex i describes the edge to vertex i+1, so the last vertex's
-                    ' bulge is never read. MaxBuldgeErr is compared with the bulge value itself,
-                    ' not with a distance.
-                    If CType(vertizes.Item(i), OOCGeom.OOCGeomBaseXYZR).Buldge = 0 Or Math.Abs(CType(vertizes.Item(i), OOCGeom.OOCGeomBaseXYZR).Buldge) <= MaxBuldgeErr Then
+                    ' bulge is never read. MaxBuldgeErr is compared with the arc's height over the
+                    ' chord (half the chord times the bulge).
+                    If CType(vertizes.Item(i), OOCGeom.OOCGeomBaseXYZR).Buldge = 0 Or Math.Abs(CType(vertizes.Item(i), OOCGeom.OOCGeomBaseXYZR).Buldge) * GetDist2d(vertizes.Item(i), vertizes.Item(i + 1)) / 2 <= MaxBuldgeErr Then
                         newVerts.Add(vertizes.Item(i))
                     Else
                         Try
-                            newVertTmp = GetSegmentsOfPoints(vertizes.Item(i), vertizes.Item(i + 1), CType(vertizes.Item(i), OOCGeom.OOCGeomBaseXYZR).Buldge)
+                            newVertTmp = GetSegmentsOfPoints(vertizes.Item(i), vertizes.Item(i + 1), CType(vertizes.Item(i), OOCGeom.OOCGeomBaseXYZR).Buldge, MaxBuldgeErr)
                             ' newVertTmp runs from P2 back to P1, so reading it backwards appends
-                            ' the arc in polygon order from vertex i.
-                            For z = newVertTmp.Count - 1 To 0 Step -1
+                            ' the arc in polygon order from vertex i: vertex i without its bulge,
+                            ' the inner points, but not P2, which comes with the next vertex.
+                            newVerts.Add(New OOCGeom.OOCGeomBaseXYZR(CType(vertizes.Item(i), OOCGeom.OOCGeomBaseXYZR).X, CType(vertizes.Item(i), OOCGeom.OOCGeomBaseXYZR).Y, CType(vertizes.Item(i), OOCGeom.OOCGeomBaseXYZR).Z))
+                            For z = newVertTmp.Count - 2 To 1 Step -1
                                 If Not newVertTmp.Item(z) Is Nothing Then newVerts.Add(newVertTmp.Item(z))
                             Next z
                         Catch
@@ -70,7 +72,7 @@ Partial Public Module M_Math
     ''' Returns the straight pieces of the arc from P1 to P2 as points ordered P2 to P1. On failure
     ''' the message is logged and whatever was gathered so far is returned.
     ''' </summary>
-    Private Function GetSegmentsOfPoints(ByVal P1 As OOCGeom.OOCGeomBaseXYZR, ByVal P2 As OOCGeom.OOCGeomBaseXYZR, ByVal Buldge As Double) As TORTERIOArray
+    Private Function GetSegmentsOfPoints(ByVal P1 As OOCGeom.OOCGeomBaseXYZR, ByVal P2 As OOCGeom.OOCGeomBaseXYZR, ByVal Buldge As Double, ByVal MaxBuldgeErr As Double) As TORTERIOArray
         Dim tMidPnt As OOCGeom.OOCGeomBaseXYZR = GetMidPoint(P1, P2)
         Dim tIPnt As OOCGeom.OOCGeomBaseXYZR
         Dim tPBase1 As OOCGeom.OOCGeomBaseXYZR
@@ -114,12 +116,11 @@ Partial Public Module M_Math
             tNextPnt = AngleFromXAxis(tIPnt, P2)
 
             'First test if Angle1>Angle2 => if Angle1 Positive and Angle2 negativ then reverse the wholy- Calculation must be Positive!) 
-            tAngle = GetSegmentAngle(tRadius, MABaseApp.MaxBulgeDist)
+            tAngle = GetSegmentAngle(tRadius, MaxBuldgeErr)
 
 
-            ' tAngle comes from MABaseApp.MaxBulgeDist, not from the MaxBuldgeErr given to
-            ' GetSegmentedVertizes; that parameter only decides whether an arc is segmented at
-            ' all. Up to |Buldge| 1 the branches take the sweep of at most PI between the two
+            ' tAngle comes from the MaxBuldgeErr given to GetSegmentedVertizes. Up to |Buldge| 1
+            ' the branches take the sweep of at most PI between the two
             ' angles; above 1 they take the complementary sweep of at least PI. The sign of Buldge
             ' plays no part here; direction comes only from the angle difference.
             If Math.Abs(Buldge) <= 1 Then 'postiv Bulge
@@ -172,7 +173,6 @@ Partial Public Module M_Math
             For tZ As Integer = 1 To tCount - 1
                 'Neue Via an die entsprechende Stelle einfügen
                 newVert = RotateVector(tIPnt, vctFirstPnt, tAngle * tZ)
-                newVert.Buldge = Buldge
 
                 ' Only the first and last inner points can land next to an endpoint. They are
                 ' dropped when within GeomTolerance of P1 or P2.
@@ -498,7 +498,7 @@ Partial Public Module M_Math
                                 tDoinsert = True
                             End If
                             If Not tDoinsert Then
-                                newIntPBck.TempDbl = IIf(i < j, j + 2, j + 1)
+                                newIntPBck.TempDbl = IIf(i < j AndAlso iVertizeAr(i + 1) Is newIntP, j + 2, j + 1)
                                 iVertizeAr.Insert(newIntPBck.TempDbl, newIntPBck)
                             End If
                         Else
