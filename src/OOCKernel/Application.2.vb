@@ -531,11 +531,14 @@ Partial Public Class Application
                     If CInt(ThemeIDs(I)) = CInt(ThemeIDs(0)) Then
                         'Find Geom
                         If TORTERIOArray.Geom_GetByExternalID(tGeoms, CLng(ExternalIDs(I))) Is Nothing Then
-                            tGeoms.Add(TORTERIOArray.Geom_GetByExternalID(tTheme.GeomObjects, CLng(ExternalIDs(I))))
-                            ' Without VertizArs, tVar stays empty and becomes Nothing below, so
-                            ' only attributes change.
-                            If VertizArs IsNot Nothing Then tVar.Add(VertizArs(I))
-                            tAtts.Add(AttributeCols(I))
+                            ' A missing object takes no outline and attributes, so the three
+                            ' lists stay parallel; Nothing entries are kept in place.
+                            If tGeoms.Add(TORTERIOArray.Geom_GetByExternalID(tTheme.GeomObjects, CLng(ExternalIDs(I)))) >= 0 Then
+                                ' Without VertizArs, tVar stays empty and becomes Nothing below, so
+                                ' only attributes change.
+                                If VertizArs IsNot Nothing Then tVar.Insert(tVar.Count, VertizArs(I))
+                                tAtts.Insert(tAtts.Count, AttributeCols(I))
+                            End If
                             'delete the entry
                             ThemeIDs.RemoveAt(I)
                             ExternalIDs.RemoveAt(I)
@@ -579,14 +582,14 @@ Partial Public Class Application
     Public Function GeomModified_Attributes(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, _
                                             ByVal ExternalIDs As TORTERIOArray, ByVal Attributes As TORTERIOArray, Optional ByVal UpdateNeighbours As Boolean = False) As Integer
         Dim tTheme As cOOCTheme = pThemes.Theme_GetByID(ThemeID)
-        Dim tAttributes As TORTERIOArray = Attributes
+        Dim tAttributes As New TORTERIOArray
         Dim tGeoms As New TORTERIOArray
 
         If tTheme IsNot Nothing Then
-            ' Each external ID must convert to Long. Attributes is passed as is and must run
-            ' parallel to ExternalIDs.
-            For Each tExtID As Long In ExternalIDs
-                tGeoms.Add(TORTERIOArray.Geom_GetByExternalID(tTheme.GeomObjects, tExtID))
+            ' Each external ID must convert to Long. Attributes must run parallel to ExternalIDs;
+            ' the entry of a missing object is left out with it.
+            For i As Integer = 0 To ExternalIDs.Count - 1
+                If tGeoms.Add(TORTERIOArray.Geom_GetByExternalID(tTheme.GeomObjects, CLng(ExternalIDs(i)))) >= 0 Then tAttributes.Insert(tAttributes.Count, Attributes(i))
             Next
 
             Call GeomModified_Internal(tTheme, tGeoms, MsgID, tAttributes, Nothing, UpdateNeighbours, False)
@@ -607,7 +610,7 @@ Partial Public Class Application
                                             ByVal ExternalID As Long, ByVal Attributes As Collection, Optional ByVal UpdateNeighbours As Boolean = False) As Integer
         Dim tTheme As cOOCTheme = pThemes.Theme_GetByID(ThemeID)
         Dim tAttribute As New TORTERIOArray
-        tAttribute.Add(Attributes)
+        tAttribute.Insert(0, Attributes)
         Dim tGeoms As New TORTERIOArray
 
         If tTheme IsNot Nothing Then
@@ -636,7 +639,7 @@ Partial Public Class Application
             For Each tExtID As Long In ExternalIDs
                 tGeoms.Add(TORTERIOArray.Geom_GetByExternalID(tTheme.GeomObjects, tExtID))
                 ' Every geometry receives the same Collection object.
-                tAttributes.Add(Attributes)
+                tAttributes.Insert(tAttributes.Count, Attributes)
             Next
 
             Call GeomModified_Internal(tTheme, tGeoms, MsgID, tAttributes, Nothing, UpdateNeighbours, False)

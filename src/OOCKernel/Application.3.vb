@@ -91,7 +91,7 @@ Partial Public Class Application
                         TryCast(tGeoms(anz), OOCGeom.OOCGeomBase).Attributes = CType(AttributeCols(anz), Collection)
                         TryCast(tGeoms(anz), OOCGeom.OOCGeomBase).IsChanged = True
 
-                        If Not VertizeArs Is Nothing AndAlso Not VertizeArs.Count < anz Then
+                        If Not VertizeArs Is Nothing AndAlso Not VertizeArs(anz) Is Nothing Then
                             TryCast(tGeoms(anz), OOCGeom.OOCGeomBase).Vertizes = VertizeArs(anz)
                         End If
                         tmpArr.Add(tGeoms(anz))
@@ -105,6 +105,7 @@ Partial Public Class Application
                                 M_Math.PolygonVertizesCorrection(CType(VertizeArs(anz), TORTERIOArray))
                                 CType(tGeoms(anz), OOCGeom.OOCGeomBase).Vertizes = VertizeArs(anz)
                                 tTheme.GeomObjects.TreeUpdateElement(tGeoms(anz))
+                                tmpArr.Add(tGeoms(anz))
                                 tmpint = 0
                             Case OOCThemeTypes.Arc
                                 If Not tTheme.AnnotationObjects Is Nothing Then
@@ -236,7 +237,7 @@ Partial Public Class Application
                         For i = 0 To tGeoms.Count - 1
                             If Not doCutting Then
                                 TryCast(tGeoms(i), OOCGeom.OOCGeomPoly).IsChanged = True
-                                TryCast(tGeoms(i), OOCGeom.OOCGeomPoly).Vertizes = CType(VertizeArs(i), TORTERIOArray)
+                                If Not VertizeArs(i) Is Nothing Then TryCast(tGeoms(i), OOCGeom.OOCGeomPoly).Vertizes = CType(VertizeArs(i), TORTERIOArray)
                             Else
                                 ' The extents taken here bound the tree search for every piece of
                                 ' this geometry.
