@@ -218,6 +218,8 @@ Err_:
                             ' Only the parent objects go into the draw list. An annotation without
                             ' a parent is marked changed but is not queued.
                             tGeomBase.Vertizes(0) = PntArr(i)
+                            tGeomBase.UpdateExtents()
+                            tTheme.AnnotationObjects.TreeUpdateElement(tGeomBase)
                             If tGeomBase.ParentObject IsNot Nothing AndAlso (tParentID <> -1 OrElse Not tGeomBase.ParentObject.ExternalID = tParentID) Then
                                 tResArr.Add(tGeomBase.ParentObject)
                             End If

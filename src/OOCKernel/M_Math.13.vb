@@ -246,7 +246,7 @@ Partial Public Module M_Math
                     ' source objects.
                     tmpArcvertizes = CType(Objs(index), OOCGeom.OOCGeomArc).Vertizes.ClonePAr
                     tmpWindvertizes = windPar.ClonePAr
-                    AddAlignmentPoints(tmpArcvertizes, tmpWindvertizes)
+                    AddAlignmentPoints(tmpArcvertizes, tmpWindvertizes, False)
                     Dim StartEndPointList As TORTERIOArray = ArcCut(tmpArcvertizes, tmpWindvertizes)
                     ' When ArcCut finds no pieces, the line does not cross the window, so it is
                     ' kept whole only if it lies inside.

@@ -605,8 +605,8 @@ OOPS:
             For i = 0 To TArc.Count - 1
                 For j = 0 To CutLine.Count - 1
                     If CmpPoint(CType(TArc(i), OOCGeomBaseXYZR), CType(CutLine(j), OOCGeomBaseXYZR)) Then
-                        ' Marks are written onto the input points and are never cleared here, so a
-                        ' "CUT" mark left by an earlier call also splits.
+                        ' Marks are written onto the input points; the split below clears them
+                        ' again.
                         CType(TArc(i), OOCGeomBaseXYZR).TempStr = "CUT"
                         flag = True
                     End If
@@ -625,12 +625,12 @@ OOPS:
             For i = 0 To TArc.Count - 1
                 tarc1.AddP(CType(TArc(i), OOCGeomBaseXYZR).Clone())
                 If CType(TArc(i), OOCGeomBaseXYZR).TempStr = "CUT" Then
+                    CType(TArc(i), OOCGeomBaseXYZR).TempStr = ""
                     ret.Add(tarc1)
                     tarc1 = New TORTERIOArray
                     tarc1.AddP(CType(TArc(i), OOCGeomBaseXYZR).Clone())
                 End If
             Next
-            tarc1.AddP(CType(TArc(TArc.Count - 1), OOCGeomBaseXYZR).Clone())
             ret.Add(tarc1)
             Return ret
         Catch

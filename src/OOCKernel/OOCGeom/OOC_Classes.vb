@@ -26,15 +26,15 @@ Public Class OOCGeomAnnotation
         pParentobjectExtID = 0
     End Sub
     ''' <summary>
-    ''' Searches for the parent again only after the vertices were replaced or IsChanged is set.
-    ''' Otherwise the stored ID is reused, and after resetParentObj it stays 0 until one of those
-    ''' happens. Errors in the lookup are passed over.
+    ''' Searches for the parent again after the vertices were replaced, IsChanged is set or the
+    ''' stored ID is no longer in the theme (e.g. its ID changed). Otherwise the stored ID is
+    ''' reused. Errors in the lookup are passed over.
     ''' </summary>
     Public ReadOnly Property ParentObject() As OOCGeomBase
         Get
             On Error Resume Next
             Dim retval As OOCGeomBase = Nothing
-            If Not ParentActive OrElse IsChanged Then
+            If Not ParentActive OrElse IsChanged OrElse TORTERIOArray.Geom_GetByExternalID(Theme.GeomObjects, pParentobjectExtID) Is Nothing Then
                 UpdateParent()
                 ParentActive = True
             End If
@@ -423,6 +423,7 @@ Public Class OOCGeomBase
                 pExtents.Add(MinXYZ)
                 pExtents.Add(MaxXYZ)
             ElseIf Vertizes.Count = 1 Then
+                pExtents.Clear()
                 pExtents.Add(Vertizes.Item(0))
                 pExtents.Add(Vertizes.Item(0))
             End If
