@@ -436,7 +436,7 @@ Err_:
     ''' </summary>
     Public Overloads Function Draw_ID(ByVal MsgId As OOCKernelMessage, ByVal externalid As Long, Optional ByVal IsChanged As Boolean = False, Optional ByVal IsNew As Boolean = False) As Long
         Dim ElementCounter As Integer = 0
-        Dim tGeomBase As OOCGeomBase = Me.Themes.Geom_GetByExternalID(externalid)
+        Dim tGeomBase As OOCGeomBase = GetObjectByExternalID(externalid)
         If tGeomBase Is Nothing Then
             ElementCounter = -1
         Else
@@ -486,7 +486,7 @@ Err_:
         Dim tMerk As Integer = -1, i As Integer
         Dim tGeomBases As New TORTERIOArray
         For i = 0 To ExternalIDs.Count - 1
-            GeomBase = Themes.Geom_GetByExternalID(CLng(ExternalIDs.Item(i)))
+            GeomBase = GetObjectByExternalID(CLng(ExternalIDs.Item(i)))
             If GeomBase Is Nothing Then
                 Continue For
             Else

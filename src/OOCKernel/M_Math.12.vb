@@ -398,6 +398,8 @@ Partial Public Module M_Math
     Dim tNeibgourPolys As TORTERIOArray
 
     InsertPos = VertexPosOnLines(tPoly.Vertizes, tNewPoint) + 1
+    ' A point off the outline (position -1) is not inserted.
+    If InsertPos = 0 Then Exit Sub
     tPoly.IsChanged = True
     tPoly.Vertizes.Insert(InsertPos, tNewPoint)
     MABaseApp.EventStarter_GeomDraw(MsgID, tPoly, 1, True)

@@ -302,10 +302,11 @@ Namespace OOCKernel
             Call pThemeNameTable.Clear()
             Call MyBase.Clear()
 
-            ' The tree is dropped only if one was built.
+            ' The tree is dropped only if one was built, and rebuilt empty when a tree is wanted.
             If Me.TreeBuilt Then
                 Call Me.TreeDelete()
             End If
+            If Me.TreeToBuild Then Call Me.TreeInit()
         End Sub
 
         Public Overrides Sub Reverse()
