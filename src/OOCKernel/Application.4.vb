@@ -218,6 +218,8 @@ Err_:
                             ' Only the parent objects go into the draw list. An annotation without
                             ' a parent is marked changed but is not queued.
                             tGeomBase.Vertizes(0) = PntArr(i)
+                            tGeomBase.UpdateExtents()
+                            tTheme.AnnotationObjects.TreeUpdateElement(tGeomBase)
                             If tGeomBase.ParentObject IsNot Nothing AndAlso (tParentID <> -1 OrElse Not tGeomBase.ParentObject.ExternalID = tParentID) Then
                                 tResArr.Add(tGeomBase.ParentObject)
                             End If
@@ -434,7 +436,7 @@ Err_:
     ''' </summary>
     Public Overloads Function Draw_ID(ByVal MsgId As OOCKernelMessage, ByVal externalid As Long, Optional ByVal IsChanged As Boolean = False, Optional ByVal IsNew As Boolean = False) As Long
         Dim ElementCounter As Integer = 0
-        Dim tGeomBase As OOCGeomBase = Me.Themes.Geom_GetByExternalID(externalid)
+        Dim tGeomBase As OOCGeomBase = GetObjectByExternalID(externalid)
         If tGeomBase Is Nothing Then
             ElementCounter = -1
         Else
@@ -484,7 +486,7 @@ Err_:
         Dim tMerk As Integer = -1, i As Integer
         Dim tGeomBases As New TORTERIOArray
         For i = 0 To ExternalIDs.Count - 1
-            GeomBase = Themes.Geom_GetByExternalID(CLng(ExternalIDs.Item(i)))
+            GeomBase = GetObjectByExternalID(CLng(ExternalIDs.Item(i)))
             If GeomBase Is Nothing Then
                 Continue For
             Else
