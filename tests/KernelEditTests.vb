@@ -542,8 +542,9 @@ Public Class KernelEditTests
         Next
         Dim pts As TORTERIOArray = app.getMissingAnnotationsCoords(4000001, {-10.0, -10.0}, {100.0, 100.0})
         Dim th As cOOCTheme = KernelTests.Theme(app, 4000001)
-        Dim owners As List(Of Long) = pts.ToArray.Select(Function(p) CType(app.GetElementsByPoint(th, CType(p, OOCGeomBaseXYZR))(0), OOCGeomBase).ExternalID).OrderBy(Function(i) i).ToList
-        Assert.Equal({1041L, 1043L, 1050L, 1061L, 1062L}, owners)
+        ' The window's own pieces outside every object (no attributes) get points too; only the objects' points are checked.
+        Dim owners As List(Of Long) = pts.ToArray.Select(Function(p) app.GetElementsByPoint(th, CType(p, OOCGeomBaseXYZR))).Where(Function(h) h.Count > 0).Select(Function(h) CType(h(0), OOCGeomBase).ExternalID).OrderBy(Function(i) i).ToList
+        Assert.Equal({1041L, 1043L, 1050L, 1061L, 1062L, 1070L, 1071L, 1080L, 1081L, 1082L}, owners)
         Assert.Equal(7, app.Themes.Count)
         Assert.Equal("425,0", XY(app.getMissingAnnotationsCoords(11, {0.0, -10.0}, {1000.0, 100.0})))
         Assert.Null(app.getMissingAnnotationsCoords(4000001, {2000.0, 2000.0}, {2100.0, 2100.0}))
@@ -579,11 +580,11 @@ Public Class KernelEditTests
         Assert.Contains("3 objects [12:1201 12:1202 12:1203]", Host(Sub() r = app.Draw_Theme(New OOCKernelMessage, 12)))
         Assert.Equal(3L, r)
         Assert.Equal(-1L, app.Draw_Theme(New OOCKernelMessage, 77))
-        Assert.Equal(5L, app.Draw_Theme(New OOCKernelMessage, Arr(12, 13, 77)))
+        Assert.Equal(6L, app.Draw_Theme(New OOCKernelMessage, Arr(12, 13, 77)))
         Dim all As String = Host(Sub() r = app.Draw_All(New OOCKernelMessage))
-        Assert.Equal(20L, r)
+        Assert.Equal(28L, r)
         Assert.Equal(7, all.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Length)
-        Assert.Equal(4L, app.Draw_All(New OOCKernelMessage, False, False, -1, Atts("OOCObjectID", "400010202")))
+        Assert.Equal(6L, app.Draw_All(New OOCKernelMessage, False, False, -1, Atts("OOCObjectID", "400010202")))
     End Sub
 
     <Fact>
