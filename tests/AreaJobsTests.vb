@@ -9,12 +9,6 @@ Public Class AreaJobsTests
         Return CStr(CType(Geom.Attributes("TORTERIOKey_" & Name), TORTERIOAttribute).Value)
     End Function
 
-    Private Shared Function Atts(ByVal Name As String, ByVal Value As String) As Collection
-        Dim c As New Collection
-        Dim a As New TORTERIOAttribute(Name, Value)
-        c.Add(a, a.Key)
-        Return c
-    End Function
 
     Private Shared Function Pnt(ByVal P As Object) As String
         Return CType(P, OOCGeomBaseXYZR).X & " " & CType(P, OOCGeomBaseXYZR).Y
@@ -25,24 +19,12 @@ Public Class AreaJobsTests
         Return Rings.Cast(Of TORTERIOArray).Select(Function(r) Math.Round(M_Math.CalcArea(r), 4)).OrderBy(Function(a) a).ToArray
     End Function
 
-    ''' <summary>Runs Job and returns what the CAD-host stand-in printed meanwhile.</summary>
-    Private Shared Function HostOutput(ByVal Job As Action) As String
-        Dim old As IO.TextWriter = Console.Out
-        Dim sw As New IO.StringWriter
-        Console.SetOut(sw)
-        Try
-            Job()
-        Finally
-            Console.SetOut(old)
-        End Try
-        Return sw.ToString
-    End Function
 
     <Fact>
     Public Sub W18_Dissolve_MergesEachGroupOfEqualNeighbours()
         Dim app As Application = KernelTests.StartKernel()
         Dim th As cOOCTheme = KernelTests.Theme(app, 4000100)
-        Dim host As String = HostOutput(Sub() app.DissolvePolys(Nothing, th.ID, Nothing, True, Nothing))
+        Dim host As String = KernelTests.HostOutput(Sub() app.DissolvePolys(Nothing, th.ID, Nothing, True, Nothing))
         Assert.Contains("DELETE msg", host)
         Assert.Contains("DRAW msg", host)
         ' 4101 and 4102 differ in FileNameLocal and stay apart; 4103-4105 become one polygon.
@@ -59,7 +41,7 @@ Public Class AreaJobsTests
         ids.Add(4000001)
         app.DebugDrawEnable = True
         Dim res As TORTERIOArray = Nothing
-        Dim host As String = HostOutput(Sub() res = app.GetIslandPoints(New OOCKernelMessage, ids, True))
+        Dim host As String = KernelTests.HostOutput(Sub() res = app.GetIslandPoints(New OOCKernelMessage, ids, True))
         Dim starts As TORTERIOArray = CType(res(0), TORTERIOArray), ends As TORTERIOArray = CType(res(1), TORTERIOArray)
         Dim edges As New List(Of String)
         For i As Integer = 0 To starts.Count - 1
@@ -120,7 +102,7 @@ Public Class AreaJobsTests
     Public Sub W23_InsertChildIslands_FillsTheHoleLeftByTwoChildren()
         Dim app As Application = KernelTests.StartKernel()
         Dim th As cOOCTheme = KernelTests.Theme(app, 4000001)
-        Dim host As String = HostOutput(Sub() app.InsertChildIslands(New OOCKernelMessage, 4000001, True))
+        Dim host As String = KernelTests.HostOutput(Sub() app.InsertChildIslands(New OOCKernelMessage, 4000001, True))
         Dim added As OOCGeomBase = th.GeomObjects.Cast(Of OOCGeomBase).Single(Function(g) g.ExternalID < 0)
         Assert.Equal(100.0, added.Area, 6)
         Assert.Equal({65.0, 80.0, 75.0, 90.0}, {CType(added.Extents(0), OOCGeomBaseXYZR).X, CType(added.Extents(0), OOCGeomBaseXYZR).Y, CType(added.Extents(1), OOCGeomBaseXYZR).X, CType(added.Extents(1), OOCGeomBaseXYZR).Y})
@@ -132,7 +114,7 @@ Public Class AreaJobsTests
     <Fact>
     Public Sub W24_TempCheckBPL_RedrawsObjectsWithoutLocalFile()
         KernelTests.StartKernel()
-        Dim host As String = HostOutput(Sub() M_Math.TempCheckBPL())
+        Dim host As String = KernelTests.HostOutput(Sub() M_Math.TempCheckBPL())
         Dim drawn As String() = Text.RegularExpressions.Regex.Matches(host, "\d+:-?\d+").Cast(Of Text.RegularExpressions.Match).Select(Function(m) m.Value).OrderBy(Function(s) s).ToArray
         Assert.Equal({"3010000:3003", "4000001:1041", "4000001:1060"}, drawn)
     End Sub
@@ -142,7 +124,7 @@ Public Class AreaJobsTests
         Dim app As Application = KernelTests.StartKernel()
         app.DebugDrawEnable = True
         Dim res As TORTERIOArray = Nothing
-        Dim host As String = HostOutput(Sub() res = app.GetSmallAreas(0.01, -1))
+        Dim host As String = KernelTests.HostOutput(Sub() res = app.GetSmallAreas(0.01, -1))
         Assert.Equal(2, res.Count)
         Dim poly As TORTERIOArray = CType(res(0), TORTERIOArray), loopRing As TORTERIOArray = CType(res(1), TORTERIOArray)
         Assert.NotEqual("V", poly.TempStr)
@@ -157,7 +139,7 @@ Public Class AreaJobsTests
     Public Sub W26_CompareThemes_GivesPiecesNonStandardInBothThemes()
         Dim app As Application = KernelTests.StartKernel()
         ' 4000001 has no default object in the settings; give it one so its pieces can differ.
-        KernelTests.Theme(app, 4000001).StandardValCol = Atts("OOCObjectID", "400010201")
+        KernelTests.Theme(app, 4000001).StandardValCol = KernelTests.Atts("OOCObjectID", "400010201")
         Dim res As TORTERIOArray = app.CompareThemes(4000001, 4000650, False)
         ' Only the overlap of 1050 and 2001 lies in non-standard polygons of both themes.
         Dim pieces As TORTERIOArray = CType(res(0), TORTERIOArray)
@@ -192,7 +174,7 @@ Public Class AreaJobsTests
         Dim app As Application = KernelTests.StartKernel()
         Assert.Empty(app.FindDoublePolys(4000001))
         app.GeomModifyEnable = False
-        app.GeomAdd(New OOCKernelMessage, 4000001, 1099, KernelTests.Ring(10, 50, 60, 50, 60, 55, 10, 55), Atts("OOCObjectID", "1"))
+        app.GeomAdd(New OOCKernelMessage, 4000001, 1099, KernelTests.Ring(10, 50, 60, 50, 60, 55, 10, 55), KernelTests.Atts("OOCObjectID", "1"))
         Dim found As TORTERIOArray = app.FindDoublePolys(4000001)
         Assert.NotEmpty(found)
         Assert.All(found.Cast(Of TORTERIOArray), Sub(g) Assert.Equal({1060L, 1099L}, g.Cast(Of OOCGeomBase).Select(Function(p) p.ExternalID).OrderBy(Function(i) i).ToArray))
@@ -201,12 +183,12 @@ Public Class AreaJobsTests
     <Fact>
     Public Sub K41_DissolvedOutlines_MergeMatchingNeighboursAndChildren()
         Dim app As Application = KernelTests.StartKernel()
-        Dim wald As TORTERIOArray = app.GetDisolvedOutline(Nothing, 4000100, 4104, Atts("OOCObjectID", "400010002"))
+        Dim wald As TORTERIOArray = app.GetDisolvedOutline(Nothing, 4000100, 4104, KernelTests.Atts("OOCObjectID", "400010002"))
         Assert.Equal({1200.0}, Areas(wald))
         Assert.Equal({"1007", "1008", "1009"}, wald.TempStr.Split(";"c).Where(Function(s) s <> "").OrderBy(Function(s) s).ToArray)
         ' Body 1060 plus its two children merged into one island outline.
         Dim withIslands As New TORTERIOArray
-        withIslands.Add(Atts("OOCObjectID", "400010201"))
+        withIslands.Add(KernelTests.Atts("OOCObjectID", "400010201"))
         Assert.Equal({200.0, 1200.0}, Areas(app.GetDisolvedOutlineAttributeAr(Nothing, 4000001, 1060, withIslands)))
         ' The children of 1080 enclose a hole: their outline covers 400, the children 300.
         Assert.Equal({400.0}, Areas(app.GetChildDisolvedOutline(Nothing, 4000001, 1080, Nothing, True)))

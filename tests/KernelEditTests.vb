@@ -23,14 +23,6 @@ Public Class KernelEditTests
         Return r
     End Function
 
-    Private Shared Function Atts(ParamArray nameValue As String()) As Collection
-        Dim c As New Collection
-        For i As Integer = 0 To nameValue.Length - 1 Step 2
-            Dim a As New TORTERIOAttribute(nameValue(i), nameValue(i + 1))
-            c.Add(a, a.Key)
-        Next
-        Return c
-    End Function
 
     ''' <summary>A list that keeps Nothing entries in place (Add drops them).</summary>
     Private Shared Function Arr(ParamArray items As Object()) As TORTERIOArray
@@ -45,18 +37,6 @@ Public Class KernelEditTests
         Return New OOCGeomBaseXYZR(x, y, 0)
     End Function
 
-    ''' <summary>What the CAD-host stand-in prints while the action runs.</summary>
-    Private Shared Function Host(a As Action) As String
-        Dim old As IO.TextWriter = Console.Out
-        Dim sw As New IO.StringWriter
-        Console.SetOut(sw)
-        Try
-            a()
-        Finally
-            Console.SetOut(old)
-        End Try
-        Return sw.ToString
-    End Function
 
     ''' <summary>What the kernel logs (stderr) while the action runs.</summary>
     Private Shared Function Log(a As Action) As String
@@ -73,7 +53,7 @@ Public Class KernelEditTests
 
     Private Shared Function Start() As Application
         Dim app As Application = Nothing
-        Host(Sub() app = KernelTests.StartKernel())
+        KernelTests.HostOutput(Sub() app = KernelTests.StartKernel())
         Return app
     End Function
 
@@ -156,7 +136,7 @@ Public Class KernelEditTests
         ' Drawing off: no event, the flags count as drawn.
         app.GeomDrawEnable = False
         Geom(app, 12, 1201).IsNew = True
-        Assert.Equal("", Host(Sub() app.Draw_ID(New OOCKernelMessage, 12, 1201L, True, True)))
+        Assert.Equal("", KernelTests.HostOutput(Sub() app.Draw_ID(New OOCKernelMessage, 12, 1201L, True, True)))
         Assert.False(Geom(app, 12, 1201).IsNew)
         app.GeomDrawEnable = True
         ' Modification off: the ID stays; self-cut off: a self-touching ring stays one object.
@@ -176,20 +156,20 @@ Public Class KernelEditTests
     Public Sub K4_K5_K6_HostDelegatesReceiveDrawDeleteHighlightTestAndDebugDraws()
         Dim app As Application = Start()
         Dim p1201 As OOCGeomBase = Geom(app, 12, 1201), p1202 As OOCGeomBase = Geom(app, 12, 1202)
-        Assert.Matches("^DRAW msg \d+: 1 objects \[12:1201\] rep 1", Host(Sub() app.EventStarter_GeomDraw(New OOCKernelMessage, p1201)))
-        Dim buffered As String = Host(Sub()
+        Assert.Matches("^DRAW msg \d+: 1 objects \[12:1201\] rep 1", KernelTests.HostOutput(Sub() app.EventStarter_GeomDraw(New OOCKernelMessage, p1201)))
+        Dim buffered As String = KernelTests.HostOutput(Sub()
                                           app.EventStarter_GeomDraw(New OOCKernelMessage, p1201, 1, True)
                                           app.EventStarter_GeomDraw(New OOCKernelMessage, p1202, 2, True)
                                       End Sub)
         Assert.Equal("", buffered)
-        Assert.Contains("2 objects [12:1201 12:1202] rep 3", Host(Sub() app.Eventstarter_DrawBufferedGeoms(New OOCKernelMessage, 3)))
-        Assert.Contains("DELETE msg", Host(Sub() app.EventStarter_GeomDelete(New OOCKernelMessage, Geom(app, 12, 1203))))
+        Assert.Contains("2 objects [12:1201 12:1202] rep 3", KernelTests.HostOutput(Sub() app.Eventstarter_DrawBufferedGeoms(New OOCKernelMessage, 3)))
+        Assert.Contains("DELETE msg", KernelTests.HostOutput(Sub() app.EventStarter_GeomDelete(New OOCKernelMessage, Geom(app, 12, 1203))))
         Assert.Null(Geom(app, 12, 1203))   ' the host answered with GeomRemoved
-        Assert.Contains("HIGHLIGHT msg", Host(Sub() app.EventStarter_GeomHighlight(New OOCKernelMessage, CObj(p1201))))
-        Assert.Contains("1 objects [11:-1] rep 1", Host(Sub() app.EventStarter_GeomDrawTest(Pnt(1, 2), 3)))
-        Assert.Equal("", Host(Sub() app.Eventstarter_DebugDrawPolyAr(New TORTERIOArray From {Ring(0, 0, 1, 0, 1, 1)})))
+        Assert.Contains("HIGHLIGHT msg", KernelTests.HostOutput(Sub() app.EventStarter_GeomHighlight(New OOCKernelMessage, CObj(p1201))))
+        Assert.Contains("1 objects [11:-1] rep 1", KernelTests.HostOutput(Sub() app.EventStarter_GeomDrawTest(Pnt(1, 2), 3)))
+        Assert.Equal("", KernelTests.HostOutput(Sub() app.Eventstarter_DebugDrawPolyAr(New TORTERIOArray From {Ring(0, 0, 1, 0, 1, 1)})))
         app.DebugDrawEnable = True
-        Dim debug As String = Host(Sub()
+        Dim debug As String = KernelTests.HostOutput(Sub()
                                        app.Eventstarter_DebugDrawPolyAr(New TORTERIOArray From {Ring(0, 0, 1, 0, 1, 1)}, 3)
                                        app.Eventstarter_DebugDrawIslandLines(Ring(0, 0), Ring(5, 5), 14)
                                        app.EventStarter_DebugDrawPoly(Ring(0, 0, 1, 1), 300)
@@ -222,7 +202,7 @@ Public Class KernelEditTests
         Dim app As Application = Start()
         Dim th As cOOCTheme = KernelTests.Theme(app, 4000001)
         Assert.Equal(1, app.GeomAdd(New OOCKernelMessage, 4000001, 9001, Ring(700, 0, 720, 0, 720, 20, 700, 20), New Collection))
-        Dim drawn As String = Host(Sub() app.GeomAdd(New OOCKernelMessage, 4000001, 9002, Ring(710, 0, 730, 0, 730, 20, 710, 20), Atts("OOCObjectID", "N")))
+        Dim drawn As String = KernelTests.HostOutput(Sub() app.GeomAdd(New OOCKernelMessage, 4000001, 9002, Ring(710, 0, 730, 0, 730, 20, 710, 20), KernelTests.Atts("OOCObjectID", "N")))
         Assert.Contains("DRAW msg", drawn)
         Dim pieces As List(Of OOCGeomPoly) = InWindow(th, 700, 730)
         Assert.Equal(600.0, pieces.Sum(Function(p) p.Area), 6)
@@ -245,7 +225,7 @@ Public Class KernelEditTests
         app.GeomModifyEnable = False
         app.GeomAdd(New OOCKernelMessage, 4000001, 9101, Ring(700, 0, 710, 0, 710, 5, 700, 5), New Collection)
         app.GeomModifyEnable = True
-        Host(Sub() app.GeomModified(New OOCKernelMessage, 4000001, 9101, Ring(700, 5, 705, 0, 710, 5, 710, 0, 700, 0), Nothing))
+        KernelTests.HostOutput(Sub() app.GeomModified(New OOCKernelMessage, 4000001, 9101, Ring(700, 5, 705, 0, 710, 5, 710, 0, 700, 0), Nothing))
         Dim loops As List(Of OOCGeomPoly) = InWindow(KernelTests.Theme(app, 4000001), 700, 710)
         Assert.Equal({12.5, 12.5}, loops.Select(Function(p) p.Area).ToArray)
     End Sub
@@ -307,10 +287,10 @@ Public Class KernelEditTests
     Public Sub K10_FastGeomAddAndFastGeomAnnAdd()
         Dim app As Application = Start()
         Dim th As cOOCTheme = KernelTests.Theme(app, 12)
-        Dim g1 As New OOCGeomPoly(th, 7001, Ring(700, 0, 710, 0, 710, 10, 700, 10), Atts("OOCObjectID", "1"), 0)
-        Dim g2 As New OOCGeomPoly(th, 7002, Ring(720, 0, 730, 0, 730, 10, 720, 10), Atts("OOCObjectID", "2"), 0)
-        Assert.Contains("2 objects [12:7001 12:7002]", Host(Sub() app.Fast_GeomAdd(New TORTERIOArray From {g1, g2}, True)))
-        Assert.Equal("", Host(Sub() app.Fast_GeomAdd(New TORTERIOArray From {g1})))
+        Dim g1 As New OOCGeomPoly(th, 7001, Ring(700, 0, 710, 0, 710, 10, 700, 10), KernelTests.Atts("OOCObjectID", "1"), 0)
+        Dim g2 As New OOCGeomPoly(th, 7002, Ring(720, 0, 730, 0, 730, 10, 720, 10), KernelTests.Atts("OOCObjectID", "2"), 0)
+        Assert.Contains("2 objects [12:7001 12:7002]", KernelTests.HostOutput(Sub() app.Fast_GeomAdd(New TORTERIOArray From {g1, g2}, True)))
+        Assert.Equal("", KernelTests.HostOutput(Sub() app.Fast_GeomAdd(New TORTERIOArray From {g1})))
         Assert.Equal(5, th.GeomObjects.Count)
         Assert.Equal("7001", IDs(app.GetElementsByPoint(th, Pnt(705, 5))))
         Dim ann As New OOCGeomAnnotation(th, 7101, Ring(725, 5))
@@ -322,13 +302,13 @@ Public Class KernelEditTests
     Public Sub K11_GeomModified_SingleAndBatchKeepEachObjectsOwnData()
         Dim app As Application = Start()
         ' Single: Attributes Nothing leaves them.
-        Assert.Contains("[12:1201]", Host(Sub() app.GeomModified(New OOCKernelMessage, 12, 1201, Ring(300, 0, 320, 0, 320, 25, 300, 25), Nothing)))
+        Assert.Contains("[12:1201]", KernelTests.HostOutput(Sub() app.GeomModified(New OOCKernelMessage, 12, 1201, Ring(300, 0, 320, 0, 320, 25, 300, 25), Nothing)))
         Assert.Equal(500.0, Geom(app, 12, 1201).Area, 6)
         Assert.Equal("1201", Att(Geom(app, 12, 1201), "OOCObjectID"))
         ' Batch: outline with attributes Nothing, new attributes with outline Nothing, and a missing object.
         app.GeomModified(New OOCKernelMessage, Arr(12, 12, 12), Arr(1201L, 9999L, 1202L),
                          Arr(Ring(300, 0, 320, 0, 320, 22, 300, 22), Ring(0, 0, 1, 0, 1, 1), Nothing),
-                         Arr(Nothing, Atts("OOCObjectID", "X9"), Atts("OOCObjectID", "X2")))
+                         Arr(Nothing, KernelTests.Atts("OOCObjectID", "X9"), KernelTests.Atts("OOCObjectID", "X2")))
         Assert.Equal(440.0, Geom(app, 12, 1201).Area, 6)
         Assert.Equal("1201", Att(Geom(app, 12, 1201), "OOCObjectID"))
         Assert.Equal(200.0, Geom(app, 12, 1202).Area, 6)
@@ -338,7 +318,7 @@ Public Class KernelEditTests
     <Fact>
     Public Sub K11_Fault_BatchWithNothingAttributesKeepsThemAndSetsTheOutline()
         Dim app As Application = Start()
-        app.GeomModified(New OOCKernelMessage, Arr(12, 12), Arr(1201L, 1202L), Arr(Ring(300, 0, 320, 0, 320, 22, 300, 22), Ring(330, 0, 350, 0, 350, 12, 330, 12)), Arr(Nothing, Atts("OOCObjectID", "X2")))
+        app.GeomModified(New OOCKernelMessage, Arr(12, 12), Arr(1201L, 1202L), Arr(Ring(300, 0, 320, 0, 320, 22, 300, 22), Ring(330, 0, 350, 0, 350, 12, 330, 12)), Arr(Nothing, KernelTests.Atts("OOCObjectID", "X2")))
         Assert.Equal(440.0, Geom(app, 12, 1201).Area, 6)
         Assert.Equal("t1201.dwg", Att(Geom(app, 12, 1201), "FileNameLocal"))
         Assert.Equal("X2", Att(Geom(app, 12, 1202), "OOCObjectID"))
@@ -347,7 +327,7 @@ Public Class KernelEditTests
     <Fact>
     Public Sub K11_Fault_BatchWithAMissingObjectGivesTheOthersTheirOwnData()
         Dim app As Application = Start()
-        app.GeomModified(New OOCKernelMessage, Arr(12, 12, 12), Arr(1201L, 9999L, 1203L), Arr(Ring(300, 0, 320, 0, 320, 23, 300, 23), Ring(0, 0, 1, 0, 1, 1), Ring(300, 30, 310, 30, 310, 55, 300, 55)), Arr(Atts("OOCObjectID", "Y1"), Atts("OOCObjectID", "Y9"), Atts("OOCObjectID", "Y3")))
+        app.GeomModified(New OOCKernelMessage, Arr(12, 12, 12), Arr(1201L, 9999L, 1203L), Arr(Ring(300, 0, 320, 0, 320, 23, 300, 23), Ring(0, 0, 1, 0, 1, 1), Ring(300, 30, 310, 30, 310, 55, 300, 55)), Arr(KernelTests.Atts("OOCObjectID", "Y1"), KernelTests.Atts("OOCObjectID", "Y9"), KernelTests.Atts("OOCObjectID", "Y3")))
         Assert.Equal(460.0, Geom(app, 12, 1201).Area, 6)
         Assert.Equal("Y1", Att(Geom(app, 12, 1201), "OOCObjectID"))
         Assert.Equal("Y3", Att(Geom(app, 12, 1203), "OOCObjectID"))
@@ -356,7 +336,7 @@ Public Class KernelEditTests
     <Fact>
     Public Sub K11_Fault_GisBatchKeepsANothingOutlineAndRedrawsTheNewOne()
         Dim app As Application = Start()
-        Dim drawn As String = Host(Sub() app.GeomModified(New OOCKernelMessage, Arr(4000001, 4000001), Arr(1050L, 1043L), Arr(Nothing, Ring(10, 5, 17, 5, 17, 12, 10, 12)), Arr(Atts("OOCObjectID", "N1"), Atts("OOCObjectID", "X3"))))
+        Dim drawn As String = KernelTests.HostOutput(Sub() app.GeomModified(New OOCKernelMessage, Arr(4000001, 4000001), Arr(1050L, 1043L), Arr(Nothing, Ring(10, 5, 17, 5, 17, 12, 10, 12)), Arr(KernelTests.Atts("OOCObjectID", "N1"), KernelTests.Atts("OOCObjectID", "X3"))))
         Assert.Equal(600.0, Geom(app, 4000001, 1050).Area, 6)
         Assert.Equal("N1", Att(Geom(app, 4000001, 1050), "OOCObjectID"))
         Assert.Equal(49.0, Geom(app, 4000001, 1043).Area, 6)
@@ -366,12 +346,12 @@ Public Class KernelEditTests
     <Fact>
     Public Sub K12_GeomModifiedAttributes_AllForms()
         Dim app As Application = Start()
-        Assert.Contains("[12:1203]", Host(Sub() app.GeomModified_Attributes(New OOCKernelMessage, 12, 1203L, Atts("OOCObjectID", "A3"))))
+        Assert.Contains("[12:1203]", KernelTests.HostOutput(Sub() app.GeomModified_Attributes(New OOCKernelMessage, 12, 1203L, KernelTests.Atts("OOCObjectID", "A3"))))
         Assert.Equal("A3", Att(Geom(app, 12, 1203), "OOCObjectID"))
-        app.GeomModified_Attributes(New OOCKernelMessage, 12, Arr(1201L, 1203L), Arr(Atts("OOCObjectID", "B1"), Nothing))
+        app.GeomModified_Attributes(New OOCKernelMessage, 12, Arr(1201L, 1203L), Arr(KernelTests.Atts("OOCObjectID", "B1"), Nothing))
         Assert.Equal("B1", Att(Geom(app, 12, 1201), "OOCObjectID"))
         Assert.Equal("A3", Att(Geom(app, 12, 1203), "OOCObjectID"))
-        Dim common As Collection = Atts("OOCObjectID", "C")
+        Dim common As Collection = KernelTests.Atts("OOCObjectID", "C")
         app.GeomModified_Attributes(New OOCKernelMessage, 12, Arr(1201L, 1202L), common)
         Assert.Same(common, Geom(app, 12, 1201).Attributes)
         Assert.Same(common, Geom(app, 12, 1202).Attributes)
@@ -381,11 +361,11 @@ Public Class KernelEditTests
     <Fact>
     Public Sub K12_Fault_NothingAttributesAndMissingObjects()
         Dim app As Application = Start()
-        Assert.Contains("[12:1201]", Host(Sub() app.GeomModified_Attributes(New OOCKernelMessage, 12, 1201L, Nothing)))
+        Assert.Contains("[12:1201]", KernelTests.HostOutput(Sub() app.GeomModified_Attributes(New OOCKernelMessage, 12, 1201L, Nothing)))
         Assert.Equal("1201", Att(Geom(app, 12, 1201), "OOCObjectID"))
-        Assert.Contains("[12:1201 12:1202]", Host(Sub() app.GeomModified_Attributes(New OOCKernelMessage, 12, Arr(1201L, 1202L), CType(Nothing, Collection))))
+        Assert.Contains("[12:1201 12:1202]", KernelTests.HostOutput(Sub() app.GeomModified_Attributes(New OOCKernelMessage, 12, Arr(1201L, 1202L), CType(Nothing, Collection))))
         Assert.Equal("1202", Att(Geom(app, 12, 1202), "OOCObjectID"))
-        app.GeomModified_Attributes(New OOCKernelMessage, 12, Arr(1201L, 9999L, 1203L), Arr(Atts("OOCObjectID", "M1"), Atts("OOCObjectID", "M9"), Atts("OOCObjectID", "M3")))
+        app.GeomModified_Attributes(New OOCKernelMessage, 12, Arr(1201L, 9999L, 1203L), Arr(KernelTests.Atts("OOCObjectID", "M1"), KernelTests.Atts("OOCObjectID", "M9"), KernelTests.Atts("OOCObjectID", "M3")))
         Assert.Equal("M1", Att(Geom(app, 12, 1201), "OOCObjectID"))
         Assert.Equal("M3", Att(Geom(app, 12, 1203), "OOCObjectID"))
     End Sub
@@ -394,7 +374,7 @@ Public Class KernelEditTests
     Public Sub K13_GeomResetAtts_ToTheThemeDefault()
         Dim app As Application = Start()
         Dim r As Integer
-        Assert.Contains("[4000650:2001]", Host(Sub() r = app.GeomResetAtts(New OOCKernelMessage, 2001L)))
+        Assert.Contains("[4000650:2001]", KernelTests.HostOutput(Sub() r = app.GeomResetAtts(New OOCKernelMessage, 2001L)))
         Assert.Equal(0, r)
         Assert.Equal("400065001", Att(Geom(app, 4000650, 2001), "OOCObjectID"))
         Assert.Equal(-1, app.GeomResetAtts(New OOCKernelMessage, 99999L))
@@ -405,7 +385,7 @@ Public Class KernelEditTests
     Public Sub K14_GeomModifiedID_AndAnnotationID()
         Dim app As Application = Start()
         Dim r As Integer
-        Assert.Contains("CHANGEDID 1202 -> 1299", Host(Sub() r = app.GeomModified_ID(New OOCKernelMessage, 12, 1299, 1202)))
+        Assert.Contains("CHANGEDID 1202 -> 1299", KernelTests.HostOutput(Sub() r = app.GeomModified_ID(New OOCKernelMessage, 12, 1299, 1202)))
         Assert.Equal(1, r)
         Assert.Null(Geom(app, 12, 1202))
         Assert.Equal("1299", IDs(app.GetElementsByPoint(KernelTests.Theme(app, 12), Pnt(340, 5))))
@@ -419,14 +399,14 @@ Public Class KernelEditTests
     Public Sub K14_Fault_LabelsFollowTheirObjectToItsNewID()
         Dim app As Application = Start()
         app.GeomAnnotationAdd(New OOCKernelMessage, 4000001, 501, Ring(30, 10))
-        Host(Sub() app.GeomModified_ID(New OOCKernelMessage, 4000001, 1099, 1041))
+        KernelTests.HostOutput(Sub() app.GeomModified_ID(New OOCKernelMessage, 4000001, 1099, 1041))
         Assert.Equal("501", IDs(app.GetAnnotations(New OOCKernelMessage, 4000001, 1099)))
     End Sub
 
     <Fact>
     Public Sub K15_AddVertexToPoly_OnASharedEdge()
         Dim app As Application = Start()
-        Dim drawn As String = Host(Sub() app.AddVertexToPoly(New OOCKernelMessage, 4000001, 1050, Pnt(40, 10)))
+        Dim drawn As String = KernelTests.HostOutput(Sub() app.AddVertexToPoly(New OOCKernelMessage, 4000001, 1050, Pnt(40, 10)))
         Assert.Equal("40,0 70,0 70,20 40,20 40,10 40,0", XY(Geom(app, 4000001, 1050).Vertizes))
         Assert.Equal("0,0 40,0 40,10 40,20 0,20 0,0", XY(Geom(app, 4000001, 1041).Vertizes))
         Assert.Contains("4000001:1041", drawn)
@@ -474,10 +454,10 @@ Public Class KernelEditTests
     <Fact>
     Public Sub K18_GeomReverseDirection()
         Dim app As Application = Start()
-        Assert.Contains("[12:1203]", Host(Sub() app.GeomReverseDirection(New OOCKernelMessage, 1203L)))
+        Assert.Contains("[12:1203]", KernelTests.HostOutput(Sub() app.GeomReverseDirection(New OOCKernelMessage, 1203L)))
         Assert.Equal("300,30 300,50 310,50 310,30 300,30", XY(Geom(app, 12, 1203).Vertizes))
         Dim r As Integer
-        Assert.Equal("", Host(Sub() r = app.GeomReverseDirection(New OOCKernelMessage, 12, 1203L)))
+        Assert.Equal("", KernelTests.HostOutput(Sub() r = app.GeomReverseDirection(New OOCKernelMessage, 12, 1203L)))
         Assert.Equal(0, r)
         Assert.Equal("300,30 310,30 310,50 300,50 300,30", XY(Geom(app, 12, 1203).Vertizes))
     End Sub
@@ -488,7 +468,7 @@ Public Class KernelEditTests
     Public Sub K19_GeomAnnotationAdd_SingleAndBatch()
         Dim app As Application = Start()
         Dim r As Integer
-        Assert.Contains("[4000001:1041]", Host(Sub() r = app.GeomAnnotationAdd(New OOCKernelMessage, 4000001, 501, Ring(30, 10))))
+        Assert.Contains("[4000001:1041]", KernelTests.HostOutput(Sub() r = app.GeomAnnotationAdd(New OOCKernelMessage, 4000001, 501, Ring(30, 10))))
         Assert.Equal(1, r)
         Assert.Equal(0, app.GeomAnnotationAdd(New OOCKernelMessage, 4000001, 502, Ring(500, 500)))
         Assert.Equal(2, app.GeomAnnotationAdd(New OOCKernelMessage, Arr(4000001, 4000001), Arr(504L, 505L), Arr(Ring(50, 10), Ring(30, 50))))
@@ -511,7 +491,7 @@ Public Class KernelEditTests
         Assert.Equal("501", IDs(app.GetAnnotations(New OOCKernelMessage, 4000001, 1041)))
         Assert.Equal("501", IDs(app.GetAnnotationsByPoint(th, Pnt(30, 10))))
         Dim r As Integer
-        Assert.Contains("[4000001:1041 4000001:1050]", Host(Sub() r = app.GeomAnnotationModified(New OOCKernelMessage, 4000001, 501L, Pnt(60, 5))))
+        Assert.Contains("[4000001:1041 4000001:1050]", KernelTests.HostOutput(Sub() r = app.GeomAnnotationModified(New OOCKernelMessage, 4000001, 501L, Pnt(60, 5))))
         Assert.Equal(2, r)
         Assert.Equal("Nothing", IDs(app.GetAnnotationsInPoly(4000001, 1041)))
         Assert.Equal("501,504", IDs(app.GetAnnotationsInPoly(4000001, 1050)))
@@ -526,7 +506,7 @@ Public Class KernelEditTests
         Dim app As Application = Start()
         Dim th As cOOCTheme = KernelTests.Theme(app, 4000001)
         app.GeomAnnotationAdd(New OOCKernelMessage, Arr(4000001, 4000001, 4000001, 4000001), Arr(501L, 502L, 504L, 505L), Arr(Ring(30, 10), Ring(3, 2), Ring(50, 10), Ring(30, 50)))
-        Assert.Equal("", Host(Sub() Assert.Equal(1, app.GeomAnnotationRemoved(New OOCKernelMessage, 4000001, 501L))))
+        Assert.Equal("", KernelTests.HostOutput(Sub() Assert.Equal(1, app.GeomAnnotationRemoved(New OOCKernelMessage, 4000001, 501L))))
         Assert.Equal(0, app.GeomAnnotationRemoved(New OOCKernelMessage, 4000001, 501L))
         Assert.Equal(1, app.GeomAnnotationRemoved(New OOCKernelMessage, Arr(4000001, 4000001), Arr(504L, 999L)))
         Assert.Equal(0, app.GeomAnnotationRemoved(New OOCKernelMessage, 4000001, Pnt(30, 50)))
@@ -571,29 +551,29 @@ Public Class KernelEditTests
     Public Sub K24_DrawIDThemeAndAll()
         Dim app As Application = Start()
         Dim r As Long
-        Assert.Contains("1 objects [12:1201]", Host(Sub() r = app.Draw_ID(New OOCKernelMessage, 12, 1201L, True, True)))
+        Assert.Contains("1 objects [12:1201]", KernelTests.HostOutput(Sub() r = app.Draw_ID(New OOCKernelMessage, 12, 1201L, True, True)))
         Assert.Equal(0L, r)
         Assert.True(Geom(app, 12, 1201).IsNew AndAlso Geom(app, 12, 1201).IsChanged)
         Assert.Equal(-1L, app.Draw_ID(New OOCKernelMessage, 12, 9999L))
-        Assert.Contains("2 objects [12:1201 12:1203]", Host(Sub() r = app.Draw_ID(New OOCKernelMessage, Arr(12, 12, 77), Arr(1201L, 1203L, 1L))))
+        Assert.Contains("2 objects [12:1201 12:1203]", KernelTests.HostOutput(Sub() r = app.Draw_ID(New OOCKernelMessage, Arr(12, 12, 77), Arr(1201L, 1203L, 1L))))
         Assert.Equal(2L, r)
-        Assert.Contains("3 objects [12:1201 12:1202 12:1203]", Host(Sub() r = app.Draw_Theme(New OOCKernelMessage, 12)))
+        Assert.Contains("3 objects [12:1201 12:1202 12:1203]", KernelTests.HostOutput(Sub() r = app.Draw_Theme(New OOCKernelMessage, 12)))
         Assert.Equal(3L, r)
         Assert.Equal(-1L, app.Draw_Theme(New OOCKernelMessage, 77))
         Assert.Equal(6L, app.Draw_Theme(New OOCKernelMessage, Arr(12, 13, 77)))
-        Dim all As String = Host(Sub() r = app.Draw_All(New OOCKernelMessage))
+        Dim all As String = KernelTests.HostOutput(Sub() r = app.Draw_All(New OOCKernelMessage))
         Assert.Equal(28L, r)
         Assert.Equal(7, all.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Length)
-        Assert.Equal(6L, app.Draw_All(New OOCKernelMessage, False, False, -1, Atts("OOCObjectID", "400010202")))
+        Assert.Equal(6L, app.Draw_All(New OOCKernelMessage, False, False, -1, KernelTests.Atts("OOCObjectID", "400010202")))
     End Sub
 
     <Fact>
     Public Sub K24_Fault_DrawIDByExternalIDDrawsThatObject()
         Dim app As Application = Start()
         Dim r As Long
-        Assert.Contains("1 objects [12:1201]", Host(Sub() r = app.Draw_ID(New OOCKernelMessage, 1201L)))
+        Assert.Contains("1 objects [12:1201]", KernelTests.HostOutput(Sub() r = app.Draw_ID(New OOCKernelMessage, 1201L)))
         Assert.Equal(0L, r)
-        Assert.Contains("2 objects [12:1201 4000001:1041]", Host(Sub() r = app.Draw_ID(New OOCKernelMessage, New TORTERIOArray From {1201L, 1041L, 9999L})))
+        Assert.Contains("2 objects [12:1201 4000001:1041]", KernelTests.HostOutput(Sub() r = app.Draw_ID(New OOCKernelMessage, New TORTERIOArray From {1201L, 1041L, 9999L})))
         Assert.Equal(2L, r)
         Assert.Equal(-1L, app.Draw_ID(New OOCKernelMessage, 9999L))
     End Sub

@@ -35,19 +35,11 @@ Public Class KernelQueryTests
         Return app
     End Function
 
-    Private Shared Function Atts(ParamArray nv As String()) As Collection
-        Dim c As New Collection
-        For i As Integer = 0 To nv.Length - 1 Step 2
-            Dim a As New TORTERIOAttribute(nv(i), nv(i + 1))
-            c.Add(a, a.Key)
-        Next
-        Return c
-    End Function
 
     ''' <summary>Adds one object as the theme store does (no renumbering, no cutting, no draw).</summary>
     Private Shared Sub Add(app As Application, theme As Integer, id As Long, v As TORTERIOArray, Optional att As Collection = Nothing)
         app.GeomModifyEnable = False : app.GeomDrawEnable = False
-        app.GeomAdd(New OOCKernelMessage, theme, id, v, If(att, Atts("OOCObjectID", CStr(id))))
+        app.GeomAdd(New OOCKernelMessage, theme, id, v, If(att, KernelTests.Atts("OOCObjectID", CStr(id))))
         app.GeomModifyEnable = True : app.GeomDrawEnable = True
     End Sub
 
@@ -138,8 +130,8 @@ Public Class KernelQueryTests
     <Fact>
     Public Sub K29_K31_ObjectsByAttributesAndArcsInPolygon()
         Dim app As Application = QueryKernel()
-        Assert.Equal("2", IDs(app.GetObjsByAttributes(Nothing, 21, Atts("OOCObjectID", "2"))))
-        Assert.Empty(app.GetObjsByAttributes(Nothing, 21, Atts("OOCObjectID", "9")))
+        Assert.Equal("2", IDs(app.GetObjsByAttributes(Nothing, 21, KernelTests.Atts("OOCObjectID", "2"))))
+        Assert.Empty(app.GetObjsByAttributes(Nothing, 21, KernelTests.Atts("OOCObjectID", "9")))
         Dim big As New OOCGeomPoly(Nothing, 100, R(-5, 15, 25, 15, 25, 30, -5, 30, -5, 15), Nothing, 0)
         Assert.Equal("5", IDs(app.GetArcsInPolygon(big, 22, True)))
         Assert.Empty(app.GetArcsInPolygon(big, 21, True))
@@ -182,9 +174,9 @@ Public Class KernelQueryTests
     <Fact>
     Public Sub K37_AreaBalancePerObjectID()
         Dim app As Application = Kernel()
-        Add(app, 21, 1, R(0, 0, 10, 0, 10, 10, 0, 10), Atts("OOCObjectID", "7", "K", "a"))
-        Add(app, 21, 2, R(20, 0, 30, 0, 30, 10, 20, 10), Atts("OOCObjectID", "7", "K", "b"))
-        Add(app, 21, 3, R(2, 2, 4, 2, 4, 4, 2, 4), Atts("OOCObjectID", "8", "K", "a"))
+        Add(app, 21, 1, R(0, 0, 10, 0, 10, 10, 0, 10), KernelTests.Atts("OOCObjectID", "7", "K", "a"))
+        Add(app, 21, 2, R(20, 0, 30, 0, 30, 10, 20, 10), KernelTests.Atts("OOCObjectID", "7", "K", "b"))
+        Add(app, 21, 3, R(2, 2, 4, 2, 4, 4, 2, 4), KernelTests.Atts("OOCObjectID", "8", "K", "a"))
         ' Island 3 is taken out of 1: nets 96 + 100 for ID 7, 4 for ID 8.
         Assert.Equal(196.0, app.GetAreaBalance(Nothing, 21, 7), 6)
         Assert.Equal(4.0, app.GetAreaBalance(Nothing, 21, 8), 6)
@@ -197,8 +189,8 @@ Public Class KernelQueryTests
     <Fact>
     Public Sub K37_PolygonWithoutObjectIDDoesNotStopTheBalance()
         Dim app As Application = Kernel()
-        Add(app, 21, 1, R(0, 0, 10, 0, 10, 10, 0, 10), Atts("X", "1"))
-        Add(app, 21, 2, R(20, 0, 30, 0, 30, 10, 20, 10), Atts("OOCObjectID", "7"))
+        Add(app, 21, 1, R(0, 0, 10, 0, 10, 10, 0, 10), KernelTests.Atts("X", "1"))
+        Add(app, 21, 2, R(20, 0, 30, 0, 30, 10, 20, 10), KernelTests.Atts("OOCObjectID", "7"))
         Assert.Equal(100.0, app.GetAreaBalance(Nothing, 21, 7), 6)
         Assert.Equal(1, KernelTests.Theme(app, 21).AreaBalance.Count)
     End Sub
@@ -363,9 +355,9 @@ Public Class KernelQueryTests
     Public Sub K51_SplitPolysWithAttributesToChange()
         Dim app As Application = Kernel()
         Add(app, 21, 3, R(40, 0, 50, 0, 50, 10, 40, 10))
-        Add(app, 21, 4, R(52, 2, 54, 2, 54, 4, 52, 4), Atts("OOCObjectID", "0"))
+        Add(app, 21, 4, R(52, 2, 54, 2, 54, 4, 52, 4), KernelTests.Atts("OOCObjectID", "0"))
         Dim g As New TORTERIOArray : g.Add(R(45, -5, 60, -5, 60, 15, 45, 15, 45, -5))
-        app.SplitPolys(New OOCKernelMessage, 21, g, Atts("OOCObjectID", "55"))
+        app.SplitPolys(New OOCKernelMessage, 21, g, KernelTests.Atts("OOCObjectID", "55"))
         Assert.Null(Geom(app, 21, 3))
         Assert.Equal("250,4,50,50", Areas(app, 21))
         Assert.Equal("55", CType(Geom(app, 21, 4).Attributes("TORTERIOKey_OOCObjectID"), TORTERIOAttribute).Value)
@@ -374,7 +366,7 @@ Public Class KernelQueryTests
     <Fact>
     Public Sub K53_FormulaEvaluationJScript()
         Dim app As Application = Kernel()
-        Dim a As Collection = Atts("A", "21", "B", "Haus", "C", "1234.5", "D", "<<D>>")
+        Dim a As Collection = KernelTests.Atts("A", "21", "B", "Haus", "C", "1234.5", "D", "<<D>>")
         Assert.Equal("42", app.OOCFormulaEvalJS("<<A>>*2", a, Nothing, 0))
         Assert.Equal("42", app.OOCFormulaEvalJS("=<<A>>*2", a, Nothing, 0))
         Assert.Equal("Haus", app.OOCFormulaEvalJS("<<B>>", a, Nothing, 0))
@@ -391,7 +383,7 @@ Public Class KernelQueryTests
         Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
         Try
-            Dim a As Collection = Atts("A", "20", "C", "1234.5")
+            Dim a As Collection = KernelTests.Atts("A", "20", "C", "1234.5")
             Assert.Equal("10", app.OOCFormulaEvalJS("<<A>>*<<OOCDISPREPSCALE>>", a, Nothing, 0.5))
             Assert.Equal("1,234.50", app.OOCFormulaEvalJS("<<C;#,##0.00>>", a, Nothing, 0))
         Finally

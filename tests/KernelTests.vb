@@ -41,6 +41,28 @@ Public Class KernelTests
         Return M_Start.StartKernel(IO.Path.Combine(dir, "TORTERIOOOC.settings.xml"))
     End Function
 
+    Friend Shared Function Atts(ParamArray nameValue As String()) As Collection
+        Dim c As New Collection
+        For i As Integer = 0 To nameValue.Length - 1 Step 2
+            Dim a As New TORTERIOAttribute(nameValue(i), nameValue(i + 1))
+            c.Add(a, a.Key)
+        Next
+        Return c
+    End Function
+
+    ''' <summary>Runs Job and returns what the CAD-host stand-in printed meanwhile.</summary>
+    Friend Shared Function HostOutput(ByVal Job As Action) As String
+        Dim old As IO.TextWriter = Console.Out
+        Dim sw As New IO.StringWriter
+        Console.SetOut(sw)
+        Try
+            Job()
+        Finally
+            Console.SetOut(old)
+        End Try
+        Return sw.ToString
+    End Function
+
     Friend Shared Function Theme(app As Application, id As Integer) As cOOCTheme
         Return TORTERIOArray.Theme_GetByID(app.Themes, id)
     End Function
