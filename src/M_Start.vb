@@ -20,7 +20,7 @@ Public Module M_Start
         Dim settings As XElement = XDocument.Load(SettingsFile).Root
         Dim ext As XElement = settings.Element("Extents")
         Dim extents As Double() = {CDbl(ext.Attribute("MinX")), CDbl(ext.Attribute("MinY")), CDbl(ext.Attribute("MaxX")), CDbl(ext.Attribute("MaxY"))}
-        Dim app As New OOCKernel.Application(New OOCConfig.OOCConfigData(SettingsFile), extents)
+        Dim app As New OOCKernel.Application(New OOCConfig.OOCConfigData(settings), extents)
         Dim host As New CadHostStandIn(app)
         Dim store As New OracleStandIn(app, IO.Path.Combine(IO.Path.GetDirectoryName(SettingsFile), settings.Element("ThemeStore").@Folder))
         app.InitializeValues()

@@ -25,10 +25,10 @@ Namespace OOCConfig
         End Sub
 
         ''' <summary>
-        ''' Reads the Theme elements of a settings file; a theme without DefaultObject gets Nothing.
+        ''' Reads the Theme elements of the settings; a theme without DefaultObject gets Nothing.
         ''' </summary>
-        Public Sub New(ByVal SettingsFile As String)
-            For Each el As XElement In XDocument.Load(SettingsFile).Root.Element("Themes").Elements("Theme")
+        Public Sub New(ByVal Settings As XElement)
+            For Each el As XElement In Settings.Element("Themes").Elements("Theme")
                 OOCThemeColl.Add(New OOCTheme With {
                     .ID = CInt(el.Attribute("ID")), .Name = el.@Name, .Description = el.@Description, .Group = el.@Group,
                     .DefThemeTypeVID = CInt(el.Attribute("Type")), .OOCLayerName = el.@Layer,
