@@ -5,10 +5,6 @@ Imports Xunit
 ''' <summary>Window jobs W18-W27 and their kernel calls, on the shipped sample data.</summary>
 Public Class AreaJobsTests
 
-    Private Shared Function Att(ByVal Geom As OOCGeomBase, ByVal Name As String) As String
-        Return CStr(CType(Geom.Attributes("TORTERIOKey_" & Name), TORTERIOAttribute).Value)
-    End Function
-
 
     Private Shared Function Pnt(ByVal P As Object) As String
         Return CType(P, OOCGeomBaseXYZR).X & " " & CType(P, OOCGeomBaseXYZR).Y
@@ -31,7 +27,7 @@ Public Class AreaJobsTests
         Dim polys As List(Of OOCGeomBase) = th.GeomObjects.Cast(Of OOCGeomBase).ToList
         Assert.Equal({400.0, 400.0, 1200.0}, polys.Select(Function(g) g.Area).OrderBy(Function(a) a).ToArray)
         Assert.All(polys, Sub(g) Assert.True(g.ExternalID < 0))
-        Assert.Equal("Wald", Att(polys.Single(Function(g) g.Area = 1200), "Widmung"))
+        Assert.Equal("Wald", KernelTests.Att(polys.Single(Function(g) g.Area = 1200), "Widmung"))
     End Sub
 
     <Fact>
@@ -106,8 +102,8 @@ Public Class AreaJobsTests
         Dim added As OOCGeomBase = th.GeomObjects.Cast(Of OOCGeomBase).Single(Function(g) g.ExternalID < 0)
         Assert.Equal(100.0, added.Area, 6)
         Assert.Equal({65.0, 80.0, 75.0, 90.0}, {CType(added.Extents(0), OOCGeomBaseXYZR).X, CType(added.Extents(0), OOCGeomBaseXYZR).Y, CType(added.Extents(1), OOCGeomBaseXYZR).X, CType(added.Extents(1), OOCGeomBaseXYZR).Y})
-        Assert.Equal("C", Att(added, "Baulandreserve"))
-        Assert.Equal("400010201", Att(added, "OOCObjectID"))
+        Assert.Equal("C", KernelTests.Att(added, "Baulandreserve"))
+        Assert.Equal("400010201", KernelTests.Att(added, "OOCObjectID"))
         Assert.Contains("4000001:" & added.ExternalID, host)
     End Sub
 
@@ -162,11 +158,11 @@ Public Class AreaJobsTests
         For Each x As Double In {65, 75}
             Dim piece As OOCGeomBase = CType(app.GetElementsByPoint(th, New OOCGeomBaseXYZR(x, 10, 0))(0), OOCGeomBase)
             Assert.Equal(100.0, piece.Area, 6)
-            Assert.Equal("400010202", Att(piece, "OOCObjectID"))
-            Assert.Equal("", Att(piece, "Baulandreserve"))
+            Assert.Equal("400010202", KernelTests.Att(piece, "OOCObjectID"))
+            Assert.Equal("", KernelTests.Att(piece, "Baulandreserve"))
         Next
         Assert.Equal(700.0, th.GeomObjects.Cast(Of OOCGeomBase).Where(Function(g) CType(g.Extents(0), OOCGeomBaseXYZR).X >= 40 AndAlso CType(g.Extents(1), OOCGeomBaseXYZR).Y <= 20).Sum(Function(g) g.Area), 6)
-        Assert.Equal("A", Att(th.GeomObjects.Geom_GetByExternalID(1041), "Baulandreserve"))
+        Assert.Equal("A", KernelTests.Att(th.GeomObjects.Geom_GetByExternalID(1041), "Baulandreserve"))
     End Sub
 
     <Fact>

@@ -57,14 +57,6 @@ Public Class KernelEditTests
         Return app
     End Function
 
-    Private Shared Function Geom(app As Application, themeID As Integer, id As Long) As OOCGeomBase
-        Return KernelTests.Theme(app, themeID).GeomObjects.Geom_GetByExternalID(id)
-    End Function
-
-    Private Shared Function Att(g As OOCGeomBase, name As String) As String
-        Return CStr(CType(g.Attributes("TORTERIOKey_" & name), TORTERIOAttribute).Value)
-    End Function
-
     Private Shared Function IDs(a As TORTERIOArray) As String
         If a Is Nothing Then Return "Nothing"
         Return String.Join(",", a.ToArray.Select(Function(o) CType(o, OOCGeomBase).ExternalID.ToString))
@@ -135,14 +127,14 @@ Public Class KernelEditTests
         Assert.Equal(0.4, app.SegmentPolyAngleSpeed)
         ' Drawing off: no event, the flags count as drawn.
         app.GeomDrawEnable = False
-        Geom(app, 12, 1201).IsNew = True
+        KernelTests.Geom(app, 12, 1201).IsNew = True
         Assert.Equal("", KernelTests.HostOutput(Sub() app.Draw_ID(New OOCKernelMessage, 12, 1201L, True, True)))
-        Assert.False(Geom(app, 12, 1201).IsNew)
+        Assert.False(KernelTests.Geom(app, 12, 1201).IsNew)
         app.GeomDrawEnable = True
         ' Modification off: the ID stays; self-cut off: a self-touching ring stays one object.
         app.GeomModifyEnable = False
         app.GeomAdd(New OOCKernelMessage, 4000001, 8001, Ring(700, 0, 710, 0, 710, 10, 700, 10), New Collection)
-        Assert.NotNull(Geom(app, 4000001, 8001))
+        Assert.NotNull(KernelTests.Geom(app, 4000001, 8001))
         app.GeomModifyEnable = True
         app.DoSelfCut = False
         Assert.Equal(1, app.GeomAdd(New OOCKernelMessage, 12, 8002, Ring(800, 0, 810, 0, 810, 10, 805, 10, 805, 0, 805, -5, 800, -5), New Collection))
@@ -155,7 +147,7 @@ Public Class KernelEditTests
     <Fact>
     Public Sub K4_K5_K6_HostDelegatesReceiveDrawDeleteHighlightTestAndDebugDraws()
         Dim app As Application = Start()
-        Dim p1201 As OOCGeomBase = Geom(app, 12, 1201), p1202 As OOCGeomBase = Geom(app, 12, 1202)
+        Dim p1201 As OOCGeomBase = KernelTests.Geom(app, 12, 1201), p1202 As OOCGeomBase = KernelTests.Geom(app, 12, 1202)
         Assert.Matches("^DRAW msg \d+: 1 objects \[12:1201\] rep 1", KernelTests.HostOutput(Sub() app.EventStarter_GeomDraw(New OOCKernelMessage, p1201)))
         Dim buffered As String = KernelTests.HostOutput(Sub()
                                           app.EventStarter_GeomDraw(New OOCKernelMessage, p1201, 1, True)
@@ -163,8 +155,8 @@ Public Class KernelEditTests
                                       End Sub)
         Assert.Equal("", buffered)
         Assert.Contains("2 objects [12:1201 12:1202] rep 3", KernelTests.HostOutput(Sub() app.Eventstarter_DrawBufferedGeoms(New OOCKernelMessage, 3)))
-        Assert.Contains("DELETE msg", KernelTests.HostOutput(Sub() app.EventStarter_GeomDelete(New OOCKernelMessage, Geom(app, 12, 1203))))
-        Assert.Null(Geom(app, 12, 1203))   ' the host answered with GeomRemoved
+        Assert.Contains("DELETE msg", KernelTests.HostOutput(Sub() app.EventStarter_GeomDelete(New OOCKernelMessage, KernelTests.Geom(app, 12, 1203))))
+        Assert.Null(KernelTests.Geom(app, 12, 1203))   ' the host answered with GeomRemoved
         Assert.Contains("HIGHLIGHT msg", KernelTests.HostOutput(Sub() app.EventStarter_GeomHighlight(New OOCKernelMessage, CObj(p1201))))
         Assert.Contains("1 objects [11:-1] rep 1", KernelTests.HostOutput(Sub() app.EventStarter_GeomDrawTest(Pnt(1, 2), 3)))
         Assert.Equal("", KernelTests.HostOutput(Sub() app.Eventstarter_DebugDrawPolyAr(New TORTERIOArray From {Ring(0, 0, 1, 0, 1, 1)})))
@@ -246,7 +238,7 @@ Public Class KernelEditTests
         Dim app As Application = Start()
         app.GeomModifyEnable = False
         app.GeomAdd(New OOCKernelMessage, 11, 9301, BRing(700, 0, 0.5, 710, 0, 0, 720, 0, 0), New Collection)
-        Dim v As TORTERIOArray = Geom(app, 11, 9301).Vertizes
+        Dim v As TORTERIOArray = KernelTests.Geom(app, 11, 9301).Vertizes
         Assert.True(v.Count > 5)
         Assert.True(v.ToArray.All(Function(p) CType(p, OOCGeomBaseXYZR).Buldge = 0))
         For i As Integer = 1 To v.Count - 1
@@ -263,12 +255,12 @@ Public Class KernelEditTests
         app.GeomAdd(New OOCKernelMessage, 3010000, 9401, Ring(0, -10, 20, -10, 20, 10, 0, 10), New Collection)
         app.GeomAdd(New OOCKernelMessage, 3010000, 9402, Ring(30, 0, 40, 0, 40, 10, 30, 10), New Collection)
         app.GeomModifyEnable = True
-        Geom(app, 3010000, 9402).Vertizes = Nothing   ' a polygon left without outline
+        KernelTests.Geom(app, 3010000, 9402).Vertizes = Nothing   ' a polygon left without outline
         app.GeomAdd(New OOCKernelMessage, 3010000, 9403, Ring(-10, -10, 10, -10, 10, 10, -10, 10), New Collection)
         Dim pieces As List(Of OOCGeomPoly) = InWindow(th, -10, 20)
         Assert.Equal(600.0, pieces.Sum(Function(p) p.Area), 6)
         Assert.Equal(0, Overlap(pieces, -10, 20, -10, 10))
-        Assert.Null(Geom(app, 3010000, 9402))
+        Assert.Null(KernelTests.Geom(app, 3010000, 9402))
     End Sub
 
     <Fact>
@@ -303,43 +295,43 @@ Public Class KernelEditTests
         Dim app As Application = Start()
         ' Single: Attributes Nothing leaves them.
         Assert.Contains("[12:1201]", KernelTests.HostOutput(Sub() app.GeomModified(New OOCKernelMessage, 12, 1201, Ring(300, 0, 320, 0, 320, 25, 300, 25), Nothing)))
-        Assert.Equal(500.0, Geom(app, 12, 1201).Area, 6)
-        Assert.Equal("1201", Att(Geom(app, 12, 1201), "OOCObjectID"))
+        Assert.Equal(500.0, KernelTests.Geom(app, 12, 1201).Area, 6)
+        Assert.Equal("1201", KernelTests.Att(KernelTests.Geom(app, 12, 1201), "OOCObjectID"))
         ' Batch: outline with attributes Nothing, new attributes with outline Nothing, and a missing object.
         app.GeomModified(New OOCKernelMessage, Arr(12, 12, 12), Arr(1201L, 9999L, 1202L),
                          Arr(Ring(300, 0, 320, 0, 320, 22, 300, 22), Ring(0, 0, 1, 0, 1, 1), Nothing),
                          Arr(Nothing, KernelTests.Atts("OOCObjectID", "X9"), KernelTests.Atts("OOCObjectID", "X2")))
-        Assert.Equal(440.0, Geom(app, 12, 1201).Area, 6)
-        Assert.Equal("1201", Att(Geom(app, 12, 1201), "OOCObjectID"))
-        Assert.Equal(200.0, Geom(app, 12, 1202).Area, 6)
-        Assert.Equal("X2", Att(Geom(app, 12, 1202), "OOCObjectID"))
+        Assert.Equal(440.0, KernelTests.Geom(app, 12, 1201).Area, 6)
+        Assert.Equal("1201", KernelTests.Att(KernelTests.Geom(app, 12, 1201), "OOCObjectID"))
+        Assert.Equal(200.0, KernelTests.Geom(app, 12, 1202).Area, 6)
+        Assert.Equal("X2", KernelTests.Att(KernelTests.Geom(app, 12, 1202), "OOCObjectID"))
     End Sub
 
     <Fact>
     Public Sub K11_Fault_BatchWithNothingAttributesKeepsThemAndSetsTheOutline()
         Dim app As Application = Start()
         app.GeomModified(New OOCKernelMessage, Arr(12, 12), Arr(1201L, 1202L), Arr(Ring(300, 0, 320, 0, 320, 22, 300, 22), Ring(330, 0, 350, 0, 350, 12, 330, 12)), Arr(Nothing, KernelTests.Atts("OOCObjectID", "X2")))
-        Assert.Equal(440.0, Geom(app, 12, 1201).Area, 6)
-        Assert.Equal("t1201.dwg", Att(Geom(app, 12, 1201), "FileNameLocal"))
-        Assert.Equal("X2", Att(Geom(app, 12, 1202), "OOCObjectID"))
+        Assert.Equal(440.0, KernelTests.Geom(app, 12, 1201).Area, 6)
+        Assert.Equal("t1201.dwg", KernelTests.Att(KernelTests.Geom(app, 12, 1201), "FileNameLocal"))
+        Assert.Equal("X2", KernelTests.Att(KernelTests.Geom(app, 12, 1202), "OOCObjectID"))
     End Sub
 
     <Fact>
     Public Sub K11_Fault_BatchWithAMissingObjectGivesTheOthersTheirOwnData()
         Dim app As Application = Start()
         app.GeomModified(New OOCKernelMessage, Arr(12, 12, 12), Arr(1201L, 9999L, 1203L), Arr(Ring(300, 0, 320, 0, 320, 23, 300, 23), Ring(0, 0, 1, 0, 1, 1), Ring(300, 30, 310, 30, 310, 55, 300, 55)), Arr(KernelTests.Atts("OOCObjectID", "Y1"), KernelTests.Atts("OOCObjectID", "Y9"), KernelTests.Atts("OOCObjectID", "Y3")))
-        Assert.Equal(460.0, Geom(app, 12, 1201).Area, 6)
-        Assert.Equal("Y1", Att(Geom(app, 12, 1201), "OOCObjectID"))
-        Assert.Equal("Y3", Att(Geom(app, 12, 1203), "OOCObjectID"))
+        Assert.Equal(460.0, KernelTests.Geom(app, 12, 1201).Area, 6)
+        Assert.Equal("Y1", KernelTests.Att(KernelTests.Geom(app, 12, 1201), "OOCObjectID"))
+        Assert.Equal("Y3", KernelTests.Att(KernelTests.Geom(app, 12, 1203), "OOCObjectID"))
     End Sub
 
     <Fact>
     Public Sub K11_Fault_GisBatchKeepsANothingOutlineAndRedrawsTheNewOne()
         Dim app As Application = Start()
         Dim drawn As String = KernelTests.HostOutput(Sub() app.GeomModified(New OOCKernelMessage, Arr(4000001, 4000001), Arr(1050L, 1043L), Arr(Nothing, Ring(10, 5, 17, 5, 17, 12, 10, 12)), Arr(KernelTests.Atts("OOCObjectID", "N1"), KernelTests.Atts("OOCObjectID", "X3"))))
-        Assert.Equal(600.0, Geom(app, 4000001, 1050).Area, 6)
-        Assert.Equal("N1", Att(Geom(app, 4000001, 1050), "OOCObjectID"))
-        Assert.Equal(49.0, Geom(app, 4000001, 1043).Area, 6)
+        Assert.Equal(600.0, KernelTests.Geom(app, 4000001, 1050).Area, 6)
+        Assert.Equal("N1", KernelTests.Att(KernelTests.Geom(app, 4000001, 1050), "OOCObjectID"))
+        Assert.Equal(49.0, KernelTests.Geom(app, 4000001, 1043).Area, 6)
         Assert.Contains("4000001:1043", drawn)
     End Sub
 
@@ -347,14 +339,14 @@ Public Class KernelEditTests
     Public Sub K12_GeomModifiedAttributes_AllForms()
         Dim app As Application = Start()
         Assert.Contains("[12:1203]", KernelTests.HostOutput(Sub() app.GeomModified_Attributes(New OOCKernelMessage, 12, 1203L, KernelTests.Atts("OOCObjectID", "A3"))))
-        Assert.Equal("A3", Att(Geom(app, 12, 1203), "OOCObjectID"))
+        Assert.Equal("A3", KernelTests.Att(KernelTests.Geom(app, 12, 1203), "OOCObjectID"))
         app.GeomModified_Attributes(New OOCKernelMessage, 12, Arr(1201L, 1203L), Arr(KernelTests.Atts("OOCObjectID", "B1"), Nothing))
-        Assert.Equal("B1", Att(Geom(app, 12, 1201), "OOCObjectID"))
-        Assert.Equal("A3", Att(Geom(app, 12, 1203), "OOCObjectID"))
+        Assert.Equal("B1", KernelTests.Att(KernelTests.Geom(app, 12, 1201), "OOCObjectID"))
+        Assert.Equal("A3", KernelTests.Att(KernelTests.Geom(app, 12, 1203), "OOCObjectID"))
         Dim common As Collection = KernelTests.Atts("OOCObjectID", "C")
         app.GeomModified_Attributes(New OOCKernelMessage, 12, Arr(1201L, 1202L), common)
-        Assert.Same(common, Geom(app, 12, 1201).Attributes)
-        Assert.Same(common, Geom(app, 12, 1202).Attributes)
+        Assert.Same(common, KernelTests.Geom(app, 12, 1201).Attributes)
+        Assert.Same(common, KernelTests.Geom(app, 12, 1202).Attributes)
         Assert.Contains("Theme not found!", Log(Sub() app.GeomModified_Attributes(New OOCKernelMessage, 77, 1201L, common)))
     End Sub
 
@@ -362,12 +354,12 @@ Public Class KernelEditTests
     Public Sub K12_Fault_NothingAttributesAndMissingObjects()
         Dim app As Application = Start()
         Assert.Contains("[12:1201]", KernelTests.HostOutput(Sub() app.GeomModified_Attributes(New OOCKernelMessage, 12, 1201L, Nothing)))
-        Assert.Equal("1201", Att(Geom(app, 12, 1201), "OOCObjectID"))
+        Assert.Equal("1201", KernelTests.Att(KernelTests.Geom(app, 12, 1201), "OOCObjectID"))
         Assert.Contains("[12:1201 12:1202]", KernelTests.HostOutput(Sub() app.GeomModified_Attributes(New OOCKernelMessage, 12, Arr(1201L, 1202L), CType(Nothing, Collection))))
-        Assert.Equal("1202", Att(Geom(app, 12, 1202), "OOCObjectID"))
+        Assert.Equal("1202", KernelTests.Att(KernelTests.Geom(app, 12, 1202), "OOCObjectID"))
         app.GeomModified_Attributes(New OOCKernelMessage, 12, Arr(1201L, 9999L, 1203L), Arr(KernelTests.Atts("OOCObjectID", "M1"), KernelTests.Atts("OOCObjectID", "M9"), KernelTests.Atts("OOCObjectID", "M3")))
-        Assert.Equal("M1", Att(Geom(app, 12, 1201), "OOCObjectID"))
-        Assert.Equal("M3", Att(Geom(app, 12, 1203), "OOCObjectID"))
+        Assert.Equal("M1", KernelTests.Att(KernelTests.Geom(app, 12, 1201), "OOCObjectID"))
+        Assert.Equal("M3", KernelTests.Att(KernelTests.Geom(app, 12, 1203), "OOCObjectID"))
     End Sub
 
     <Fact>
@@ -376,7 +368,7 @@ Public Class KernelEditTests
         Dim r As Integer
         Assert.Contains("[4000650:2001]", KernelTests.HostOutput(Sub() r = app.GeomResetAtts(New OOCKernelMessage, 2001L)))
         Assert.Equal(0, r)
-        Assert.Equal("400065001", Att(Geom(app, 4000650, 2001), "OOCObjectID"))
+        Assert.Equal("400065001", KernelTests.Att(KernelTests.Geom(app, 4000650, 2001), "OOCObjectID"))
         Assert.Equal(-1, app.GeomResetAtts(New OOCKernelMessage, 99999L))
         Assert.Equal(-1, app.GeomResetAtts(New OOCKernelMessage, 77, 2001L))
     End Sub
@@ -387,7 +379,7 @@ Public Class KernelEditTests
         Dim r As Integer
         Assert.Contains("CHANGEDID 1202 -> 1299", KernelTests.HostOutput(Sub() r = app.GeomModified_ID(New OOCKernelMessage, 12, 1299, 1202)))
         Assert.Equal(1, r)
-        Assert.Null(Geom(app, 12, 1202))
+        Assert.Null(KernelTests.Geom(app, 12, 1202))
         Assert.Equal("1299", IDs(app.GetElementsByPoint(KernelTests.Theme(app, 12), Pnt(340, 5))))
         app.GeomAnnotationAdd(New OOCKernelMessage, 12, 501, Ring(340, 5))
         Assert.Equal(1, app.GeomAnnotationModified_ID(New OOCKernelMessage, 12, 601, 501))
@@ -407,8 +399,8 @@ Public Class KernelEditTests
     Public Sub K15_AddVertexToPoly_OnASharedEdge()
         Dim app As Application = Start()
         Dim drawn As String = KernelTests.HostOutput(Sub() app.AddVertexToPoly(New OOCKernelMessage, 4000001, 1050, Pnt(40, 10)))
-        Assert.Equal("40,0 70,0 70,20 40,20 40,10 40,0", XY(Geom(app, 4000001, 1050).Vertizes))
-        Assert.Equal("0,0 40,0 40,10 40,20 0,20 0,0", XY(Geom(app, 4000001, 1041).Vertizes))
+        Assert.Equal("40,0 70,0 70,20 40,20 40,10 40,0", XY(KernelTests.Geom(app, 4000001, 1050).Vertizes))
+        Assert.Equal("0,0 40,0 40,10 40,20 0,20 0,0", XY(KernelTests.Geom(app, 4000001, 1041).Vertizes))
         Assert.Contains("4000001:1041", drawn)
     End Sub
 
@@ -416,22 +408,22 @@ Public Class KernelEditTests
     Public Sub K15_Fault_APointOffTheOutlineIsNotInserted()
         Dim app As Application = Start()
         Assert.Equal(0, app.AddVertexToPoly(New OOCKernelMessage, 12, 1201, Pnt(310, 5)))
-        Assert.Equal("300,0 320,0 320,20 300,20 300,0", XY(Geom(app, 12, 1201).Vertizes))
+        Assert.Equal("300,0 320,0 320,20 300,20 300,0", XY(KernelTests.Geom(app, 12, 1201).Vertizes))
     End Sub
 
     <Fact>
     Public Sub K16_GeomRemoved_LeavesThemeTreeAndParent()
         Dim app As Application = Start()
         Dim th As cOOCTheme = KernelTests.Theme(app, 4000001)
-        Dim parent As OOCGeomPoly = Geom(app, 4000001, 1041)
+        Dim parent As OOCGeomPoly = KernelTests.Geom(app, 4000001, 1041)
         Assert.Equal(2, parent.ChildObjects.Count)
         Assert.Equal(0, app.GeomRemoved(New OOCKernelMessage, 4000001, 1042L))
-        Assert.Null(Geom(app, 4000001, 1042))
+        Assert.Null(KernelTests.Geom(app, 4000001, 1042))
         Assert.DoesNotContain(1042L, th.GeomObjects.TreeGetElementsByPoint(Pnt(3, 2)).ToArray.Select(Function(o) CType(o, OOCGeomBase).ExternalID))
         Assert.Equal("1043", IDs(parent.ChildObjects))
         Assert.Equal("1041", IDs(app.GetElementsByPoint(th, Pnt(3, 2))))
         Assert.Equal(1, app.GeomRemoved(New OOCKernelMessage, New TORTERIOArray From {1061L, 1062L}))
-        Assert.Equal(0, Geom(app, 4000001, 1060).ChildObjects.Count)
+        Assert.Equal(0, KernelTests.Geom(app, 4000001, 1060).ChildObjects.Count)
         Assert.Equal(-1, app.GeomRemoved(New OOCKernelMessage, 4000001, 99999L))
     End Sub
 
@@ -455,11 +447,11 @@ Public Class KernelEditTests
     Public Sub K18_GeomReverseDirection()
         Dim app As Application = Start()
         Assert.Contains("[12:1203]", KernelTests.HostOutput(Sub() app.GeomReverseDirection(New OOCKernelMessage, 1203L)))
-        Assert.Equal("300,30 300,50 310,50 310,30 300,30", XY(Geom(app, 12, 1203).Vertizes))
+        Assert.Equal("300,30 300,50 310,50 310,30 300,30", XY(KernelTests.Geom(app, 12, 1203).Vertizes))
         Dim r As Integer
         Assert.Equal("", KernelTests.HostOutput(Sub() r = app.GeomReverseDirection(New OOCKernelMessage, 12, 1203L)))
         Assert.Equal(0, r)
-        Assert.Equal("300,30 310,30 310,50 300,50 300,30", XY(Geom(app, 12, 1203).Vertizes))
+        Assert.Equal("300,30 310,30 310,50 300,50 300,30", XY(KernelTests.Geom(app, 12, 1203).Vertizes))
     End Sub
 #End Region
 
@@ -553,7 +545,7 @@ Public Class KernelEditTests
         Dim r As Long
         Assert.Contains("1 objects [12:1201]", KernelTests.HostOutput(Sub() r = app.Draw_ID(New OOCKernelMessage, 12, 1201L, True, True)))
         Assert.Equal(0L, r)
-        Assert.True(Geom(app, 12, 1201).IsNew AndAlso Geom(app, 12, 1201).IsChanged)
+        Assert.True(KernelTests.Geom(app, 12, 1201).IsNew AndAlso KernelTests.Geom(app, 12, 1201).IsChanged)
         Assert.Equal(-1L, app.Draw_ID(New OOCKernelMessage, 12, 9999L))
         Assert.Contains("2 objects [12:1201 12:1203]", KernelTests.HostOutput(Sub() r = app.Draw_ID(New OOCKernelMessage, Arr(12, 12, 77), Arr(1201L, 1203L, 1L))))
         Assert.Equal(2L, r)

@@ -64,10 +64,6 @@ Public Class KernelQueryTests
         Return String.Join(";", l)
     End Function
 
-    Private Shared Function Geom(app As Application, theme As Integer, id As Long) As OOCGeomBase
-        Return KernelTests.Theme(app, theme).GeomObjects.Geom_GetByExternalID(id)
-    End Function
-
     Private Shared Function Areas(app As Application, theme As Integer) As String
         Dim l As New List(Of String)
         For Each g As OOCGeomBase In KernelTests.Theme(app, theme).GeomObjects
@@ -269,13 +265,13 @@ Public Class KernelQueryTests
         Add(app, 22, 10, R(50, 8, 40, 8))
         Add(app, 22, 11, R(90, 90, 95, 95))
         Assert.Equal(0, app.GISArcCut(New OOCKernelMessage, 22, 5, New OOCGeomBaseXYZR(15, 0, 0), Nothing))
-        Assert.Equal("0 0;10 0;15 0", Pts(Geom(app, 22, 5).Vertizes))
-        Assert.Equal("15 0;20 0;30 0", Pts(Geom(app, 22, -5).Vertizes))
+        Assert.Equal("0 0;10 0;15 0", Pts(KernelTests.Geom(app, 22, 5).Vertizes))
+        Assert.Equal("15 0;20 0;30 0", Pts(KernelTests.Geom(app, 22, -5).Vertizes))
         Dim ids As New TORTERIOArray : ids.Add(9L) : ids.Add(10L) : ids.Add(11L)
         Assert.Equal(0, app.GISArcConnect(New OOCKernelMessage, 22, ids, 0.5))
-        Assert.Equal("30 8;40 8;50 8", Pts(Geom(app, 22, 9).Vertizes))
-        Assert.Null(Geom(app, 22, 10))
-        Assert.NotNull(Geom(app, 22, 11))
+        Assert.Equal("30 8;40 8;50 8", Pts(KernelTests.Geom(app, 22, 9).Vertizes))
+        Assert.Null(KernelTests.Geom(app, 22, 10))
+        Assert.NotNull(KernelTests.Geom(app, 22, 11))
         Dim out As String = pHost.ToString
         Assert.Contains("DRAW msg", out)
         Assert.Contains("1 objects [22:-5] rep 1", out)
@@ -289,8 +285,8 @@ Public Class KernelQueryTests
         Dim app As Application = Kernel()
         Add(app, 22, 8, R(0, 8, 10, 8, 20, 8))
         Assert.Equal(0, app.GISArcCut(New OOCKernelMessage, 22, 8, New OOCGeomBaseXYZR(50, 50, 0), Nothing))
-        Assert.Equal("0 8;10 8;20 8", Pts(Geom(app, 22, 8).Vertizes))
-        Assert.Null(Geom(app, 22, -8))
+        Assert.Equal("0 8;10 8;20 8", Pts(KernelTests.Geom(app, 22, 8).Vertizes))
+        Assert.Null(KernelTests.Geom(app, 22, -8))
     End Sub
 
     ''' <summary>
@@ -308,13 +304,13 @@ Public Class KernelQueryTests
         app.GISPolyCut(New OOCKernelMessage, 21, ids, R(45, -5, 60, -5, 60, 15, 45, 15, 45, -5))
         ids = New TORTERIOArray : ids.Add(4L)
         app.GISPolyCut(New OOCKernelMessage, 21, ids, R(45, 15, 45, 35))
-        Assert.Null(Geom(app, 21, 3))
-        Assert.Null(Geom(app, 21, 4))
+        Assert.Null(KernelTests.Geom(app, 21, 3))
+        Assert.Null(KernelTests.Geom(app, 21, 4))
         Assert.Equal("100,100,50,50,50,50", Areas(app, 21))
         ids = New TORTERIOArray : ids.Add(1L) : ids.Add(2L)
         app.GISPolyConnect(New OOCKernelMessage, 21, ids)
-        Assert.Null(Geom(app, 21, 1))
-        Assert.Null(Geom(app, 21, 2))
+        Assert.Null(KernelTests.Geom(app, 21, 1))
+        Assert.Null(KernelTests.Geom(app, 21, 2))
         Assert.Equal("200,50,50,50,50", Areas(app, 21))
         Dim out As String = pHost.ToString
         Assert.Contains("1 objects [21:3]", out)
@@ -330,7 +326,7 @@ Public Class KernelQueryTests
         Add(app, 21, 101, R(140, 40, 160, 40, 160, 60, 140, 60))
         Dim ids As New TORTERIOArray : ids.Add(101L)
         app.GISPolyCut(New OOCKernelMessage, 21, ids, R(150, 30, 150, 70), True)
-        Assert.Null(Geom(app, 21, 101))
+        Assert.Null(KernelTests.Geom(app, 21, 101))
         Assert.Contains("21:102", pHost.ToString)
     End Sub
 
@@ -345,8 +341,8 @@ Public Class KernelQueryTests
         Dim b As New TORTERIOArray : b.Add(R(-1, -1, 15, -1, 15, 11, -1, 11, -1, -1))
         app.ClipObjectsAll(b, False, True, True, True)
         Assert.Equal("100,50", Areas(app, 21))
-        Assert.Null(Geom(app, 23, 7))
-        Assert.NotNull(Geom(app, 23, 8))
+        Assert.Null(KernelTests.Geom(app, 23, 7))
+        Assert.NotNull(KernelTests.Geom(app, 23, 8))
         Assert.Contains("1 objects [23:7]", pHost.ToString)
     End Sub
 
@@ -358,9 +354,9 @@ Public Class KernelQueryTests
         Add(app, 21, 4, R(52, 2, 54, 2, 54, 4, 52, 4), KernelTests.Atts("OOCObjectID", "0"))
         Dim g As New TORTERIOArray : g.Add(R(45, -5, 60, -5, 60, 15, 45, 15, 45, -5))
         app.SplitPolys(New OOCKernelMessage, 21, g, KernelTests.Atts("OOCObjectID", "55"))
-        Assert.Null(Geom(app, 21, 3))
+        Assert.Null(KernelTests.Geom(app, 21, 3))
         Assert.Equal("250,4,50,50", Areas(app, 21))
-        Assert.Equal("55", CType(Geom(app, 21, 4).Attributes("TORTERIOKey_OOCObjectID"), TORTERIOAttribute).Value)
+        Assert.Equal("55", CType(KernelTests.Geom(app, 21, 4).Attributes("TORTERIOKey_OOCObjectID"), TORTERIOAttribute).Value)
     End Sub
 
     <Fact>

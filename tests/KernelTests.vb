@@ -63,6 +63,14 @@ Public Class KernelTests
         Return sw.ToString
     End Function
 
+    Friend Shared Function Geom(app As Application, themeID As Integer, id As Long) As OOCGeomBase
+        Return Theme(app, themeID).GeomObjects.Geom_GetByExternalID(id)
+    End Function
+
+    Friend Shared Function Att(g As OOCGeomBase, name As String) As String
+        Return CStr(CType(g.Attributes("TORTERIOKey_" & name), TORTERIOAttribute).Value)
+    End Function
+
     Friend Shared Function Theme(app As Application, id As Integer) As cOOCTheme
         Return TORTERIOArray.Theme_GetByID(app.Themes, id)
     End Function
