@@ -276,6 +276,21 @@ Public Class KernelEditTests
     End Sub
 
     <Fact>
+    Public Sub K9_Fault_HalfCircleBulgesToTheSideOfItsSign()
+        ' Bulge 1 on an edge of a 20x20 box bulges outward (400 + 50 pi), -1 inward, on every edge.
+        Dim app As Application = Start()
+        For edge As Integer = 0 To 3
+            For Each sign As Integer In {1, -1}
+                Dim x As Double = 700 + 100 * edge + 25 * (1 - sign)
+                Dim b() As Double = {0, 0, 0, 0}
+                b(edge) = sign
+                app.GeomAdd(New OOCKernelMessage, 12, 9500 + 10 * edge + sign, BRing(x, 0, b(0), x + 20, 0, b(1), x + 20, 20, b(2), x, 20, b(3), x, 0, 0), New Collection)
+                Assert.InRange(InWindow(KernelTests.Theme(app, 12), x - 10, x + 30).Single.Area, 400 + sign * 50 * Math.PI - 1, 400 + sign * 50 * Math.PI + 1)
+            Next
+        Next
+    End Sub
+
+    <Fact>
     Public Sub K10_FastGeomAddAndFastGeomAnnAdd()
         Dim app As Application = Start()
         Dim th As cOOCTheme = KernelTests.Theme(app, 12)
@@ -333,6 +348,18 @@ Public Class KernelEditTests
         Assert.Equal("N1", KernelTests.Att(KernelTests.Geom(app, 4000001, 1050), "OOCObjectID"))
         Assert.Equal(49.0, KernelTests.Geom(app, 4000001, 1043).Area, 6)
         Assert.Contains("4000001:1043", drawn)
+    End Sub
+
+    <Fact>
+    Public Sub K11_Fault_LineLabelFollowsTheNewSegmentAngle()
+        Dim app As Application = Start()
+        app.GeomModifyEnable = False
+        app.GeomAdd(New OOCKernelMessage, 11, 9601, Ring(700, 700, 710, 710), New Collection)
+        app.GeomAnnotationAdd(New OOCKernelMessage, 11, 801, New TORTERIOArray From {New OOCGeomBaseXYZR(705, 705, 0, Math.PI / 4)})
+        KernelTests.HostOutput(Sub() app.GeomModified(New OOCKernelMessage, 11, 9601, Ring(700, 700, 700, 720), Nothing))
+        Dim label As OOCGeomBaseXYZR = KernelTests.Theme(app, 11).AnnotationObjects.Geom_GetByExternalID(801).Vertizes(0)
+        Assert.Equal(Math.PI / 2, label.Rotation, 6)
+        Assert.Equal(700.0, label.X, 6)
     End Sub
 
     <Fact>
@@ -494,6 +521,14 @@ Public Class KernelEditTests
     End Sub
 
     <Fact>
+    Public Sub K20_Fault_LabelWithALongIDMoves()
+        Dim app As Application = Start()
+        app.GeomAnnotationAdd(New OOCKernelMessage, 4000001, 5000000001L, Ring(30, 10))
+        KernelTests.HostOutput(Sub() Assert.Equal(2, app.GeomAnnotationModified(New OOCKernelMessage, 4000001, 5000000001L, Pnt(60, 5))))
+        Assert.Equal("5000000001", IDs(app.GetAnnotationsInPoly(4000001, 1050)))
+    End Sub
+
+    <Fact>
     Public Sub K21_GeomAnnotationRemoved_ByIDListAndPoint()
         Dim app As Application = Start()
         Dim th As cOOCTheme = KernelTests.Theme(app, 4000001)
@@ -514,12 +549,26 @@ Public Class KernelEditTests
         Next
         Dim pts As TORTERIOArray = app.getMissingAnnotationsCoords(4000001, {-10.0, -10.0}, {100.0, 100.0})
         Dim th As cOOCTheme = KernelTests.Theme(app, 4000001)
-        ' The window's own pieces outside every object (no attributes) get points too; only the objects' points are checked.
         Dim owners As List(Of Long) = pts.ToArray.Select(Function(p) app.GetElementsByPoint(th, CType(p, OOCGeomBaseXYZR))).Where(Function(h) h.Count > 0).Select(Function(h) CType(h(0), OOCGeomBase).ExternalID).OrderBy(Function(i) i).ToList
         Assert.Equal({1041L, 1043L, 1050L, 1061L, 1062L, 1070L, 1071L, 1080L, 1081L, 1082L}, owners)
+        Assert.Equal(owners.Count, pts.Count)
         Assert.Equal(7, app.Themes.Count)
         Assert.Equal("425,0", XY(app.getMissingAnnotationsCoords(11, {0.0, -10.0}, {1000.0, 100.0})))
         Assert.Null(app.getMissingAnnotationsCoords(4000001, {2000.0, 2000.0}, {2100.0, 2100.0}))
+    End Sub
+
+    <Fact>
+    Public Sub K23_Fault_TheWindowsOwnPiecesGetNoPoint()
+        ' Three boxes, the middle one labelled; the window cuts the first in half.
+        Dim app As Application = Start()
+        Dim th As cOOCTheme = KernelTests.Theme(app, 4000001)
+        For Each x As Integer In {700, 720, 740}
+            app.GeomAdd(New OOCKernelMessage, 4000001, 9700 + x, Ring(x, 700, x + 10, 700, x + 10, 710, x, 710), KernelTests.Atts("OOCObjectID", CStr(x)))
+        Next
+        app.GeomAnnotationAdd(New OOCKernelMessage, 4000001, 801, Ring(725, 705))
+        th.AnnotationObjects.Geom_GetByExternalID(801).TempStr = "V"
+        Dim pts As TORTERIOArray = app.getMissingAnnotationsCoords(4000001, {705.0, 695.0}, {760.0, 715.0})
+        Assert.Equal({"700", "740"}, pts.ToArray.Select(Function(p) KernelTests.Att(app.GetElementsByPoint(th, CType(p, OOCGeomBaseXYZR))(0), "OOCObjectID")).OrderBy(Function(a) a).ToArray)
     End Sub
 
     <Fact>

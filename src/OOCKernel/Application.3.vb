@@ -91,7 +91,8 @@ Partial Public Class Application
                         TryCast(tGeoms(anz), OOCGeom.OOCGeomBase).Attributes = CType(AttributeCols(anz), Collection)
                         TryCast(tGeoms(anz), OOCGeom.OOCGeomBase).IsChanged = True
 
-                        If Not VertizeArs Is Nothing AndAlso Not VertizeArs(anz) Is Nothing Then
+                        ' Lines get their new outline below, after their labels have read the old one.
+                        If Not VertizeArs Is Nothing AndAlso Not VertizeArs(anz) Is Nothing AndAlso tTheme.Type <> OOCThemeTypes.Arc Then
                             TryCast(tGeoms(anz), OOCGeom.OOCGeomBase).Vertizes = VertizeArs(anz)
                         End If
                         tmpArr.Add(tGeoms(anz))

@@ -202,9 +202,7 @@ Err_:
                 End If
                 If tTheme IsNot Nothing Then
                     If tTheme.AnnotationObjects IsNot Nothing Then
-                        ' The annotation ID is converted with CInt, so it must fit in Integer; an
-                        ' overflow ends in the catch and -1 is returned.
-                        tGeomBase = CType(tTheme.AnnotationObjects.Geom_GetByExternalID(CInt(AnnotationIDArr(i))), OOCGeomAnnotation)
+                        tGeomBase = CType(tTheme.AnnotationObjects.Geom_GetByExternalID(CLng(AnnotationIDArr(i))), OOCGeomAnnotation)
                         If tGeomBase IsNot Nothing Then
                             tGeomBase.IsChanged = True
                             If tResArr Is Nothing Then

@@ -271,6 +271,7 @@ Partial Public Module M_Math
             ExtentSorter(3) = UR.Y
             Dim clippingTheme As New cOOCTheme(CInt(-MABaseApp.GetNewObjID), "TempWindCutTheme", "", "", 3, ExtentSorter, Nothing)
             Dim tmpDrawEnable As Boolean = MABaseApp.GeomDrawEnable
+            Dim ObjOutlines As New TORTERIOArray
             MABaseApp.GeomDrawEnable = False
             For Each tgeom As OOCGeom.OOCGeomPoly In Objs
                 Dim FitAttributes As Boolean
@@ -281,6 +282,7 @@ Partial Public Module M_Math
                 End If
                 If FitAttributes Then
                     clippingTheme.GeomObject_Add(New OOCKernelMessage, MABaseApp.GetNewObjID, tgeom.Vertizes, tgeom.Attributes, MABaseApp.MaxBulgeDist)
+                    ObjOutlines.Add(tgeom.Vertizes)
                 End If
             Next
             Dim enclLinearRing As New TORTERIOArray
@@ -304,7 +306,12 @@ Partial Public Module M_Math
                             TmpAll.Add(tgeom)
                         End If
                     Else
-                        TmpAll.Add(tgeom)
+                        ' The window's own pieces have no attributes either; a piece counts only
+                        ' where its label point lies in one of the objects.
+                        Dim tAnnPnt As OOCGeom.OOCGeomBaseXYZR = GetPolyAnnpoint(tgeom.Vertizes, tgeom.ChildObjects)
+                        For Each tOutline As TORTERIOArray In ObjOutlines
+                            If tAnnPnt IsNot Nothing AndAlso PointInArea(tAnnPnt, tOutline) = 1 Then TmpAll.Add(tgeom) : Exit For
+                        Next
                     End If
 
                 End If

@@ -121,9 +121,13 @@ Partial Public Module M_Math
 
             ' tAngle comes from the MaxBuldgeErr given to GetSegmentedVertizes. Up to |Buldge| 1
             ' the branches take the sweep of at most PI between the two
-            ' angles; above 1 they take the complementary sweep of at least PI. The sign of Buldge
-            ' plays no part here; direction comes only from the angle difference.
-            If Math.Abs(Buldge) <= 1 Then 'postiv Bulge
+            ' angles; above 1 they take the complementary sweep of at least PI. Direction comes
+            ' from the angle difference, except for a half circle (|Buldge| 1), where both sweeps
+            ' are PI and the sign of Buldge decides: positive runs counter-clockwise from P1.
+            If Math.Abs(Buldge) = 1 Then
+                tCount = CInt(PI / tAngle)
+                If Buldge > 0 Then tAngle = -tAngle
+            ElseIf Math.Abs(Buldge) <= 1 Then 'postiv Bulge
                 If tStartingPnt - tNextPnt <= (PI) AndAlso tStartingPnt - tNextPnt > 0 Then 'same direction Positiv
                     ' CInt rounds to nearest. A quarter circle (1.5708) with tAngle 0.283 gives
                     ' 5.55, so tCount is 6 and up to 5 inner points are made.
