@@ -31,6 +31,15 @@ Public Class AreaJobsTests
     End Sub
 
     <Fact>
+    Public Sub K47_DissolveByAttributeNames_MergesPolygonsDifferingElsewhere()
+        ' 4101 and 4102 differ only in FileNameLocal.
+        Dim app As Application = KernelTests.StartKernel()
+        Dim th As cOOCTheme = KernelTests.Theme(app, 4000100)
+        KernelTests.HostOutput(Sub() app.DissolvePolys(Nothing, th.ID, {"Widmung", "OOCObjectID"}, False, Nothing))
+        Assert.Equal({800.0, 1200.0}, th.GeomObjects.Cast(Of OOCGeomBase).Select(Function(g) g.Area).OrderBy(Function(a) a).ToArray)
+    End Sub
+
+    <Fact>
     Public Sub W19_IslandPoints_AreTheUnsharedEdgesInsideTheOutline()
         Dim app As Application = KernelTests.StartKernel()
         Dim ids As New TORTERIOArray
@@ -47,6 +56,29 @@ Public Class AreaJobsTests
         Assert.Equal({"10 80-10 90", "10 90-20 90", "20 80-10 80", "20 90-20 80"}, edges.OrderBy(Function(e) e).ToArray)
         Assert.Contains("4 objects", host)
         Assert.Contains("colour 14", host)
+    End Sub
+
+    ''' <summary>Four rings framing the hole x+s..x+2s, y+s..y+2s, with vertices at the hole's corners.</summary>
+    Private Shared Function Frame(x As Double, y As Double, s As Double) As TORTERIOArray()
+        Return {KernelTests.Ring(x, y, x + 3 * s, y, x + 3 * s, y + s, x + 2 * s, y + s, x + s, y + s, x, y + s),
+                KernelTests.Ring(x, y + 2 * s, x + s, y + 2 * s, x + 2 * s, y + 2 * s, x + 3 * s, y + 2 * s, x + 3 * s, y + 3 * s, x, y + 3 * s),
+                KernelTests.Ring(x, y + s, x + s, y + s, x + s, y + 2 * s, x, y + 2 * s),
+                KernelTests.Ring(x + 2 * s, y + s, x + 3 * s, y + s, x + 3 * s, y + 2 * s, x + 2 * s, y + 2 * s)}
+    End Function
+
+    <Fact>
+    Public Sub K48_IslandPointsOfTwoThemesComeAsOnePairOfLists()
+        Dim app As Application = KernelTests.StartKernel()
+        app.GeomModifyEnable = False
+        For Each t As Integer() In {({3010000, 700}), ({12, 800})}
+            For Each r As TORTERIOArray In Frame(t(1), 700, 10)
+                app.GeomAdd(New OOCKernelMessage, t(0), app.GetNewObjID, r, KernelTests.Atts("OOCObjectID", "1"))
+            Next
+        Next
+        Dim res As TORTERIOArray = app.GetIslandPoints(New OOCKernelMessage, New TORTERIOArray From {3010000, 12}, True)
+        Assert.Equal(2, res.Count)
+        Assert.Equal(8, CType(res(0), TORTERIOArray).Count)
+        Assert.Equal(8, CType(res(1), TORTERIOArray).Count)
     End Sub
 
     <Fact>
@@ -105,6 +137,26 @@ Public Class AreaJobsTests
         Assert.Equal("C", KernelTests.Att(added, "Baulandreserve"))
         Assert.Equal("400010201", KernelTests.Att(added, "OOCObjectID"))
         Assert.Contains("4000001:" & added.ExternalID, host)
+    End Sub
+
+    <Fact>
+    Public Sub K49_InsertChildIslands_InsertsOnlyWhenAsked()
+        ' Beside 1080 and its hole: a parent whose four children ring a 20x20 hole.
+        Dim app As Application = KernelTests.StartKernel()
+        Dim th As cOOCTheme = KernelTests.Theme(app, 4000001)
+        app.GeomModifyEnable = False
+        app.GeomAdd(New OOCKernelMessage, 4000001, 9800, KernelTests.Ring(690, 690, 770, 690, 770, 770, 690, 770), KernelTests.Atts("OOCObjectID", "P"))
+        For Each r As TORTERIOArray In Frame(700, 700, 20)
+            app.GeomAdd(New OOCKernelMessage, 4000001, app.GetNewObjID, r, KernelTests.Atts("OOCObjectID", "C"))
+        Next
+        app.GeomModifyEnable = True
+        Dim count As Integer = th.GeomObjects.Count
+        Assert.Equal({100.0, 400.0}, Areas(app.InsertChildIslands(New OOCKernelMessage, 4000001, False)).Select(Function(a) Math.Abs(a)).OrderBy(Function(a) a).ToArray)
+        Assert.Equal(count, th.GeomObjects.Count)
+        Dim rings As TORTERIOArray = Nothing
+        KernelTests.HostOutput(Sub() rings = app.InsertChildIslands(New OOCKernelMessage, 4000001, True))
+        Assert.Equal(2, rings.Count)
+        Assert.Equal(count + 2, th.GeomObjects.Count)
     End Sub
 
     <Fact>
@@ -188,6 +240,23 @@ Public Class AreaJobsTests
         Assert.Equal({200.0, 1200.0}, Areas(app.GetDisolvedOutlineAttributeAr(Nothing, 4000001, 1060, withIslands)))
         ' The children of 1080 enclose a hole: their outline covers 400, the children 300.
         Assert.Equal({400.0}, Areas(app.GetChildDisolvedOutline(Nothing, 4000001, 1080, Nothing, True)))
+    End Sub
+
+    ''' <summary>9501 and 9502 side by side inside their parent 9500; inside IDs are given in hex.</summary>
+    <Fact>
+    Public Sub K32_K41_NeighbourIDsInsideAParent()
+        Dim app As Application = KernelTests.StartKernel()
+        app.GeomModifyEnable = False
+        app.GeomAdd(New OOCKernelMessage, 3010000, 9500, KernelTests.Ring(700, 700, 760, 700, 760, 740, 700, 740, 700, 700), KernelTests.Atts("OOCObjectID", "P"))
+        app.GeomAdd(New OOCKernelMessage, 3010000, 9501, KernelTests.Ring(710, 710, 720, 710, 720, 720, 710, 720, 710, 710), KernelTests.Atts("OOCObjectID", "X"))
+        app.GeomAdd(New OOCKernelMessage, 3010000, 9502, KernelTests.Ring(720, 710, 730, 710, 730, 720, 720, 720, 720, 710), KernelTests.Atts("OOCObjectID", "X"))
+        app.GeomModifyEnable = True
+        Dim tags As Func(Of Object, String()) = Function(v) CType(v, TORTERIOArray).Cast(Of OOCGeomBaseXYZR).Select(Function(p) p.TempStr).ToArray
+        Dim ring As TORTERIOArray = KernelTests.Ring(710, 710, 720, 710, 720, 720, 710, 720, 710, 710)
+        Assert.Equal({"9500", "9502", "9500", "9500", "9500"}, tags(app.getNeighboursIs2Poly(KernelTests.Theme(app, 3010000), ring, Hex(9501))))
+        Dim outline As TORTERIOArray = app.GetDisolvedOutline(Nothing, 3010000, 9501, KernelTests.Atts("OOCObjectID", "X"), True, True)
+        Assert.Equal(200.0, M_Math.CalcArea(outline(0)), 6)
+        Assert.All(tags(outline(0)), Sub(t) Assert.Equal("9500", t))
     End Sub
 
     <Fact>

@@ -496,11 +496,12 @@ ErrExit:
                     tColtCol = GetIslandMarkPoints(tTheme, WithoutOutlinePoints)
 
                     If tColRet Is Nothing Then
-                        ' The first theme's result becomes the accumulator, and later results are
-                        ' appended into that same collection.
+                        ' The first theme's result becomes the accumulator; later results add
+                        ' their start and end points to its two lists.
                         tColRet = tColtCol
                     Else
-                        TORTERIOArray.ArrayAdd(tColRet, tColtCol)
+                        TORTERIOArray.ArrayAdd(CType(tColRet(0), TORTERIOArray), CType(tColtCol(0), TORTERIOArray))
+                        TORTERIOArray.ArrayAdd(CType(tColRet(1), TORTERIOArray), CType(tColtCol(1), TORTERIOArray))
                     End If
                 Next
                 GeomTolerance = GeomTolerance * 10
@@ -588,7 +589,7 @@ ErrExit:
                         End If
                     End If
                 Next
-                MABaseApp.GeomAdd(msgid, ttmaplaycol, tExCol, tGeomCol, tattcol)
+                If doInsert Then MABaseApp.GeomAdd(msgid, ttmaplaycol, tExCol, tGeomCol, tattcol)
                 Return tGeomCol
 
 

@@ -139,12 +139,15 @@ Partial Public Module M_Math
     Public Function AddNeighborIDs2Poly(ttheme As cOOCTheme, tpoly As OOCGeom.OOCGeomPoly) As OOCGeom.OOCGeomPoly
         ' tpoly muss ggf in die tmptheme ubernommen sein.. evtl quelle der möglichen instabilitäten
         Dim tmpNeighbors As TORTERIOArray = CalcNeighbours(tpoly, ttheme.GeomObjects, Nothing, 1,, True, tpoly.TempStr)
+        ' Read before the loop: the first read looks the parents up, which writes back into
+        ' tpoly.Vertizes.
+        Dim tParent As OOCGeom.OOCGeomPoly = tpoly.SmallestParent
         For Each tVert As OOCGeom.OOCGeomBaseXYZR In tpoly.Vertizes
             ' Appending "" makes a Nothing TempStr count as blank. Vertices that already have a
             ' value keep it, and tpoly is changed in place.
             If (tVert.TempStr & "").Trim.Length = 0 Then
-                If tpoly.SmallestParent IsNot Nothing Then
-                    tVert.TempStr = tpoly.SmallestParent.ExternalID.ToString
+                If tParent IsNot Nothing Then
+                    tVert.TempStr = tParent.ExternalID.ToString
                 End If
             End If
         Next

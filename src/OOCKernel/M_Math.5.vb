@@ -45,8 +45,8 @@ Partial Public Module M_Math
 				Dim ComparewithID As Boolean = False
 				If WriteNeiIds Then
 					' Both sides are wrapped in semicolons so that ID 1 does not match inside
-					' "3;12".
-					If (";" & InnerIDs & ";").IndexOf(";" & tNeigbour.ExternalID & ";") >= 0 Then ComparewithID = True
+					' "3;12". The IDs are listed in hex, as the dissolve lists them.
+					If (";" & InnerIDs & ";").IndexOf(";" & Hex(tNeigbour.ExternalID) & ";") >= 0 Then ComparewithID = True
 				End If
 
 				If WriteNeiIds = False OrElse (WriteNeiIds AndAlso ComparewithID = False) Then

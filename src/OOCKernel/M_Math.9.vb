@@ -528,8 +528,8 @@ Partial Public Module M_Math
                         ' error message below.
                         Dim tAttsColLen As Integer = AttNames.Length
                         For x As Integer = 0 To tAttsColLen - 1
-                            ' Keyed by attribute name, so a name repeated in AttNames raises.
-                            tAtts.Add(TryCast(tOriPolysRem(0), OOCGeom.OOCGeomPoly).Attributes.Item(AttNames(x).ToString), AttNames(x).ToString)
+                            ' Keyed as attribute collections are, so a name repeated in AttNames raises.
+                            tAtts.Add(TryCast(tOriPolysRem(0), OOCGeom.OOCGeomPoly).Attributes.Item(CKP & AttNames(x).ToString), CKP & AttNames(x).ToString)
                         Next
                     Else
                         tAtts = TryCast(tOriPolysRem(0), OOCGeom.OOCGeomPoly).Attributes
