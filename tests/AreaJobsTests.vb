@@ -218,6 +218,21 @@ Public Class AreaJobsTests
     End Sub
 
     <Fact>
+    Public Sub K52_TmpThemeSplit_ReassignsOnlyWhatLiesUnderThePlan()
+        ' A planning box inside 9301 on its edge to 9302.
+        Dim app As Application = KernelTests.StartKernel()
+        app.GeomModifyEnable = False
+        app.GeomAdd(New OOCKernelMessage, 4000001, 9301, KernelTests.Ring(700, 700, 760, 700, 760, 740, 700, 740), KernelTests.Atts("OOCObjectID", "B"))
+        app.GeomAdd(New OOCKernelMessage, 4000001, 9302, KernelTests.Ring(760, 700, 780, 700, 780, 740, 760, 740), KernelTests.Atts("OOCObjectID", "N"))
+        app.GeomAdd(New OOCKernelMessage, 4000650, 9303, KernelTests.Ring(740, 710, 760, 710, 760, 730, 740, 730), KernelTests.Atts("OOCObjectID", "400065002"))
+        app.GeomModifyEnable = True
+        KernelTests.HostOutput(Sub() app.TmpThemeSplit(4000650, New TORTERIOArray, 4000001, KernelTests.Atts("OOCObjectID", "D")))
+        Dim th As cOOCTheme = KernelTests.Theme(app, 4000001)
+        Dim at As Func(Of Double, Double, String) = Function(x, y) KernelTests.Att(app.GetElementsByPoint(th, New OOCGeomBaseXYZR(x, y, 0))(0), "OOCObjectID")
+        Assert.Equal({"D", "B", "N", "400010203"}, {at(750, 720), at(720, 720), at(770, 720), at(45, 10)})
+    End Sub
+
+    <Fact>
     Public Sub K34_FindDoublePolys_ReportsOverlapsButNotChildren()
         Dim app As Application = KernelTests.StartKernel()
         Assert.Empty(app.FindDoublePolys(4000001))

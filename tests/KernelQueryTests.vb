@@ -266,7 +266,8 @@ Public Class KernelQueryTests
         Add(app, 22, 11, R(90, 90, 95, 95))
         Assert.Equal(0, app.GISArcCut(New OOCKernelMessage, 22, 5, New OOCGeomBaseXYZR(15, 0, 0), Nothing))
         Assert.Equal("0 0;10 0;15 0", Pts(KernelTests.Geom(app, 22, 5).Vertizes))
-        Assert.Equal("15 0;20 0;30 0", Pts(KernelTests.Geom(app, 22, -5).Vertizes))
+        Dim piece As OOCGeomBase = KernelTests.Theme(app, 22).GeomObjects.Cast(Of OOCGeomBase).Single(Function(g) g.ExternalID < 0)
+        Assert.Equal("15 0;20 0;30 0", Pts(piece.Vertizes))
         Dim ids As New TORTERIOArray : ids.Add(9L) : ids.Add(10L) : ids.Add(11L)
         Assert.Equal(0, app.GISArcConnect(New OOCKernelMessage, 22, ids, 0.5))
         Assert.Equal("30 8;40 8;50 8", Pts(KernelTests.Geom(app, 22, 9).Vertizes))
@@ -274,9 +275,24 @@ Public Class KernelQueryTests
         Assert.NotNull(KernelTests.Geom(app, 22, 11))
         Dim out As String = pHost.ToString
         Assert.Contains("DRAW msg", out)
-        Assert.Contains("1 objects [22:-5] rep 1", out)
+        Assert.Contains("1 objects [22:" & piece.ExternalID & "] rep 1", out)
         Assert.Contains("DELETE msg", out)
         Assert.Contains("1 objects [22:10]", out)
+    End Sub
+
+    ''' <summary>The second cut gave its piece the ID -9102 again: the piece was in no theme.</summary>
+    <Fact>
+    Public Sub K43_SecondCutOfAnArcKeepsAllThreePieces()
+        Dim app As Application = Nothing
+        KernelTests.HostOutput(Sub() app = KernelTests.StartKernel())
+        Add(app, 11, 9102, R(800, 700, 900, 700))
+        KernelTests.HostOutput(Sub()
+                                   Assert.Equal(0, app.GISArcCut(New OOCKernelMessage, 11, 9102, New OOCGeomBaseXYZR(830, 700, 0), Nothing))
+                                   Assert.Equal(0, app.GISArcCut(New OOCKernelMessage, 11, 9102, New OOCGeomBaseXYZR(815, 700, 0), Nothing))
+                               End Sub)
+        Dim pieces As List(Of String) = KernelTests.Theme(app, 11).GeomObjects.Cast(Of OOCGeomBase).Where(Function(g) g.Vertizes(0).X >= 800).Select(Function(g) Pts(g.Vertizes)).ToList
+        pieces.Sort()
+        Assert.Equal({"800 700;815 700", "815 700;830 700", "830 700;900 700"}, pieces.ToArray)
     End Sub
 
     ''' <summary>LineCut reported a cut for a point off the arc: the arc lost its vertices and an empty arc was added.</summary>
@@ -286,7 +302,7 @@ Public Class KernelQueryTests
         Add(app, 22, 8, R(0, 8, 10, 8, 20, 8))
         Assert.Equal(0, app.GISArcCut(New OOCKernelMessage, 22, 8, New OOCGeomBaseXYZR(50, 50, 0), Nothing))
         Assert.Equal("0 8;10 8;20 8", Pts(KernelTests.Geom(app, 22, 8).Vertizes))
-        Assert.Null(KernelTests.Geom(app, 22, -8))
+        Assert.Equal(1, KernelTests.Theme(app, 22).GeomObjects.Count)
     End Sub
 
     ''' <summary>
@@ -315,6 +331,20 @@ Public Class KernelQueryTests
         Dim out As String = pHost.ToString
         Assert.Contains("1 objects [21:3]", out)
         Assert.Contains("1 objects [21:1]", out)
+    End Sub
+
+    ''' <summary>The third ID was merged with the second after the second had gone into the first pair's polygon.</summary>
+    <Fact>
+    Public Sub K46_ThreePolygonsInARowBecomeOne()
+        Dim app As Application = Nothing
+        KernelTests.HostOutput(Sub() app = KernelTests.StartKernel())
+        Add(app, 4000001, 9221, R(700, 700, 720, 700, 720, 720, 700, 720))
+        Add(app, 4000001, 9222, R(720, 700, 750, 700, 750, 720, 720, 720))
+        Add(app, 4000001, 9223, R(750, 700, 770, 700, 770, 720, 750, 720))
+        KernelTests.HostOutput(Sub() app.GISPolyConnect(New OOCKernelMessage, 4000001, New TORTERIOArray From {9221L, 9222L, 9223L}))
+        Dim merged As OOCGeomBase = KernelTests.Theme(app, 4000001).GeomObjects.Cast(Of OOCGeomBase).Single(Function(g) g.Vertizes(0).X >= 700)
+        Assert.Equal(1400.0, merged.Area, 6)
+        Assert.Equal("9221", KernelTests.Att(merged, "OOCObjectID"))
     End Sub
 
     ''' <summary>RedrawParent added the grandparent to the list being enumerated (InvalidOperationException).</summary>

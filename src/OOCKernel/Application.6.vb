@@ -789,8 +789,8 @@ Error_Handler:
         If Not liTheme Is Nothing Then
             orgArc = CType(liTheme.GeomObjects.Geom_GetByExternalID(ExternalID), OOCGeomArc)
             If Not orgArc Is Nothing Then
-                ' The new arc gets the negated ExternalID of the original, e.g. 42 gives -42.
-                newArc = New OOCGeomArc(liTheme, -orgArc.ExternalID, New TORTERIOArray, orgArc.Attributes)
+                ' The new arc gets a new negative ID, as new objects do.
+                newArc = New OOCGeomArc(liTheme, -GetNewObjID(), New TORTERIOArray, orgArc.Attributes)
                 ' Without Pnt2 the cut is made at a single point; the copy takes only X, Y and Z
                 ' from Pnt1.
                 If Pnt2 Is Nothing Then

@@ -284,7 +284,7 @@ ErrExit:
 
         Dim tTheme As cOOCTheme = pThemes.Theme_GetByID(ThemeID)
 
-        ' IDs are merged pairwise in list order: entry i with entry i+1.
+        ' IDs are merged pairwise in list order: entry i, or the poly it went into, with entry i+1.
         If Not tTheme Is Nothing AndAlso ExternalIDs.Count > 1 Then
             Dim tOld_Main_Poly As OOCGeomPoly
             Dim tOld_Sub_Poly As OOCGeomPoly
@@ -296,6 +296,8 @@ ErrExit:
 
             For i = 0 To ExternalIDs.Count - 2
                 tOld_Main_Poly = CType(tTheme.GeomObjects.Geom_GetByExternalID(CLng(ExternalIDs(i))), OOCGeomPoly)
+                ' A poly merged by the previous pair is gone; the merged poly takes its place.
+                If tOld_Main_Poly Is Nothing Then tOld_Main_Poly = tNew_Poly
                 tOld_Sub_Poly = CType(tTheme.GeomObjects.Geom_GetByExternalID(CLng(ExternalIDs(i + 1))), OOCGeomPoly)
 
                 ' If one poly lies inside the other, the inner one is deleted and no new shape is

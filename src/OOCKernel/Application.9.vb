@@ -73,8 +73,8 @@ Namespace OOCKernel
 					' Polylines whose attributes match the theme's standard values do not cause a
 					' reassignment.
 					If M_Math.MatchAttributes(GeomObjTemp.Attributes, ThemeTemp.StandardValCol) = False Then
-						'Gibt es Bestandsobjekte mit Durchschnitt zur Polyline?
-						Dim DestGeomObjects As TORTERIOArray = ThemeDest.GeomObjects.GetObjsByPolygonCrossing(GeomObjTemp.Vertizes)
+						' Dest objects lying in or on the polyline's area: the pieces the cut left under it.
+						Dim DestGeomObjects As TORTERIOArray = ThemeDest.GeomObjects.GetObjsByPolygon(GeomObjTemp.Vertizes)
 						If Not DestGeomObjects Is Nothing AndAlso DestGeomObjects.Count > 0 Then
 							' An object crossed by several polylines is added once for each of
 							' them.
