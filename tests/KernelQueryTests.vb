@@ -434,6 +434,27 @@ Public Class KernelQueryTests
         Assert.StartsWith("TORTERIO_VBExtender SyntaxError at 'VBX_iif' (missing matching bracket", M_FormulaEvalVB.OOCFormulaEval("1+VBX_iif(1=1,2,3"))
     End Sub
 
+    ''' <summary>OOCFormulaEval with a time limit: a hang fails the test instead of stalling the run.</summary>
+    Private Shared Function EvalVB(FormulaStr As String) As String
+        Dim res As String = Nothing
+        Dim t As New Threading.Thread(Sub() res = M_FormulaEvalVB.OOCFormulaEval(FormulaStr)) With {.IsBackground = True}
+        t.Start()
+        Assert.True(t.Join(10000), "no answer within 10 s: " & FormulaStr)
+        Return res
+    End Function
+
+    ''' <summary>The blank after a comma or bracket stayed on the parameter: the VBX_ call failed and was evaluated again for ever.</summary>
+    <Fact>
+    Public Sub K53_VBXCallWithBlanksAfterCommasAndBrackets()
+        Assert.Equal("""Nr. 12""", EvalVB("""Nr. "" & VBX_StringPart(""A-12-B"", 1, ""-"")"))
+        Assert.Equal("x12", EvalVB("""x"" & VBX_TNR( ""a12"")"))
+    End Sub
+
+    <Fact>
+    Public Sub K53_SyntaxErrorInAVBXArgumentComesBack()
+        Assert.StartsWith("TORTERIO_VBExtender SyntaxError", EvalVB("""x"" & VBX_TNR(""a12"" ""b"")"))
+    End Sub
+
     <Fact>
     Public Sub K54_EditorPicksHighlight()
         Dim app As Application = Kernel()

@@ -219,12 +219,17 @@ Namespace OOCKernel
 
                             If ParamList IsNot Nothing AndAlso ParamList.GetUpperBound(0) >= 0 Then
                                 For i As Integer = 0 To ParamList.GetUpperBound(0)
-                                    ParamList(i) = evalVBExtenderFunctions(ParamList(i))
+                                    ParamList(i) = evalVBExtenderFunctions(ParamList(i).Trim)
                                 Next
 
                                 Dim VBXfuncValue As String = evalVBExtenderFunctions(FuncNameStr & "(" & Join(ParamList, ",") & ")").ToString
 
-                                RetStr = evalVBExtenderFunctions(Part1 & VBXfuncValue & Part3)
+                                'Fehlertext zurückgeben: in die Formel eingesetzt würde sein VBX-Aufruf wieder ausgewertet
+                                If VBXfuncValue.StartsWith("TORTERIO_VBExtender SyntaxError") Then
+                                    RetStr = VBXfuncValue
+                                Else
+                                    RetStr = evalVBExtenderFunctions(Part1 & VBXfuncValue & Part3)
+                                End If
                             Else
                                 RetStr = "TORTERIO_VBExtender SyntaxError at '" & FuncNameStr & "' (missing parameter in '" & FormulaStr & "')"
                             End If
