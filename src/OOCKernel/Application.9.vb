@@ -76,14 +76,14 @@ Namespace OOCKernel
 						' Dest objects lying in or on the polyline's area: the pieces the cut left under it.
 						Dim DestGeomObjects As TORTERIOArray = ThemeDest.GeomObjects.GetObjsByPolygon(GeomObjTemp.Vertizes)
 						If Not DestGeomObjects Is Nothing AndAlso DestGeomObjects.Count > 0 Then
-							' An object crossed by several polylines is added once for each of
+							' An object lying under several polylines is added once for each of
 							' them.
 							For Each GeomObjDest As OOCGeomPoly In DestGeomObjects
 								If GeomObjTemp.ChildObjects Is Nothing OrElse GeomObjTemp.ChildObjects.Count = 0 Then
 									ExternalIDsForReassign.Add(GeomObjDest.ExternalID)
 									ExternalAttributesForAssign.Add(DestAttributes)
 								Else
-									' If a child object of the polyline lies in or on the crossed
+									' If a child object of the polyline lies in or on the found
 									' object, that object keeps its attributes.
 									Dim hasBlindCrossing As Boolean = False
 									'Prüfen ob man in ein Blindobjekt geschnitten hat
