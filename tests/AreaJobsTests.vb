@@ -257,6 +257,20 @@ Public Class AreaJobsTests
         Assert.Equal({400.0}, Areas(app.GetChildDisolvedOutline(Nothing, 4000001, 1080, Nothing, True)))
     End Sub
 
+    ''' <summary>With attributes, a lone differing child was dropped and a lone matching child came back.</summary>
+    <Fact>
+    Public Sub K41_ChildOutlineWithAttributesIsThatOfTheDifferingChildren()
+        Dim app As Application = KernelTests.StartKernel()
+        app.GeomModifyEnable = False
+        app.GeomAdd(New OOCKernelMessage, 3010000, 9500, KernelTests.Ring(700, 700, 760, 700, 760, 740, 700, 740), KernelTests.Atts("OOCObjectID", "P"))
+        app.GeomAdd(New OOCKernelMessage, 3010000, 9501, KernelTests.Ring(710, 710, 720, 710, 720, 720, 710, 720), KernelTests.Atts("OOCObjectID", "X"))
+        app.GeomAdd(New OOCKernelMessage, 3010000, 9502, KernelTests.Ring(730, 710, 745, 710, 745, 720, 730, 720), KernelTests.Atts("OOCObjectID", "Y"))
+        app.GeomAdd(New OOCKernelMessage, 3010000, 9600, KernelTests.Ring(800, 700, 860, 700, 860, 740, 800, 740), KernelTests.Atts("OOCObjectID", "P"))
+        app.GeomAdd(New OOCKernelMessage, 3010000, 9601, KernelTests.Ring(810, 710, 820, 710, 820, 720, 810, 720), KernelTests.Atts("OOCObjectID", "X"))
+        Assert.Equal({150.0}, Areas(app.GetChildDisolvedOutline(Nothing, 3010000, 9500, KernelTests.Atts("OOCObjectID", "X"))))
+        Assert.Null(app.GetChildDisolvedOutline(Nothing, 3010000, 9600, KernelTests.Atts("OOCObjectID", "X")))
+    End Sub
+
     ''' <summary>9501 and 9502 side by side inside their parent 9500; inside IDs are given in hex.</summary>
     <Fact>
     Public Sub K32_K41_NeighbourIDsInsideAParent()

@@ -116,6 +116,24 @@ Public Class KernelEditTests
         Assert.Null(TORTERIOArray.Theme_GetByID(app.Themes, 51))
     End Sub
 
+    ''' <summary>A removed theme stayed in the key and name tables, ChangeKey skipped themes and threw on a list without tree.</summary>
+    <Fact>
+    Public Sub K2_Fault_RemoveAndChangeKeyKeepTheKeyTablesInStep()
+        Dim app As Application = Start()
+        Dim th As cOOCTheme = KernelTests.Theme(app, 12)
+        app.Themes.Remove(th)
+        Assert.Null(KernelTests.Theme(app, 12))
+        Assert.Null(app.Themes.Theme_GetByName(th.Name))
+        Assert.Equal(0, app.ThemeAdd(New OOCKernelMessage, 12, th.Name, "d", "g", 3, New Double() {0, 0, 1000, 1000}, "L", -1, Nothing))
+        Assert.Same(KernelTests.Theme(app, 12), app.Themes.Theme_GetByName(th.Name))
+        app.Themes.ChangeKey("TORTERIOKey_13", "TORTERIOKey_99")
+        Assert.Equal(13, app.Themes.Theme_GetByKey("TORTERIOKey_99").ID)
+        Assert.Null(app.Themes.Theme_GetByKey("TORTERIOKey_13"))
+        Dim list As New TORTERIOArray From {New OOCGeomPoly(Nothing, 5, Ring(0, 0, 1, 0, 1, 1), Nothing, 0)}
+        list.ChangeKey("TORTERIOKey_5", "TORTERIOKey_6")
+        Assert.Equal(6L, list.Geom_GetByKey("TORTERIOKey_6").ExternalID)
+    End Sub
+
     <Fact>
     Public Sub K3_KernelSwitches()
         Dim app As Application = Start()

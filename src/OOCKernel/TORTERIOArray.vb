@@ -283,7 +283,7 @@ Namespace OOCKernel
                         Call Me.TreeRemoveElement(obj, pTopNode)
                     End If
                     Call pKeyTable.Remove(CType(obj, OOCGeom.OOCGeomBase).Key)
-                Case "OOCTHEME"
+                Case "COOCTHEME"
                     Call pKeyTable.Remove(CType(obj, cOOCTheme).Key)
                     Call pThemeNameTable.Remove(CType(obj, cOOCTheme).Name.ToUpper)
             End Select
@@ -326,15 +326,17 @@ Namespace OOCKernel
                         CType(tTmpObject, OOCGeom.OOCGeomBase).ExternalID = OOCGeom.OOCGeomBase.Key_to_ExternalID(NewKey)
 
                         Dim tObj As OOCGeom.OOCGeomBase = Me.Geom_GetByKey(OldKey)
-                        ' The element is moved in the tree and its external number is taken from
-                        ' the new key before the key table is rewritten. Geom_GetByKey(OldKey)
-                        ' still resolves at this point because the old key is removed only
-                        ' afterwards.
-                        Call Me.TreeRemoveElement(tObj, pTopNode)
-                        Call Me.TreeELAdd(Me.pTopNode, tObj)
+                        ' The element is moved in the tree, if one is built, and its external
+                        ' number is taken from the new key before the key table is rewritten.
+                        ' Geom_GetByKey(OldKey) still resolves at this point because the old key
+                        ' is removed only afterwards.
+                        If Me.TreeBuilt Then
+                            Call Me.TreeRemoveElement(tObj, pTopNode)
+                            Call Me.TreeELAdd(Me.pTopNode, tObj)
+                        End If
                         Call pKeyTable.Remove(OldKey)
                         Call pKeyTable.Add(NewKey, tTmpObject)
-                    Case "OOCTHEME"
+                    Case "COOCTHEME"
                         Call pKeyTable.Remove(OldKey)
                         Call pKeyTable.Add(NewKey, tTmpObject)
                 End Select

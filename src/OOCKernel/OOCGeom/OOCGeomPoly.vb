@@ -93,8 +93,7 @@ Namespace OOCKernel.OOCGeom
 
         End Property
         ''' <summary>
-        ''' Unlike the overload above, this reads MyBase.ChildObjects, which skips the lazy rebuild
-        ''' and tests whatever list was last stored.
+        ''' As the overload above, with the attributes given as one Collection.
         ''' </summary>
         Default Public ReadOnly Property ChildObjectsFiltered(ByVal AttributeColAr As Collection) As TORTERIOArray
 
@@ -104,7 +103,7 @@ Namespace OOCKernel.OOCGeom
 
                 TempChilds = GetChildsAndChildChilds()
                 TResultClz = New TORTERIOArray
-                If MyBase.ChildObjects IsNot Nothing AndAlso MyBase.ChildObjects.Count > 0 Then
+                If ChildObjects IsNot Nothing AndAlso ChildObjects.Count > 0 Then
 
                     For Each tPolu As OOCGeomPoly In TempChilds
                         If Not MatchAttributes(AttributeColAr, tPolu.Attributes) Then
@@ -115,7 +114,7 @@ Namespace OOCKernel.OOCGeom
                     TResultClz = removechildsfromList(TResultClz)
                     Return TResultClz
                 Else
-                    Return MyBase.ChildObjects
+                    Return ChildObjects
                 End If
             End Get
 
@@ -589,14 +588,14 @@ Namespace OOCKernel.OOCGeom
 
                 Next
                 ' Clears the marks set during grouping so later callers do not see them.
-                For Each TPoly As OOCGeomPoly In ChildObjects
+                For Each TPoly As OOCGeomPoly In tchildColz
                     TPoly.TempStr = ""
                 Next
 
 
-            ElseIf ChildObjects.Count = 1 Then
+            ElseIf tchildColz.Count = 1 Then
                 tResult = New TORTERIOArray
-                tResult.Add(CType(ChildObjects(0), OOCGeomPoly).Vertizes)
+                tResult.Add(CType(tchildColz(0), OOCGeomPoly).Vertizes)
             End If
             Return tResult
         End Function

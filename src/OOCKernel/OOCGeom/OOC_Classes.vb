@@ -343,7 +343,7 @@ Public Class OOCGeomBase
             Return Nothing
         End Get
         Set(ByVal value As TORTERIOArray)
-            pAnnotationObjects = LabelObjects
+            pAnnotationObjects = value
         End Set
     End Property
     ''' <summary>
