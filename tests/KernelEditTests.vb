@@ -264,6 +264,32 @@ Public Class KernelEditTests
     End Sub
 
     <Fact>
+    Public Sub K9_Fault_EveryPieceOfTheNewAreaIsCutByTheNextNeighbour()
+        ' The box 9902 splits the new area in three; the U 9903 under it reaches into the pieces left
+        ' and right of it. The left piece kept the U's corner: 6 cells in two pieces.
+        Dim app As Application = Start()
+        Dim th As cOOCTheme = KernelTests.Theme(app, 4000001)
+        app.GeomModifyEnable = False
+        app.GeomAdd(New OOCKernelMessage, 4000001, 9901, Ring(710, -1, 715, -1, 715, 15, 710, 15), New Collection)
+        app.GeomAdd(New OOCKernelMessage, 4000001, 9902, Ring(702, -5, 728, -5, 728, 2, 720, 2, 720, -2, 705, -2, 705, 2, 702, 2), New Collection)
+        app.GeomModifyEnable = True
+        KernelTests.HostOutput(Sub() app.GeomAdd(New OOCKernelMessage, 4000001, 9903, Ring(700, 0, 730, 0, 730, 10, 700, 10), KernelTests.Atts("OOCObjectID", "N")))
+        Dim pieces As List(Of OOCGeomPoly) = InWindow(th, 700, 730)
+        Assert.Equal(0, Overlap(pieces, 700, 730, -5, 15))
+        Assert.Equal(430.0, pieces.Sum(Function(p) p.Area), 6)
+    End Sub
+
+    <Fact>
+    Public Sub K9_Fault_FigureEightKeepsBothLoops()
+        ' The loops run opposite ways and cancel out (area 0, nothing added); the rebuilt outline
+        ' without the crossing was thrown away.
+        Dim app As Application = Start()
+        app.DoSelfCut = False
+        Assert.Equal(1, app.GeomAdd(New OOCKernelMessage, 12, 9601, Ring(700, 0, 705, 5, 710, 10, 710, 0, 705, 5, 700, 10, 700, 0), New Collection))
+        Assert.Equal(50.0, InWindow(KernelTests.Theme(app, 12), 700, 710).Single.Area, 6)
+    End Sub
+
+    <Fact>
     Public Sub K9_Fault_PointInAreaOnTheBoundaryDoesNotDependOnRingDirection()
         Dim ccw As TORTERIOArray = Ring(700, 0, 720, 0, 720, 20, 700, 20, 700, 0)
         Dim cw As TORTERIOArray = Ring(700, 0, 700, 20, 720, 20, 720, 0, 700, 0)

@@ -154,6 +154,22 @@ Public Class KernelQueryTests
         Assert.Equal({"", "2", "", "1", ""}, ids.ToArray)
     End Sub
 
+    ''' <summary>
+    ''' Two steps out, box 4 (above 1 and 2, touching 2 only) was marked as visited from 1, so the
+    ''' step from 2 and every later search skipped it; the second step also raised (list changed
+    ''' while read) and gave Nothing.
+    ''' </summary>
+    <Fact>
+    Public Sub K32_NeighboursTwoStepsOutAndAfterwards()
+        Dim app As Application = Kernel()
+        Add(app, 21, 1, R(0, 0, 10, 0, 10, 10, 0, 10))
+        Add(app, 21, 2, R(10, 0, 20, 0, 20, 10, 10, 10))
+        Add(app, 21, 4, R(20, 0, 30, 0, 30, 20, 0, 20, 0, 12, 20, 12))
+        Dim objs As TORTERIOArray = KernelTests.Theme(app, 21).GeomObjects
+        Assert.Equal("1,2,4", IDs(M_Math.CalcNeighbours(objs.Geom_GetByExternalID(1), objs, Nothing, 2)))
+        Assert.Equal("1,4", IDs(M_Math.CalcNeighbours(objs.Geom_GetByExternalID(2), objs)))
+    End Sub
+
     ''' <summary>A run joined to the first one held the joint vertex twice.</summary>
     <Fact>
     Public Sub K33_FreeEdgeRunsOfARing()
@@ -199,6 +215,13 @@ Public Class KernelQueryTests
         Assert.Equal("0 -2;10 -2;20 -2", Pts(app.GetArcOffset(Nothing, R(0, 0, 10, 0, 20, 0), 2)))
         Assert.Equal("0 2;10 2;20 2", Pts(app.GetArcOffset(Nothing, R(0, 0, 10, 0, 20, 0), -2)))
         Assert.Equal("8 10;8 2;0 2", Pts(app.GetArcOffset(Nothing, R(10, 10, 10, 0, 0, 0), 2)))
+    End Sub
+
+    ''' <summary>With the second leg at the larger angle the bisector point went behind the corner (-20,-20).</summary>
+    <Fact>
+    Public Sub K38_BisectorPointLiesInTheAngleAtLengthFromBothLegs()
+        Dim corner As New OOCGeomBaseXYZR(0, 0, 0)
+        Assert.Equal("20 20", Pts({M_Math.AngleSymetrale(corner, New OOCGeomBaseXYZR(10, 0, 0), New OOCGeomBaseXYZR(0, 10, 0), 20, True)}))
     End Sub
 
     ''' <summary>GetPointPosition put a point behind and left of a line heading 225° on its right side.</summary>

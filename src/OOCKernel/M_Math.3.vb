@@ -131,6 +131,8 @@ exl:
         Dim p1x, p1y, p3x, p3y As Double
 
         ExtsCompInArea = True
+        p1x = InnerareaExts(0).X : p1y = InnerareaExts(0).Y
+        p3x = InnerareaExts(1).X : p3y = InnerareaExts(1).Y
 
         If PointInArea(New OOCGeom.OOCGeomBaseXYZR(p1x, p1y, 0), Outerarea) = 0 Then
             ExtsCompInArea = False
@@ -632,7 +634,7 @@ exl:
         ' Length unchanged.
         If Normal Then
             Dim tfak As Double
-            tfak = Math.Sin(CType(rAngle - rAngle2, Double))
+            tfak = Math.Abs(Math.Sin(CType(rAngle - rAngle2, Double)))
             If Math.Abs(tfak) > 0 Then Length = Length / tfak
         End If
 

@@ -58,16 +58,16 @@ Partial Public Module M_Math
 					If TestCutArea Then
 						For i As Int32 = 0 To tBase.Vertizes.Count - 2
 							For j As Int32 = 0 To tNeigbour.Vertizes.Count - 2
-								' Visited mark for the recursive pass. It is set on every
-								' neighbour whose box overlaps, even one with no shared vertex, so
-								' deeper calls skip it. A negative depth never counts down to 1,
-								' so recursion then runs until no unmarked neighbour is left.
-								If depth > 1 Or depth < 0 Then tNeigbour.TempStr = calcState
 								' The last vertex is never compared, which keeps i+1 and j+1 in
 								' range.
 								If GetDist2d(tBase.Vertizes(i), tNeigbour.Vertizes(j)) < _
 								   MABaseApp.GeomTolerance Then
 
+									' Visited mark for the recursive pass, set only on a neighbour
+									' sharing a vertex, so deeper calls skip it. A negative depth
+									' never counts down to 1, so recursion then runs until no
+									' unmarked neighbour is left.
+									If depth > 1 Or depth < 0 Then tNeigbour.TempStr = calcState
 									foundPoint = True
 									If WriteNeiIds Then
 										' An edge counts as shared when the next base vertex
@@ -104,7 +104,7 @@ Partial Public Module M_Math
 		If NMAr.Count > 0 Then
 			tResult = NMAr
 			If depth > 1 Or depth < 0 Then
-				For Each tmp As OOCGeomPoly In tResult
+				For Each tmp As OOCGeomPoly In tResult.ToArray
 					NMAr = Nothing
 					NMAr = CalcNeighbours(tmp, tGeomObjects, AttributesMatch, depth - 1, MatchingAttributes, False, "")
 					If NMAr IsNot Nothing Then TORTERIOArray.ArrayAdd(tResult, NMAr)

@@ -444,10 +444,11 @@ OOPS:
                 TORTERIOMessaging.MessageAdd2("Loop konnte nicht gefunden werden.")
                 Return Vertizes
             End If
-            ' The rebuilt outline is kept only if its turning is smaller. Otherwise the original
-            ' is searched again, and the X marks steer that search to another pair.
+            ' The rebuilt outline is kept if it has no loop left or its turning is smaller.
+            ' Otherwise the original is searched again, and the X marks steer that search to
+            ' another pair.
             Dim tval2 As Double = Loop_Val(retArea)
-            If CmpVal(tval1, PI2) Then
+            If CmpVal(tval2, PI2) Then
                 'No Loop
                 Return retArea
             ElseIf tval2 < tval1 Then

@@ -300,6 +300,8 @@ Partial Public Module M_Math
                                     tPolysCopy.Remove(uCUtPly)
                                 End If
                                 newAreas.RemoveAt(j1)
+                                ' The next area has moved into slot j1; it is cut in the next pass.
+                                j1 -= 1
                                 DidCutting = True
                                 For Each vctChildBho As TORTERIOArray In newPolysTmp
                                     tPolysCopy2 = Nothing
