@@ -254,6 +254,13 @@ Public Class KernelQueryTests
         Next
     End Sub
 
+    ''' <summary>M1: the chain ran straight through a notch; crossings with level or upright edges went unseen.</summary>
+    <Fact>
+    Public Sub M1_CenterLineGoesRoundANotch()
+        Dim notched As TORTERIOArray = R(0, 0, 100, 0, 100, 20, 51, 20, 51, 5, 49, 5, 49, 20, 0, 20, 0, 0)
+        Assert.Equal("100 10;90 10;61 10;53.5 2.5;46.5 2.5;39 10;10 10;0 10", Pts(M_Math.CenterLine(notched)))
+    End Sub
+
     ''' <summary>K39: the chain stopped after one step (straight-ahead point never picked, vertical x horizontal missed).</summary>
     <Fact>
     Public Sub K39_CenterLineBetweenTwoPointsRunsEndToEnd()

@@ -699,8 +699,9 @@ ErrHandler:
 
 
 	''' <summary>
-	''' Strict test: the hit must lie strictly inside the ranges of both segments on both axes, so
-	''' touching an endpoint does not count. Virtual=True returns the hit anyway.
+	''' Strict test: the hit must lie strictly inside the ranges of both segments on each axis the
+	''' segment spans (a vertical segment has no X range, a horizontal one no Y range), so touching
+	''' an endpoint does not count. Virtual=True returns the hit anyway.
 	''' </summary>
 	Public Function Intersection2(v1 As OOCGeomBaseXYZR, v2 As OOCGeomBaseXYZR, w1 As OOCGeomBaseXYZR, w2 As OOCGeomBaseXYZR, Optional Virtual As Boolean = False) As OOCGeomBaseXYZR
 		Dim RetVal As OOCGeomBaseXYZR
@@ -751,7 +752,7 @@ ErrHandler:
 				If Not (RetVal.X < w1.X And RetVal.X > w2.X) Then
 					T = True
 				End If
-			Else
+			ElseIf (w1.X < w2.X) OrElse (w1.Y = w2.Y) Then
 				If Not (RetVal.X > w1.X And RetVal.X < w2.X) Then
 					T = True
 				End If
@@ -760,7 +761,7 @@ ErrHandler:
 				If Not (RetVal.Y < w1.Y And RetVal.Y > w2.Y) Then
 					T = True
 				End If
-			Else
+			ElseIf (w1.Y < w2.Y) OrElse (w1.X = w2.X) Then
 				If Not (RetVal.Y > w1.Y And RetVal.Y < w2.Y) Then
 					T = True
 				End If
@@ -769,7 +770,7 @@ ErrHandler:
 				If Not (RetVal.X < v1.X And RetVal.X > v2.X) Then
 					T = True
 				End If
-			Else
+			ElseIf (v1.X < v2.X) OrElse (v1.Y = v2.Y) Then
 				If Not (RetVal.X > v1.X And RetVal.X < v2.X) Then
 					T = True
 				End If
@@ -778,7 +779,7 @@ ErrHandler:
 				If Not (RetVal.Y < v1.Y And RetVal.Y > v2.Y) Then
 					T = True
 				End If
-			Else
+			ElseIf (v1.Y < v2.Y) OrElse (v1.X = v2.X) Then
 				If Not (RetVal.Y > v1.Y And RetVal.Y < v2.Y) Then
 					T = True
 				End If

@@ -447,7 +447,7 @@ OOPS:
             ' The rebuilt outline is kept if it has no loop left or its turning is smaller.
             ' Otherwise the original is searched again, and the X marks steer that search to
             ' another pair.
-            Dim tval2 As Double = Loop_Val(retArea)
+            Dim tval2 As Double = Math.Abs(Loop_Val(retArea))
             If CmpVal(tval2, PI2) Then
                 'No Loop
                 Return retArea
