@@ -317,9 +317,10 @@ Public Class F_Kernel
                     makeviewtree(ThemeObj.GeomObjects.TreeGetTopNode, iTopNode)
                 End If
             Next
-            TREE_OoCObjects.ResumeLayout()
         Catch ex As Exception
+            TXT_Messages.Text = ex.Message
         End Try
+        TREE_OoCObjects.ResumeLayout()
 
     End Sub
 
@@ -500,9 +501,9 @@ Public Class F_Kernel
         Polyvertizes.Add(New OOCKernel.OOCGeom.OOCGeomBaseXYZR(0, 100, 0))
         Polyvertizes.Add(New OOCKernel.OOCGeom.OOCGeomBaseXYZR(0, 0, 0))
 
-        ' Only the number after the underscore is entered, e.g. 123. CLng raises on empty or
-        ' non-numeric text, which includes cancelling the box.
-        GeomID = CLng(InputBox("External ID (TORTERIOKey_123) --> ExternalID='123'"))
+        ' Only the number after the underscore is entered, e.g. 123. Empty or non-numeric text,
+        ' which includes cancelling the box, changes nothing.
+        If Not Long.TryParse(InputBox("External ID (TORTERIOKey_123) --> ExternalID='123'"), GeomID) Then Exit Sub
 
         BaseApp.GeomModified(Nothing, 12, GeomID, Polyvertizes, Nothing, False)
 
@@ -520,8 +521,8 @@ Public Class F_Kernel
         End If
         StopTime = Microsoft.VisualBasic.DateAndTime.Timer
         Duration = StopTime - StartTime
-        ' The message dereferences iTheme, so the theme TORTERIO_TESTPOLYGON must exist. Chr(13) &
-        ' Chr(10) is CR+LF.
+        ' Without the theme TORTERIO_TESTPOLYGON no message is shown. Chr(13) & Chr(10) is CR+LF.
+        If iTheme Is Nothing Then Exit Sub
         Me.TXT_Messages.Text = "Aufbaudauer des Trees: " & Duration.ToString & Chr(13) & Chr(10) &
         "NodeCount:" & iTheme.GeomObjects.TreeNodeCount & Chr(13) & Chr(10) &
         "ElementCount: " & iTheme.GeomObjects.TreeElementCount & Chr(13) & Chr(10) &

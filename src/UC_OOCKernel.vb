@@ -336,9 +336,9 @@ Public Class UC_OOCKernel
             .Add(New OOCGeom.OOCGeomBaseXYZR(0, 100, 0))
             .Add(New OOCGeom.OOCGeomBaseXYZR(0, 0, 0))
         End With
-        ' The reply is converted to Long implicitly. Cancel, an empty reply or a non-numeric reply
-        ' throws, because this method has no error handler.
-        Dim ext_id As Long = InputBox("External ID (TORTERIOKey_123) --> ExternalID='123'", , , -1, -1)
+        ' Cancel, an empty reply or a non-numeric reply changes nothing.
+        Dim ext_id As Long
+        If Not Long.TryParse(InputBox("External ID (TORTERIOKey_123) --> ExternalID='123'", , , -1, -1), ext_id) Then Exit Sub
         BaseApp.GeomModified(Nothing, 12, ext_id, xLine, Nothing, False)
 
     End Sub

@@ -121,6 +121,13 @@ Public Class WindowTests
     End Sub
 
     <Fact>
+    Public Sub BulidTree_WithoutTheTestTheme_ShowsNothing()
+        form.BaseApp = New OOCKernel.Application(New OOCConfig.OOCConfigData, New Double() {0, 0, 1, 1})
+        Click(form.TB_Main_OrgTree)
+        Assert.Equal("", form.TXT_Messages.Text)
+    End Sub
+
+    <Fact>
     Public Sub NormDist_ShowsTheDistanceToTheLine()
         Click(form.TB_Main_NormDist)
         Assert.Equal("1", form.TXT_Messages.Text)
