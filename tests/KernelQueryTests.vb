@@ -400,9 +400,10 @@ Public Class KernelQueryTests
         Assert.Equal("1234.50", app.OOCFormulaEvalJS("<<C;0.00>>", a, Nothing, 0))
         Assert.Equal("**D**", app.OOCFormulaEvalJS("<<D>>", a, Nothing, 0))
         Assert.Equal("21*(2", app.OOCFormulaEvalJS("<<A>>*(2", a, Nothing, 0))
+        Assert.Equal("84", app.OOCFormulaEvalJS("<<OOCDISPREPSCALE>>*<<A>>*<<OOCDISPREPSCALE>>", a, Nothing, 2))
     End Sub
 
-    ''' <summary>The scale and formatted values were written in the current culture ("0,5": JS comma operator; "1.234.50").</summary>
+    ''' <summary>The scale and formatted values were written in the current culture ("0,5": JS comma operator; "1.234.50"), a JScript text "6.8999999999999995" was read in it ("6,9E+16").</summary>
     <Fact>
     Public Sub K53_ScaleAndFormatDoNotDependOnTheCulture()
         Dim app As Application = Kernel()
@@ -412,6 +413,7 @@ Public Class KernelQueryTests
             Dim a As Collection = KernelTests.Atts("A", "20", "C", "1234.5")
             Assert.Equal("10", app.OOCFormulaEvalJS("<<A>>*<<OOCDISPREPSCALE>>", a, Nothing, 0.5))
             Assert.Equal("1,234.50", app.OOCFormulaEvalJS("<<C;#,##0.00>>", a, Nothing, 0))
+            Assert.Equal("6.9", app.OOCFormulaEvalJS("(2.3*3).toString()", a, Nothing, 0))
         Finally
             Threading.Thread.CurrentThread.CurrentCulture = culture
         End Try
@@ -432,6 +434,7 @@ Public Class KernelQueryTests
         Assert.Equal("""aaxc""", M_FormulaEvalVB.OOCFormulaEval("""a"" & VBX_replace(""abc"",""b"",""x"")"))
         Assert.Equal("""Nr. abcxy""", M_FormulaEvalVB.OOCFormulaEval("""Nr. "" & VBX_TVN(""abc12"") & VBX_TNN(""12xy"")"))
         Assert.StartsWith("TORTERIO_VBExtender SyntaxError at 'VBX_iif' (missing matching bracket", M_FormulaEvalVB.OOCFormulaEval("1+VBX_iif(1=1,2,3"))
+        Assert.StartsWith("TORTERIO_VBExtender SyntaxError at 'VBX_abc' (missing matching bracket", M_FormulaEvalVB.OOCFormulaEval("""Nr. "" & VBX_abc"))
     End Sub
 
     ''' <summary>OOCFormulaEval with a time limit: a hang fails the test instead of stalling the run.</summary>

@@ -35,11 +35,11 @@ Namespace OOCKernel
                 'OOCDispRep-Scale überall herauskürzen
                 tmpFormulaStr = FormulaStr.Trim
 
-                If OOCDispRepScale > 0 AndAlso tmpFormulaStr.ToUpper.Contains("<<OOCDISPREPSCALE>>") Then
+                Do While OOCDispRepScale > 0 AndAlso tmpFormulaStr.ToUpper.Contains("<<OOCDISPREPSCALE>>")
                     i1 = tmpFormulaStr.ToUpper.IndexOf("<<OOCDISPREPSCALE>>")
                     i2 = i1 + Len("<<OOCDISPREPSCALE>>")
                     tmpFormulaStr = tmpFormulaStr.Substring(0, i1) & OOCDispRepScale.ToString(Globalization.CultureInfo.InvariantCulture) & tmpFormulaStr.Substring(i2)
-                End If
+                Loop
 
                 If tmpFormulaStr.StartsWith("=") Then
                     tmpFormulaStr = tmpFormulaStr.Substring(1)
@@ -151,7 +151,11 @@ Namespace OOCKernel
                                 End If
 
                                 If IsNumeric(RetFormulaStr) Then 'Vermeidung von unnötigen Rundungsfehlern bei Longs bzw Integers
-                                    If RetFormulaStr.ToString.Contains("99999") Then RetFormulaStr = CStr(Math.Round(CDbl(RetFormulaStr), 6)) 'Rundungsgefahr bei langen Zahleneinträgen
+                                    If RetFormulaStr.Contains(".") AndAlso RetFormulaStr.Contains("99999") Then 'Punkt: von JScript geschrieben, kulturunabhängig lesen und schreiben
+                                        RetFormulaStr = Math.Round(Double.Parse(RetFormulaStr, Globalization.CultureInfo.InvariantCulture), 6).ToString(Globalization.CultureInfo.InvariantCulture)
+                                    ElseIf RetFormulaStr.ToString.Contains("99999") Then
+                                        RetFormulaStr = CStr(Math.Round(CDbl(RetFormulaStr), 6)) 'Rundungsgefahr bei langen Zahleneinträgen
+                                    End If
                                 End If
                             Else
                                 RetFormulaStr = tmpFormulaStr

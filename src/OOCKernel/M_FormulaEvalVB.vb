@@ -207,7 +207,7 @@ Namespace OOCKernel
                         Dim Part2 As String = Mid(FormulaStr, FuncIndex + 1)
 
                         'Parameter und Matching-Bracket der Funktion einlesen und auswerten
-                        Dim FuncNameStr As String = Left(Part2, Part2.IndexOf("("c))
+                        Dim FuncNameStr As String = Part2.Split("("c)(0)
 
                         Dim FuncClosingBracketIndex As Integer = findMatchingBracket(Part2)
 
@@ -243,8 +243,8 @@ Namespace OOCKernel
 
                             'MS83 00848 -- 2020-06-26 -- VB-Formelauswertung
                             Dim vbxFormulaStr As String = FormulaStr
-                            If vbxFormulaStr.Contains(VBExtenderFunctionPrefix) Then
-                                vbxFormulaStr = vbxFormulaStr.Replace(VBExtenderFunctionPrefix, "VBX.VBX_")
+                            If vbxFormulaStr.ToUpper.Contains(VBExtenderFunctionPrefix) Then
+                                vbxFormulaStr = Replace(vbxFormulaStr, VBExtenderFunctionPrefix, "VBX.VBX_", , , CompareMethod.Text)
                             End If
                             If Not bContainsFormula _
                                 AndAlso Not vbxFormulaStr.Contains("=") _
