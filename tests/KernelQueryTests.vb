@@ -347,6 +347,15 @@ Public Class KernelQueryTests
         Assert.Equal("9221", KernelTests.Att(merged, "OOCObjectID"))
     End Sub
 
+    ''' <summary>The second ID lay inside the first and was deleted; the third pair then looked it up (NullReferenceException).</summary>
+    <Fact>
+    Public Sub K46_ThreeIDsWhereTheSecondLiesInTheFirst()
+        Dim app As Application = QueryKernel()
+        Add(app, 21, 4, R(10, 0, 20, 0, 20, 10, 10, 10))
+        app.GISPolyConnect(New OOCKernelMessage, 21, New TORTERIOArray From {1L, 3L, 4L})
+        Assert.Equal("100,200", Areas(app, 21))
+    End Sub
+
     ''' <summary>RedrawParent added the grandparent to the list being enumerated (InvalidOperationException).</summary>
     <Fact>
     Public Sub K45_RedrawParentOfANestedPolygon()

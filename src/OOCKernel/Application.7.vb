@@ -296,7 +296,8 @@ ErrExit:
 
             For i = 0 To ExternalIDs.Count - 2
                 tOld_Main_Poly = CType(tTheme.GeomObjects.Geom_GetByExternalID(CLng(ExternalIDs(i))), OOCGeomPoly)
-                ' A poly merged by the previous pair is gone; the merged poly takes its place.
+                ' A poly merged or deleted by the previous pair is gone; the poly it went into takes
+                ' its place.
                 If tOld_Main_Poly Is Nothing Then tOld_Main_Poly = tNew_Poly
                 tOld_Sub_Poly = CType(tTheme.GeomObjects.Geom_GetByExternalID(CLng(ExternalIDs(i + 1))), OOCGeomPoly)
 
@@ -306,6 +307,7 @@ ErrExit:
                 If IsCompInArea(tOld_Main_Poly.Vertizes, tOld_Sub_Poly.Vertizes, False, tOld_Main_Poly.Extents) Then
                     EventStarter_GeomDelete(MsgID, tOld_Sub_Poly)
                     tTheme.GeomObjects.Remove(tOld_Sub_Poly)
+                    tNew_Poly = tOld_Main_Poly
                 ElseIf IsCompInArea(tOld_Sub_Poly.Vertizes, tOld_Main_Poly.Vertizes, False, tOld_Sub_Poly.Extents) Then
                     tOld_Sub_Poly.Attributes = tOld_Main_Poly.Attributes
                     EventStarter_GeomDelete(MsgID, tOld_Main_Poly)

@@ -129,10 +129,9 @@ Namespace OOCKernel
 				I2 = DateAndTime.Timer
 
 				' The result is the number of candidates found, not the number highlighted. If the
-				' point or the theme is missing, the result stays 0.
-				AcadPoint_FromEditor = SelectedObjects.Count
-
+				' point, the theme or the candidate list is missing, the result stays 0.
 				If Not SelectedObjects Is Nothing Then
+					AcadPoint_FromEditor = SelectedObjects.Count
 					For Each DoppelPoly In SelectedObjects
 						PointArea1 = M_Math.PointInArea(Pnt, DoppelPoly.Vertizes, DoppelPoly.Extents)
 						If PointArea1 = 1 Then
