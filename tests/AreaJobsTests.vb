@@ -159,6 +159,15 @@ Public Class AreaJobsTests
         Assert.Equal(count + 2, th.GeomObjects.Count)
     End Sub
 
+    ''' <summary>With GeomModifyEnable off the new island was stored under a positive ID, as if loaded from the store.</summary>
+    <Fact>
+    Public Sub K49_NewIslandGetsAnUnstoredID()
+        Dim app As Application = KernelTests.StartKernel()
+        app.GeomModifyEnable = False
+        KernelTests.HostOutput(Sub() app.InsertChildIslands(New OOCKernelMessage, 4000001, True))
+        Assert.Equal(100.0, KernelTests.Theme(app, 4000001).GeomObjects.Cast(Of OOCGeomBase).Single(Function(g) g.ExternalID < 0).Area, 6)
+    End Sub
+
     <Fact>
     Public Sub W24_TempCheckBPL_RedrawsObjectsWithoutLocalFile()
         KernelTests.StartKernel()
@@ -241,6 +250,17 @@ Public Class AreaJobsTests
         Dim found As TORTERIOArray = app.FindDoublePolys(4000001)
         Assert.NotEmpty(found)
         Assert.All(found.Cast(Of TORTERIOArray), Sub(g) Assert.Equal({1060L, 1099L}, g.Cast(Of OOCGeomBase).Select(Function(p) p.ExternalID).OrderBy(Function(i) i).ToArray))
+    End Sub
+
+    ''' <summary>An unknown theme ID left the tolerance ten times finer for all later work.</summary>
+    <Fact>
+    Public Sub K34_K48_UnknownThemeLeavesTheToleranceAsItWas()
+        Dim app As Application = KernelTests.StartKernel()
+        Dim tol As Double = app.GeomTolerance
+        Assert.Null(app.GetIslandPoints(New OOCKernelMessage, New TORTERIOArray From {99}, True))
+        Assert.Equal(tol, app.GeomTolerance)
+        Record.Exception(Function() app.FindDoublePolys(99))
+        Assert.Equal(tol, app.GeomTolerance)
     End Sub
 
     <Fact>

@@ -531,6 +531,7 @@ Error_Handler:
         ' The Jet 4.0 OLE DB provider exists only for 32-bit processes, so this call needs the
         ' host running as 32-bit.
         Dim dbConnection As New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & DatabasePath)
+        Dim dbTransaction As OleDbTransaction = Nothing
         Dim sqlStr As String
         Dim areaBalances As Collection
         ' The theme lookup runs before On Error is set, so a failure there reaches the caller.
@@ -543,6 +544,8 @@ Error_Handler:
             If Not areaBalances Is Nothing AndAlso areaBalances.Count > 0 Then
                 dbConnection.Open()
                 dbCommand = dbConnection.CreateCommand()
+                dbTransaction = dbConnection.BeginTransaction()
+                dbCommand.Transaction = dbTransaction
                 ' Every row of T_AREABALANCE is deleted before inserting, so the table holds only
                 ' this theme's balance. With no theme or an empty balance the delete is skipped
                 ' and the previous rows stay.
@@ -558,14 +561,17 @@ Error_Handler:
                     dbAdapter.InsertCommand = dbCommand
                     dbCommand.ExecuteNonQuery()
                 Next
+                dbTransaction.Commit()
                 dbConnection.Close()
             End If
         End If
 
-' There is no transaction. If an insert fails, the delete and earlier inserts remain, the
-' connection is closed and the error is dropped. The function always returns "".
+' The delete and the inserts run in one transaction. If one fails, they are rolled back, the
+' connection is closed and the error text is returned; without an error the result is "".
 Error_Handler:
         If Err.Number <> 0 Then
+            GetAreaBalance = Err.Description
+            If Not dbTransaction Is Nothing Then dbTransaction.Rollback()
             dbConnection.Close()
             Err.Clear()
         End If

@@ -202,21 +202,18 @@ ErrExit:
                         GeomDrawEnable = tOldIsNew
 
                         For Each tPart As TORTERIOArray In tPoly
-                            If Not tCutPoly.ChildObjects Is Nothing Then
-                                ' New pieces are only created when the cut poly has a child
-                                ' collection. Pieces equal to an existing child are not added
-                                ' again.
-                                If findEqualPoly(tPart, tCutPoly.ChildObjects, 0) Is Nothing Then
-                                    tNewPoly = New OOCGeomPoly(tTheme, 0 - MABaseApp.GetNewObjID(), tPart, tCutPoly.Attributes)
-                                    tTheme.GeomObjects.Add(tNewPoly)
+                            ' Pieces equal to an existing child are not added again; without a
+                            ' child collection every piece is new.
+                            If tCutPoly.ChildObjects Is Nothing OrElse findEqualPoly(tPart, tCutPoly.ChildObjects, 0) Is Nothing Then
+                                tNewPoly = New OOCGeomPoly(tTheme, 0 - MABaseApp.GetNewObjID(), tPart, tCutPoly.Attributes)
+                                tTheme.GeomObjects.Add(tNewPoly)
 
-                                    tNewPoly.IsNew = True
-                                    tTheme.GeomObjects.TreeUpdateElement(tNewPoly)
-                                    tNewPoly.SetParentChildsInActive()
-                                    tColts.Add(tNewPoly)
-                                    If tNewPoly.SmallestParent IsNot Nothing Then tNewPoly.SmallestParent.SetParentChildsInActive()
-                                    tColts.Add(tNewPoly.SmallestParent)
-                                End If
+                                tNewPoly.IsNew = True
+                                tTheme.GeomObjects.TreeUpdateElement(tNewPoly)
+                                tNewPoly.SetParentChildsInActive()
+                                tColts.Add(tNewPoly)
+                                If tNewPoly.SmallestParent IsNot Nothing Then tNewPoly.SmallestParent.SetParentChildsInActive()
+                                tColts.Add(tNewPoly.SmallestParent)
                             End If
                         Next
                         PolyCol = Nothing
@@ -329,7 +326,7 @@ ErrExit:
                     tTmpColts = AreaConnect2(tNuNewColts, tNuOldColts, True, True)
 
                     If Not tTmpColts Is Nothing Then
-                        If CalcArea(CType(tTmpColts.Item(0), TORTERIOArray)) > CalcArea(CType(tColts.Item(0), TORTERIOArray)) Then
+                        If tColts Is Nothing OrElse CalcArea(CType(tTmpColts.Item(0), TORTERIOArray)) > CalcArea(CType(tColts.Item(0), TORTERIOArray)) Then
                             tColts = tTmpColts
                         End If
                     End If
@@ -337,7 +334,7 @@ ErrExit:
                     'Test different ways of connecting lines
                     tTmpColts = AreaConnect2(tOld_Sub_Poly.Vertizes.ClonePAr, tNuOldColts, True, True)
                     If Not tTmpColts Is Nothing Then
-                        If CalcArea(CType(tTmpColts.Item(0), TORTERIOArray)) > CalcArea(CType(tColts.Item(0), TORTERIOArray)) Then
+                        If tColts Is Nothing OrElse CalcArea(CType(tTmpColts.Item(0), TORTERIOArray)) > CalcArea(CType(tColts.Item(0), TORTERIOArray)) Then
                             tColts = tTmpColts
                         End If
                     End If
@@ -513,7 +510,9 @@ ErrExit:
 
             Return tColRet
         Catch ex As Exception
-            ' Any exception yields Nothing instead of partial results.
+            ' Any exception yields Nothing instead of partial results, with the tolerance
+            ' multiplied back.
+            GeomTolerance = GeomTolerance * 10
             Return Nothing
         End Try
 
@@ -524,8 +523,11 @@ ErrExit:
         Dim tCol As TORTERIOArray
         ' The overlap search uses a tolerance ten times finer, as in GetIslandPoints.
         GeomTolerance = GeomTolerance / 10
-        tCol = FindUeberlappendePolys(tTheme)
-        GeomTolerance = GeomTolerance * 10
+        Try
+            tCol = FindUeberlappendePolys(tTheme)
+        Finally
+            GeomTolerance = GeomTolerance * 10
+        End Try
         Return tCol
     End Function
 
@@ -581,13 +583,13 @@ ErrExit:
                                 'Ausgeklammerte Flächen vorhanden
                                 Dim tClosedPoly As TORTERIOArray = GenerateClosedPolys(tNewNodesCol, tNewNodesColTo)
                                 ' Each closed ring becomes a new geometry with the parent's
-                                ' attributes and a fresh ID. All rings are added in one GeomAdd
-                                ' call after the loop.
+                                ' attributes and a fresh negative ID. All rings are added in one
+                                ' GeomAdd call after the loop.
                                 For Each newarea As TORTERIOArray In tClosedPoly
                                     tGeomCol.Add(newarea)
                                     tattcol.Add(tPoly.Attributes)
                                     ttmaplaycol.Add(themeId)
-                                    tExCol.Add(GetNewObjID())
+                                    tExCol.Add(-GetNewObjID())
                                 Next
                             End If
                         End If

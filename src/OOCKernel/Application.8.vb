@@ -377,6 +377,8 @@ Partial Public Class Application
     ''' attributes, and item 1 holds the overlay's virtual children without the largest one.
     ''' </summary>
     Public Function CompareThemes(ByVal ThemeID1 As Integer, ByVal ThemeID2 As Integer, ByVal CheckIslandsAlso As Boolean) As TORTERIOArray
+        ' After an error drawing goes back to this setting.
+        Dim tOldDrawEnable As Boolean = GeomDrawEnable
 
         Try
             Dim T1 As cOOCTheme = Themes.Theme_GetByID(ThemeID1)
@@ -500,7 +502,8 @@ Partial Public Class Application
 
             Return Nothing
         Catch ex As Exception
-
+            GeomDrawEnable = tOldDrawEnable
+            MessageAdd2("Fehler beim Vergleichen der Themen.", ex)
         End Try
 
     End Function
