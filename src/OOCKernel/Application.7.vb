@@ -202,21 +202,18 @@ ErrExit:
                         GeomDrawEnable = tOldIsNew
 
                         For Each tPart As TORTERIOArray In tPoly
-                            If Not tCutPoly.ChildObjects Is Nothing Then
-                                ' New pieces are only created when the cut poly has a child
-                                ' collection. Pieces equal to an existing child are not added
-                                ' again.
-                                If findEqualPoly(tPart, tCutPoly.ChildObjects, 0) Is Nothing Then
-                                    tNewPoly = New OOCGeomPoly(tTheme, 0 - MABaseApp.GetNewObjID(), tPart, tCutPoly.Attributes)
-                                    tTheme.GeomObjects.Add(tNewPoly)
+                            ' Pieces equal to an existing child are not added again; without a
+                            ' child collection every piece is new.
+                            If tCutPoly.ChildObjects Is Nothing OrElse findEqualPoly(tPart, tCutPoly.ChildObjects, 0) Is Nothing Then
+                                tNewPoly = New OOCGeomPoly(tTheme, 0 - MABaseApp.GetNewObjID(), tPart, tCutPoly.Attributes)
+                                tTheme.GeomObjects.Add(tNewPoly)
 
-                                    tNewPoly.IsNew = True
-                                    tTheme.GeomObjects.TreeUpdateElement(tNewPoly)
-                                    tNewPoly.SetParentChildsInActive()
-                                    tColts.Add(tNewPoly)
-                                    If tNewPoly.SmallestParent IsNot Nothing Then tNewPoly.SmallestParent.SetParentChildsInActive()
-                                    tColts.Add(tNewPoly.SmallestParent)
-                                End If
+                                tNewPoly.IsNew = True
+                                tTheme.GeomObjects.TreeUpdateElement(tNewPoly)
+                                tNewPoly.SetParentChildsInActive()
+                                tColts.Add(tNewPoly)
+                                If tNewPoly.SmallestParent IsNot Nothing Then tNewPoly.SmallestParent.SetParentChildsInActive()
+                                tColts.Add(tNewPoly.SmallestParent)
                             End If
                         Next
                         PolyCol = Nothing
@@ -296,7 +293,8 @@ ErrExit:
 
             For i = 0 To ExternalIDs.Count - 2
                 tOld_Main_Poly = CType(tTheme.GeomObjects.Geom_GetByExternalID(CLng(ExternalIDs(i))), OOCGeomPoly)
-                ' A poly merged by the previous pair is gone; the merged poly takes its place.
+                ' A poly merged or deleted by the previous pair is gone; the poly it went into takes
+                ' its place.
                 If tOld_Main_Poly Is Nothing Then tOld_Main_Poly = tNew_Poly
                 tOld_Sub_Poly = CType(tTheme.GeomObjects.Geom_GetByExternalID(CLng(ExternalIDs(i + 1))), OOCGeomPoly)
 
@@ -306,6 +304,7 @@ ErrExit:
                 If IsCompInArea(tOld_Main_Poly.Vertizes, tOld_Sub_Poly.Vertizes, False, tOld_Main_Poly.Extents) Then
                     EventStarter_GeomDelete(MsgID, tOld_Sub_Poly)
                     tTheme.GeomObjects.Remove(tOld_Sub_Poly)
+                    tNew_Poly = tOld_Main_Poly
                 ElseIf IsCompInArea(tOld_Sub_Poly.Vertizes, tOld_Main_Poly.Vertizes, False, tOld_Sub_Poly.Extents) Then
                     tOld_Sub_Poly.Attributes = tOld_Main_Poly.Attributes
                     EventStarter_GeomDelete(MsgID, tOld_Main_Poly)
@@ -327,7 +326,7 @@ ErrExit:
                     tTmpColts = AreaConnect2(tNuNewColts, tNuOldColts, True, True)
 
                     If Not tTmpColts Is Nothing Then
-                        If CalcArea(CType(tTmpColts.Item(0), TORTERIOArray)) > CalcArea(CType(tColts.Item(0), TORTERIOArray)) Then
+                        If tColts Is Nothing OrElse CalcArea(CType(tTmpColts.Item(0), TORTERIOArray)) > CalcArea(CType(tColts.Item(0), TORTERIOArray)) Then
                             tColts = tTmpColts
                         End If
                     End If
@@ -335,7 +334,7 @@ ErrExit:
                     'Test different ways of connecting lines
                     tTmpColts = AreaConnect2(tOld_Sub_Poly.Vertizes.ClonePAr, tNuOldColts, True, True)
                     If Not tTmpColts Is Nothing Then
-                        If CalcArea(CType(tTmpColts.Item(0), TORTERIOArray)) > CalcArea(CType(tColts.Item(0), TORTERIOArray)) Then
+                        If tColts Is Nothing OrElse CalcArea(CType(tTmpColts.Item(0), TORTERIOArray)) > CalcArea(CType(tColts.Item(0), TORTERIOArray)) Then
                             tColts = tTmpColts
                         End If
                     End If
@@ -511,7 +510,9 @@ ErrExit:
 
             Return tColRet
         Catch ex As Exception
-            ' Any exception yields Nothing instead of partial results.
+            ' Any exception yields Nothing instead of partial results, with the tolerance
+            ' multiplied back.
+            GeomTolerance = GeomTolerance * 10
             Return Nothing
         End Try
 
@@ -522,8 +523,11 @@ ErrExit:
         Dim tCol As TORTERIOArray
         ' The overlap search uses a tolerance ten times finer, as in GetIslandPoints.
         GeomTolerance = GeomTolerance / 10
-        tCol = FindUeberlappendePolys(tTheme)
-        GeomTolerance = GeomTolerance * 10
+        Try
+            tCol = FindUeberlappendePolys(tTheme)
+        Finally
+            GeomTolerance = GeomTolerance * 10
+        End Try
         Return tCol
     End Function
 
@@ -579,13 +583,13 @@ ErrExit:
                                 'Ausgeklammerte Flächen vorhanden
                                 Dim tClosedPoly As TORTERIOArray = GenerateClosedPolys(tNewNodesCol, tNewNodesColTo)
                                 ' Each closed ring becomes a new geometry with the parent's
-                                ' attributes and a fresh ID. All rings are added in one GeomAdd
-                                ' call after the loop.
+                                ' attributes and a fresh negative ID. All rings are added in one
+                                ' GeomAdd call after the loop.
                                 For Each newarea As TORTERIOArray In tClosedPoly
                                     tGeomCol.Add(newarea)
                                     tattcol.Add(tPoly.Attributes)
                                     ttmaplaycol.Add(themeId)
-                                    tExCol.Add(GetNewObjID())
+                                    tExCol.Add(-GetNewObjID())
                                 Next
                             End If
                         End If
