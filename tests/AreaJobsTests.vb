@@ -257,6 +257,19 @@ Public Class AreaJobsTests
         Assert.Equal({400.0}, Areas(app.GetChildDisolvedOutline(Nothing, 4000001, 1080, Nothing, True)))
     End Sub
 
+    ''' <summary>Islands 289 (hex 121) and 33 (hex 21) inside their parent 9800.</summary>
+    <Fact>
+    Public Sub K41_IslandWhoseHexIDLiesInsideAnEarlierOneIsOutlinedToo()
+        Dim app As Application = KernelTests.StartKernel()
+        app.GeomModifyEnable = False
+        app.GeomAdd(New OOCKernelMessage, 4000001, 9800, KernelTests.Ring(700, 700, 760, 700, 760, 740, 700, 740), KernelTests.Atts("OOCObjectID", "P"))
+        app.GeomAdd(New OOCKernelMessage, 4000001, 289, KernelTests.Ring(705, 705, 710, 705, 710, 710, 705, 710), KernelTests.Atts("OOCObjectID", "C"))
+        app.GeomAdd(New OOCKernelMessage, 4000001, 33, KernelTests.Ring(720, 705, 725, 705, 725, 710, 720, 710), KernelTests.Atts("OOCObjectID", "C"))
+        app.GeomModifyEnable = True
+        Dim body As New TORTERIOArray From {KernelTests.Atts("OOCObjectID", "P")}
+        Assert.Equal({25.0, 25.0, 2400.0}, Areas(app.GetDisolvedOutlineAttributeAr(Nothing, 4000001, 9800, body)))
+    End Sub
+
     ''' <summary>9501 and 9502 side by side inside their parent 9500; inside IDs are given in hex.</summary>
     <Fact>
     Public Sub K32_K41_NeighbourIDsInsideAParent()

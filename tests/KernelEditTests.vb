@@ -291,6 +291,16 @@ Public Class KernelEditTests
     End Sub
 
     <Fact>
+    Public Sub K9_Fault_GeomAddStopsItsStatusTimer()
+        ' The theme store loads with GeomAdd; a timer left running keeps that kernel alive.
+        Dim started As Func(Of WeakReference) = Function() New WeakReference(Start())
+        Dim kernel As WeakReference = started()
+        M_Math.MABaseApp = Nothing
+        GC.Collect() : GC.WaitForPendingFinalizers() : GC.Collect()
+        Assert.False(kernel.IsAlive)
+    End Sub
+
+    <Fact>
     Public Sub K10_FastGeomAddAndFastGeomAnnAdd()
         Dim app As Application = Start()
         Dim th As cOOCTheme = KernelTests.Theme(app, 12)
@@ -468,6 +478,16 @@ Public Class KernelEditTests
         app.GeomAdd(New OOCKernelMessage, 12, 1252, Ring(900, 0, 920, 0, 920, 20, 900, 20), New Collection)
         Assert.Equal(1, app.GetElementsByPoint(KernelTests.Theme(app, 12), Pnt(310, 5)).Count)
         Assert.Equal(1, app.GetElementsByPoint(KernelTests.Theme(app, 12), Pnt(910, 5)).Count)
+    End Sub
+
+    <Fact>
+    Public Sub K17_Fault_EmptyThemeWithBackupGivesReaddedAreasTheirAttributes()
+        Dim app As Application = Start()
+        Assert.Equal(0, app.Empty_Theme(New OOCKernelMessage, 4000100, True))
+        Dim n As Integer
+        KernelTests.HostOutput(Sub() n = app.GeomAdd(New OOCKernelMessage, Arr(4000100), Arr(4201L), Arr(Ring(600, 0, 620, 0, 620, 20, 600, 20)), Arr(New Collection), Nothing, True, False, True))
+        Assert.Equal(1, n)
+        Assert.Equal("Wiese", KernelTests.Att(KernelTests.Theme(app, 4000100).GeomObjects(0), "Widmung"))
     End Sub
 
     <Fact>

@@ -258,6 +258,15 @@ Public Class KernelQueryTests
     End Sub
 
     <Fact>
+    Public Sub K40_PolygonWithoutAnArcStartingInsideIsNotSegmented()
+        Dim app As Application = Kernel()
+        Add(app, 21, 1, R(0, 0, 100, 0, 100, 10, 0, 10))
+        Add(app, 22, 6, R(0, 50, 7, 50, 27, 50))
+        Dim d As New TORTERIOArray : d.Add(30.0) : d.Add(30.0)
+        Assert.Null(app.GetSegmentetPoly(Nothing, 22, 21, 1, d))
+    End Sub
+
+    <Fact>
     Public Sub K43_K44_CutAndConnectArcs()
         Dim app As Application = Kernel()
         Add(app, 22, 5, R(0, 0, 10, 0, 20, 0, 30, 0))

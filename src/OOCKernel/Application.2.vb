@@ -255,6 +255,9 @@ Partial Public Class Application
         Catch ex As Exception
             ' After an exception the function returns 0, even if some items were added before it.
             MessageAdd2("Error while adding Geometry to Theme: " & If(tTheme IsNot Nothing, tTheme.Name, "") & ".", Err)
+        Finally
+            ' The status timer ends with the call; disposing it also stops it.
+            tStatusTimer.Dispose()
         End Try
     End Function
 

@@ -139,7 +139,7 @@ Err_:
                                             .TempDbl = M_Math.AngleFromXAxis(CType(Vertizes.Item(.OnVertex), OOCGeomBaseXYZR), CType(Vertizes.Item(.OnVertex + 1), OOCGeomBaseXYZR))
                                             .Vertizes.Item(0) = M_Math.Polarpoint(CType(Vertizes.Item(.OnVertex), OOCGeomBaseXYZR), .TempDbl, .VertexDist)
                                             '[Ticket:6488] Falls eine Annotation auf einen Polygon liegt wird sie wieder auf die korrekte Position verschoben...
-                                            If Not M_Math.PointOnLine(CType(tGeom.Vertizes.Item(.OnVertex), OOCGeomBaseXYZR), CType(Vertizes.Item(.OnVertex + 1), OOCGeomBaseXYZR), CType(.Vertizes.Item(0), OOCGeomBaseXYZR)) Then
+                                            If Not M_Math.PointOnLine(CType(Vertizes.Item(.OnVertex), OOCGeomBaseXYZR), CType(Vertizes.Item(.OnVertex + 1), OOCGeomBaseXYZR), CType(.Vertizes.Item(0), OOCGeomBaseXYZR)) Then
                                                 ' If the point is not on the segment, the label
                                                 ' falls back to the segment's midpoint.
                                                 .Vertizes.Item(0) = M_Math.Polarpoint(CType(Vertizes.Item(.OnVertex), OOCGeomBaseXYZR), .TempDbl, M_Math.GetDist2d(CType(Vertizes.Item(.OnVertex), OOCGeomBaseXYZR), CType(Vertizes.Item(.OnVertex + 1), OOCGeomBaseXYZR)) / 2)
@@ -600,6 +600,8 @@ Err_:
             Dim tTheme As cOOCTheme = Me.Themes.Theme_GetByID(ThemeID)
             If tTheme IsNot Nothing Then
 
+                ' The backup is taken before Clear, while the geometry is still there.
+                If doBackup Then BackupVertsAtts(tTheme)
                 ' This returns 0 even when the layer does not exist.
                 tTheme.GeomObjects.Clear()
             End If

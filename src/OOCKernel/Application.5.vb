@@ -353,11 +353,11 @@ L_Err:
 
                     If found = False Then
                         ' Falls es sich nicht um eine Sabu handelt wird das Poly nicht versetzt
+                        tFirstArc = Nothing
                     End If
 
-                    ' When no arc starts inside the polygon, tFirstArc still holds the last arc
-                    ' the loop visited, so segmentation runs with that arc. Only an empty centre
-                    ' line theme leaves it Nothing here.
+                    ' Only an arc found above segments the polygon; otherwise the result stays
+                    ' Nothing.
                     If Not tFirstArc Is Nothing Then
                         GetSegmentetPoly = M_Math.SegmentPoly(tFirstArc.Vertizes, tPoly.Vertizes, Distances)
                     End If
@@ -485,9 +485,9 @@ L_Err:
 
                                         ' ExplodedStr gathers the TempStr of every child outline
                                         ' already emitted. The child's ExternalID is searched
-                                        ' there in hex (255 becomes "FF"), and a hit at position 0
-                                        ' still counts as not yet handled.
-                                        If ExplodedStr.IndexOf(Hex(DirectCast(ChildPolys(Index), OOCGeomPoly).ExternalID)) <= 0 Then
+                                        ' there in hex (255 becomes "FF"), framed with ";" so that
+                                        ' "21" does not match inside "121;".
+                                        If (";" & ExplodedStr).IndexOf(";" & Hex(DirectCast(ChildPolys(Index), OOCGeomPoly).ExternalID) & ";") < 0 Then
                                             ' Each child dissolve gets new TORTERIOAttribute
                                             ' objects with the same Name and Value, so
                                             ' AttributeColAr itself is never handed to it.
