@@ -270,6 +270,19 @@ Public Class AreaJobsTests
         Assert.Equal({25.0, 25.0, 2400.0}, Areas(app.GetDisolvedOutlineAttributeAr(Nothing, 4000001, 9800, body)))
     End Sub
 
+    ''' <summary>Body 289 (hex 121) holds island 9801; in it 9802 and 33 (hex 21) carry the body's attributes.</summary>
+    <Fact>
+    Public Sub K41_IDsHandledWithAnIslandLeaveLongerIDsWhole()
+        Dim app As Application = KernelTests.StartKernel()
+        app.GeomModifyEnable = False
+        For Each p As Object() In {New Object() {289L, "P", 700, 760}, New Object() {9801L, "C", 705, 730}, New Object() {9802L, "P", 708, 720}, New Object() {33L, "P", 710, 715}}
+            app.GeomAdd(New OOCKernelMessage, 4000001, CLng(p(0)), KernelTests.Ring(p(2), p(2), p(3), p(2), p(3), p(3), p(2), p(3)), KernelTests.Atts("OOCObjectID", CStr(p(1))))
+        Next
+        app.GeomModifyEnable = True
+        Dim body As New TORTERIOArray From {KernelTests.Atts("OOCObjectID", "P")}
+        Assert.Equal("121", app.GetDisolvedOutlineAttributeAr(Nothing, 4000001, 289, body).TempStr.Split(";"c)(0))
+    End Sub
+
     ''' <summary>9501 and 9502 side by side inside their parent 9500; inside IDs are given in hex.</summary>
     <Fact>
     Public Sub K32_K41_NeighbourIDsInsideAParent()

@@ -361,6 +361,15 @@ Public Class KernelEditTests
     End Sub
 
     <Fact>
+    Public Sub K11_Fault_GisAreaLosingItsFirstVertexIsRedrawnWithItsNeighbour()
+        Dim app As Application = Start()
+        Dim drawn As String = KernelTests.HostOutput(Sub() app.GeomModified(New OOCKernelMessage, 4000100, 4102, Ring(640, 0, 640, 20, 620, 20), Nothing))
+        Assert.Contains("4000100:4102", drawn)
+        Assert.Equal(200.0, KernelTests.Geom(app, 4000100, 4102).Area, 6)
+        Assert.Equal(800.0, KernelTests.Geom(app, 4000100, 4101).Area + 200.0, 6)
+    End Sub
+
+    <Fact>
     Public Sub K11_Fault_LineLabelFollowsTheNewSegmentAngle()
         Dim app As Application = Start()
         app.GeomModifyEnable = False

@@ -172,10 +172,10 @@ Partial Public Class Application
                                     ' Old and new vertices are paired by list position. Each old
                                     ' vertex that no longer lies on the new outline goes to
                                     ' checkArr, and the new vertex at the same index goes to
-                                    ' tpolyArr. So the new list must have at least as many points
-                                    ' as the old one.
+                                    ' tpolyArr. An old vertex past the end of a shorter new list
+                                    ' has no partner and is left out.
                                     For i1 = 0 To CType(PointRemovementList(i), TORTERIOArray).Count - 1
-                                        If Not M_Math.PointOnPolyVertize(CType(VertizeArs(i), TORTERIOArray), CType(CType(PointRemovementList(i), TORTERIOArray)(i1), OOCGeom.OOCGeomBaseXYZR)) Then
+                                        If i1 < CType(VertizeArs(i), TORTERIOArray).Count AndAlso Not M_Math.PointOnPolyVertize(CType(VertizeArs(i), TORTERIOArray), CType(CType(PointRemovementList(i), TORTERIOArray)(i1), OOCGeom.OOCGeomBaseXYZR)) Then
                                             checkArr.Add(CType(CType(PointRemovementList(i), TORTERIOArray)(i1), OOCGeom.OOCGeomBaseXYZR))
                                             tpolyArr.Add(CType(CType(VertizeArs(i), TORTERIOArray)(i1), OOCGeom.OOCGeomBaseXYZR))
                                         End If

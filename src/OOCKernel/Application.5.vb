@@ -54,10 +54,10 @@ Namespace OOCKernel
                             Next
                     End Select
                 Else
-                    Return Nothing
+                    getMissingAnnotationsCoords = Nothing
                 End If
                 ' The temporary theme is taken out of Themes and disposed once the label points
-                ' have been collected.
+                ' have been collected, also when there are none.
                 Themes.Remove(seltheme)
                 seltheme.Dispose()
                 seltheme = Nothing
@@ -343,8 +343,8 @@ L_Err:
 
                     For Each tFirstArc In tThemeCenterLine.GeomObjects
 
-                        ' AndAlso keeps PointInside from running on arcs with no vertices.
-                        If tFirstArc.Vertizes.Count >= 1 AndAlso tPoly.PointInside(tFirstArc.Vertizes(1)) = True Then
+                        ' AndAlso keeps PointInside from running on arcs without a second vertex.
+                        If tFirstArc.Vertizes.Count > 1 AndAlso tPoly.PointInside(tFirstArc.Vertizes(1)) = True Then
                             ' Ist der Erste Punkt eines weiteren Centerlinearcs auch noch innerhalb des Poly also kann es sabu sein.
                             found = True
                             Exit For
@@ -533,10 +533,10 @@ L_Err:
                                                                 ' Each id is removed together with its trailing ";"
                                                                 ' from all three TempStr values, so they stay in
                                                                 ' step. For example, "3;12;7;" with id "12" becomes
-                                                                ' "3;7;".
-                                                                GetDisolvedOutlineAttributeAr.TempStr = GetDisolvedOutlineAttributeAr.TempStr.Replace(DCD & ";", "")
-                                                                tPoly.Vertizes.TempStr = tPoly.Vertizes.TempStr.Replace(DCD & ";", "")
-                                                                tPoly.TempStr = tPoly.TempStr.Replace(DCD & ";", "")
+                                                                ' "3;7;"; "112;" stays, as only whole ids match.
+                                                                GetDisolvedOutlineAttributeAr.TempStr = System.Text.RegularExpressions.Regex.Replace(GetDisolvedOutlineAttributeAr.TempStr, "(?<=^|;)" & DCD & ";", "")
+                                                                tPoly.Vertizes.TempStr = System.Text.RegularExpressions.Regex.Replace(tPoly.Vertizes.TempStr, "(?<=^|;)" & DCD & ";", "")
+                                                                tPoly.TempStr = System.Text.RegularExpressions.Regex.Replace(tPoly.TempStr, "(?<=^|;)" & DCD & ";", "")
                                                             End If
                                                         Next
                                                     End If
