@@ -54,10 +54,10 @@ Namespace OOCKernel
                             Next
                     End Select
                 Else
-                    Return Nothing
+                    getMissingAnnotationsCoords = Nothing
                 End If
                 ' The temporary theme is taken out of Themes and disposed once the label points
-                ' have been collected.
+                ' have been collected, also when there are none.
                 Themes.Remove(seltheme)
                 seltheme.Dispose()
                 seltheme = Nothing
@@ -343,8 +343,8 @@ L_Err:
 
                     For Each tFirstArc In tThemeCenterLine.GeomObjects
 
-                        ' AndAlso keeps PointInside from running on arcs with no vertices.
-                        If tFirstArc.Vertizes.Count >= 1 AndAlso tPoly.PointInside(tFirstArc.Vertizes(1)) = True Then
+                        ' AndAlso keeps PointInside from running on arcs without a second vertex.
+                        If tFirstArc.Vertizes.Count > 1 AndAlso tPoly.PointInside(tFirstArc.Vertizes(1)) = True Then
                             ' Ist der Erste Punkt eines weiteren Centerlinearcs auch noch innerhalb des Poly also kann es sabu sein.
                             found = True
                             Exit For
@@ -353,11 +353,11 @@ L_Err:
 
                     If found = False Then
                         ' Falls es sich nicht um eine Sabu handelt wird das Poly nicht versetzt
+                        tFirstArc = Nothing
                     End If
 
-                    ' When no arc starts inside the polygon, tFirstArc still holds the last arc
-                    ' the loop visited, so segmentation runs with that arc. Only an empty centre
-                    ' line theme leaves it Nothing here.
+                    ' Only an arc found above segments the polygon; otherwise the result stays
+                    ' Nothing.
                     If Not tFirstArc Is Nothing Then
                         GetSegmentetPoly = M_Math.SegmentPoly(tFirstArc.Vertizes, tPoly.Vertizes, Distances)
                     End If
@@ -485,9 +485,9 @@ L_Err:
 
                                         ' ExplodedStr gathers the TempStr of every child outline
                                         ' already emitted. The child's ExternalID is searched
-                                        ' there in hex (255 becomes "FF"), and a hit at position 0
-                                        ' still counts as not yet handled.
-                                        If ExplodedStr.IndexOf(Hex(DirectCast(ChildPolys(Index), OOCGeomPoly).ExternalID)) <= 0 Then
+                                        ' there in hex (255 becomes "FF"), framed with ";" so that
+                                        ' "21" does not match inside "121;".
+                                        If (";" & ExplodedStr).IndexOf(";" & Hex(DirectCast(ChildPolys(Index), OOCGeomPoly).ExternalID) & ";") < 0 Then
                                             ' Each child dissolve gets new TORTERIOAttribute
                                             ' objects with the same Name and Value, so
                                             ' AttributeColAr itself is never handed to it.
@@ -533,10 +533,10 @@ L_Err:
                                                                 ' Each id is removed together with its trailing ";"
                                                                 ' from all three TempStr values, so they stay in
                                                                 ' step. For example, "3;12;7;" with id "12" becomes
-                                                                ' "3;7;".
-                                                                GetDisolvedOutlineAttributeAr.TempStr = GetDisolvedOutlineAttributeAr.TempStr.Replace(DCD & ";", "")
-                                                                tPoly.Vertizes.TempStr = tPoly.Vertizes.TempStr.Replace(DCD & ";", "")
-                                                                tPoly.TempStr = tPoly.TempStr.Replace(DCD & ";", "")
+                                                                ' "3;7;"; "112;" stays, as only whole ids match.
+                                                                GetDisolvedOutlineAttributeAr.TempStr = System.Text.RegularExpressions.Regex.Replace(GetDisolvedOutlineAttributeAr.TempStr, "(?<=^|;)" & DCD & ";", "")
+                                                                tPoly.Vertizes.TempStr = System.Text.RegularExpressions.Regex.Replace(tPoly.Vertizes.TempStr, "(?<=^|;)" & DCD & ";", "")
+                                                                tPoly.TempStr = System.Text.RegularExpressions.Regex.Replace(tPoly.TempStr, "(?<=^|;)" & DCD & ";", "")
                                                             End If
                                                         Next
                                                     End If
