@@ -98,6 +98,17 @@ Public Class AreaJobsTests
         Assert.Equal(746.0, Areas(pieces).Sum, 6)
     End Sub
 
+    ''' <summary>The cut lines were laid out by moving the caller's first line vertex.</summary>
+    <Fact>
+    Public Sub W20_SegmentPolyWithIslands_LeavesTheLineAsItIs()
+        Dim app As Application = KernelTests.StartKernel()
+        Dim poly As OOCGeomPoly = CType(KernelTests.Geom(app, 4000001, 1041), OOCGeomPoly)
+        Dim line As TORTERIOArray = M_Math.GetAngleFakeCenterline(poly, Math.PI / 4)
+        Dim start As String = Pnt(line(0))
+        Assert.Equal(6, M_Math.SegmentPolyWithIslands(line, poly, New TORTERIOArray From {5, 10}).Count)
+        Assert.Equal(start, Pnt(line(0)))
+    End Sub
+
     <Fact>
     Public Sub AreaCut_RejectsACutPathWhoseLastInnerVertexLiesOutside()
         KernelTests.StartKernel()

@@ -577,6 +577,15 @@ Public Class KernelEditTests
         Assert.Equal("420,0", XY(app.getMissingAnnotationsCoords(11, {-10.0, -10.0}, {440.0, 100.0})))
     End Sub
 
+    ''' <summary>A piece cut by the first hole stayed whole beside the parts the second hole cut it into.</summary>
+    <Fact>
+    Public Sub K23_Fault_LineCutByTwoHolesGivesEachPieceOnce()
+        Dim th As cOOCTheme = KernelTests.Theme(Start(), 4000001)
+        Dim holes As TORTERIOArray = Arr(New OOCGeomPoly(th, 1, Ring(5, 0, 10, 0, 10, 10, 5, 10, 5, 0)), New OOCGeomPoly(th, 2, Ring(20, 0, 25, 0, 25, 10, 20, 10, 20, 0)))
+        Dim pieces As TORTERIOArray = M_Math.SplitLineMulti(Ring(0, 5, 30, 5), holes)
+        Assert.Equal({"0,5 5,5", "5,5 10,5", "10,5 20,5", "20,5 25,5", "25,5 30,5"}, pieces.Cast(Of TORTERIOArray).Select(Function(p) String.Join(" ", XY(p).Split(" "c).Take(2))).ToArray)
+    End Sub
+
     <Fact>
     Public Sub K23_Fault_ArcCutGivesEachPieceOnceAndForgetsEarlierCuts()
         Dim line As TORTERIOArray = Ring(0, 0, 5, 0, 10, 0, 10, 5)

@@ -128,10 +128,12 @@ Partial Public Module M_Math
                     ' Neighbouring edges must then match more closely to count as shared.
                     MABaseApp.GeomTolerance /= 10
 
-                    Dim freeLines As TORTERIOArray = GetFreeLinesFromPoly(ares, hAreaObjects, False)
-
-
-                    MABaseApp.GeomTolerance *= 10
+                    Dim freeLines As TORTERIOArray
+                    Try
+                        freeLines = GetFreeLinesFromPoly(ares, hAreaObjects, False)
+                    Finally
+                        MABaseApp.GeomTolerance *= 10
+                    End Try
 
                     If freeLines IsNot Nothing AndAlso freeLines.Count > 0 AndAlso CType(freeLines.Item(0), TORTERIOArray).Count > 0 Then
                         For i As Integer = 0 To (CType(freeLines.Item(0), TORTERIOArray).Count - 1)

@@ -391,8 +391,11 @@ Partial Public Module M_Math
                     If CalcArea(NewArea2) < MABaseApp.GeomTolerance Then
                         NewArea2 = Nothing
                     End If
+                    ' An outline without area gives way to the recursive outlines, each added as
+                    ' an outline of its own.
                     If CalcArea(NewArea) < MABaseApp.GeomTolerance Then
-                        NewArea = NewArea2
+                        If NewArea2 IsNot Nothing Then TorterioArray.ArrayAdd(AreaConnect3, NewArea2)
+                        NewArea = Nothing
                         NewArea2 = Nothing
                     End If
 

@@ -265,7 +265,7 @@ Partial Public Module M_Math
       Next tPoly
       tRecNeighbours = New TORTERIOArray
 
-      If InStr(DisolveOutlineAttAr.TempStr, Hex(BaseArea.ExternalID) & ";", CompareMethod.Binary) = 0 Then
+      If InStr(";" & DisolveOutlineAttAr.TempStr, ";" & Hex(BaseArea.ExternalID) & ";", CompareMethod.Binary) = 0 Then
         DisolveOutlineAttAr.TempStr = DisolveOutlineAttAr.TempStr & Hex(BaseArea.ExternalID) & ";"
         For Each tChildPoly As OOCGeomBase In BaseArea.ChildObjects
           If MatchAttributeColAr(AttributeColAr, tChildPoly.Attributes) Then

@@ -416,7 +416,7 @@ Partial Public Module M_Math
             For Each tInner As TORTERIOArray In TestLines
                 tlines = SplitLine(tInner, tLin.Vertizes)
                 If tlines IsNot Nothing AndAlso tlines.Count > 1 Then
-                    treta.Remove(tLine)
+                    treta.Remove(tInner)
                     For Each tpoly As TORTERIOArray In tlines
 
                         treta.Add(tpoly)

@@ -304,7 +304,7 @@ Partial Public Module M_Math
             ' Liniestückt umgedreht testen
             cutTempArray = Nothing
 
-            For lcount = 0 To cutPntArray.Count - cutPntArray.Count - CInt(IIf(CmpPoint(DirectCast(HelpLine(0), OOCGeomBaseXYZR), DirectCast(HelpLine(HelpLine.Count - 1), OOCGeomBaseXYZR)), 1, 2))
+            For lcount = 0 To cutPntArray.Count - CInt(IIf(CmpPoint(DirectCast(HelpLine(0), OOCGeomBaseXYZR), DirectCast(HelpLine(HelpLine.Count - 1), OOCGeomBaseXYZR)), 1, 2))
 
                 If (CInt(TryCast(cutPntArray(lcount), OOCGeomBaseXYZR).TempStr) = CInt(TryCast(cutPntArray(cun(lcount, 1, 0, cutPntArray.Count - 1)), OOCGeomBaseXYZR).TempStr) - 1) Then
 

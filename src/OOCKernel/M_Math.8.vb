@@ -130,13 +130,14 @@ Partial Public Module M_Math
         ' Polygon B takes the remaining vertices by walking backward from vertex i1 to vertex i2 +
         ' 1, wrapping past vertex 0. Example: with 6 entries (5 distinct), cuts on segments 1 and
         ' 3 give vertices 1, 0, 4. When both cuts share a segment, B gets no outline vertices
-        ' here.
+        ' here. For i1 < i2 a walk starting at vertex i1 is reversed, so B runs from iPoint2
+        ' forward to iPoint1.
         If iPoint1.TempDbl < iPoint2.TempDbl Then
             If newPoly_B.Count = 0 Then newPoly_B.Add(iPoint2)
 
             verticesBetween_Op1 = VertizesBetween(tArea, iPoint1.TempDbl + 1, iPoint2.TempDbl, iPoint1.TempDbl, False, True, False)
             If Not verticesBetween_Op1 Is Nothing Then
-                If CmpPoint(verticesBetween_Op1(0), iPoint1) Then verticesBetween_Op1.Reverse()
+                If CmpPoint(verticesBetween_Op1(0), tArea(CInt(iPoint1.TempDbl))) Then verticesBetween_Op1.Reverse()
                 For Each newXYZ In verticesBetween_Op1
                     newPoly_B.Add(newXYZ)
                 Next
@@ -148,8 +149,8 @@ Partial Public Module M_Math
             End If
 
 
-            If Not CmpPoint(newPoly_B(newPoly_B.Count - 1), iPoint2) Then
-                If Not CmpPoint(newPoly_B(0), iPoint2) Then newPoly_B.Add(iPoint2)
+            If Not CmpPoint(newPoly_B(newPoly_B.Count - 1), iPoint1) Then
+                If Not CmpPoint(newPoly_B(0), iPoint1) Then newPoly_B.Add(iPoint1)
             End If
         Else
             If iPoint2.TempDbl < iPoint1.TempDbl Then

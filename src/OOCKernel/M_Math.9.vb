@@ -277,7 +277,7 @@ Partial Public Module M_Math
     Public Function SegmentPolyWithIslands(ByVal Line As TORTERIOArray, ByVal Area As OOCGeom.OOCGeomPoly, ByVal Distances As TORTERIOArray) As TORTERIOArray
         Dim ersterpnt As Integer = 0
         Dim p1 As OOCGeom.OOCGeomBaseXYZR
-        Dim p2 As OOCGeom.OOCGeomBaseXYZR = CType(Line(0), OOCGeom.OOCGeomBaseXYZR)
+        Dim p2 As OOCGeom.OOCGeomBaseXYZR = CType(Line(0), OOCGeom.OOCGeomBaseXYZR).Clone
         ' Diagonal of Area's extents, used as the half-length of every cut line. A line through a
         ' point inside the extents then reaches past them.
         Dim CirclePointDistanceMin As Double = GetDist2d(CType(Area.Extents(0), OOCGeom.OOCGeomBaseXYZR), CType(Area.Extents(1), OOCGeom.OOCGeomBaseXYZR))
@@ -337,8 +337,9 @@ Partial Public Module M_Math
             ersterpnt = 1
             Dim counter As Integer = 1
             ' Points step along Line by the distances in turn, wrapping with Mod. The first point
-            ' off the segment Line(0)–Line(1) is still added, then the loop stops. It also stops
-            ' once the next distance exceeds the rest of the segment plus two periods.
+            ' off the segment from the first cut point to Line(1) is still added, then the loop
+            ' stops. It also stops once the next distance exceeds the rest of the segment plus two
+            ' periods.
             Do
                 p1 = Polarpoint(p2, alpha, Val(Distances(ersterpnt)))
                 ' Str puts a leading space before non-negative numbers, so labels read " 1", " 2"
@@ -349,7 +350,7 @@ Partial Public Module M_Math
                 p1.Rotation = alpha + PI / 2.0#
                 CircleLines.Add(p1)
                 p2 = p1
-                If PointOnLine(CType(Line(0), OOCGeom.OOCGeomBaseXYZR), CType(Line(1), OOCGeom.OOCGeomBaseXYZR), p1) = False Then
+                If PointOnLine(CType(CircleLines(0), OOCGeom.OOCGeomBaseXYZR), CType(Line(1), OOCGeom.OOCGeomBaseXYZR), p1) = False Then
                     sameorientation = False
                 End If
                 'Debug
