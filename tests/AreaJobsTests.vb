@@ -109,6 +109,14 @@ Public Class AreaJobsTests
         Assert.Equal(start, Pnt(line(0)))
     End Sub
 
+    ''' <summary>With doCutting the crossings were overwritten by later edges; piece B then lacked the first crossing.</summary>
+    <Fact>
+    Public Sub AreaCut_DoCuttingCutsWhereTheLineCrossesTheOutline()
+        KernelTests.StartKernel()
+        Dim pieces As TORTERIOArray = M_Math.AreaCut(KernelTests.Ring(0, 0, 10, 0, 10, 10, 0, 10, 0, 0), KernelTests.Ring(5, -5, 5, 5, 5, 15), Nothing, False, True)
+        Assert.Equal({50.0, 50.0}, Areas(pieces))
+    End Sub
+
     <Fact>
     Public Sub AreaCut_RejectsACutPathWhoseLastInnerVertexLiesOutside()
         KernelTests.StartKernel()

@@ -257,6 +257,20 @@ Public Class KernelQueryTests
         Assert.Null(app.GetArcDividePositions(Nothing, 99, d1, 1))
     End Sub
 
+    ''' <summary>The last cut only shaved the tip off the rest; the second piece was read anyway and the segmentation gave Nothing.</summary>
+    <Fact>
+    Public Sub K40_CutNearAPointedEndKeepsTheRestAsLastStrip()
+        Dim app As Application = Kernel()
+        Add(app, 21, 1, R(0, 0, 100, 0, 110, 5, 100, 10, 0, 10))
+        Add(app, 22, 5, R(0, 5, 130, 5))
+        Dim d As New TORTERIOArray : d.Add(50.0) : d.Add(59.99)
+        Dim areas As New List(Of Double)
+        For Each piece As TORTERIOArray In app.GetSegmentetPoly(Nothing, 22, 21, 1, d)
+            areas.Add(Math.Round(M_Math.CalcArea(piece), 3))
+        Next
+        Assert.Equal({500.0, 550.0}, areas.ToArray)
+    End Sub
+
     <Fact>
     Public Sub K43_K44_CutAndConnectArcs()
         Dim app As Application = Kernel()

@@ -261,7 +261,7 @@ Partial Public Module M_Math
 
             ' More than one part from SelfCut means the merged outline crosses itself. The merge
             ' is then retried with tArea2 reversed, and after that with both reversed. The last
-            ' attempt's result is used as is.
+            ' attempt that gives an outline is used as is.
             mresult = SelfCut(newArea.Item(0))
 
             If mresult IsNot Nothing AndAlso mresult.Count > 1 Then
@@ -272,7 +272,8 @@ Partial Public Module M_Math
 
                 newArea1 = KilldoublePoints(newArea1, False)
                 newArea2 = KilldoublePoints(newArea2, False)
-                newArea = AreaConnect3(newArea1, newArea2, clean, direct)
+                tr = AreaConnect3(newArea1, newArea2, clean, direct)
+                If tr IsNot Nothing AndAlso tr.Count > 0 Then newArea = tr
                 mresult = SelfCut(newArea.Item(0))
 
                 If mresult IsNot Nothing AndAlso mresult.Count > 1 Then
@@ -284,7 +285,8 @@ Partial Public Module M_Math
 
                     newArea1 = KilldoublePoints(newArea1, False)
                     newArea2 = KilldoublePoints(newArea2, False)
-                    newArea = AreaConnect3(newArea1, newArea2, clean, direct)
+                    tr = AreaConnect3(newArea1, newArea2, clean, direct)
+                    If tr IsNot Nothing AndAlso tr.Count > 0 Then newArea = tr
 
                 End If
             End If

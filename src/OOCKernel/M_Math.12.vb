@@ -251,7 +251,7 @@ Partial Public Module M_Math
       For Each tPoly In tRecNeighbours
         ' Each absorbed polygon adds its ID, then the IDs of its children whose attributes match
         ' its own. Example: IDs 255 and 16 give "FF;10;".
-        If tPoly.TempStr = tNeighbourFound AndAlso Not DisolveOutlineAttAr.TempStr.Contains(";" & Hex(tPoly.ExternalID) & ";") Then
+        If tPoly.TempStr = tNeighbourFound AndAlso Not (";" & DisolveOutlineAttAr.TempStr).Contains(";" & Hex(tPoly.ExternalID) & ";") Then
           DisolveOutlineAttAr.TempStr = DisolveOutlineAttAr.TempStr & Hex(tPoly.ExternalID) & ";"
           For Each tChildPoly As OOCGeomBase In tPoly.ChildObjects
             If MatchAttributes(tChildPoly.Attributes, tPoly.Attributes) Then
@@ -311,8 +311,6 @@ Partial Public Module M_Math
 
         If tChild.ParentObjects IsNot Nothing AndAlso tChild.ParentObjects.count <> 0 AndAlso Not MatchAttributeColAr(Atts2Match, tChild.ParentObjects.Item(0).attributes) Then
         Else
-          GetChildsWithMAtchingAtts &= Hex(tChild.ExternalID) & ";"
-          tChild.TempStr = ""
           GetChildsWithMAtchingAtts &= Hex(tChild.ExternalID) & ";"
           tChild.TempStr = ""
         End If

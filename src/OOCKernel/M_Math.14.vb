@@ -348,6 +348,8 @@ Partial Public Module M_Math
 
         maxval = maxval / nCnt
         maxvalInner = maxvalInner / nCntInner
+        nCnt = 0
+        nCntInner = 0
 
         For i As Integer = 0 To tVerts.Count - 2
             Dist2 = NormalDist(tVerts(i), tVerts(i + 1), tPnt, NearPnt, False)

@@ -148,7 +148,14 @@ Partial Public Module M_Math
             tempCutPnt = Nothing
             For j = 0 To AreaClone.Count - 1
                 If doCutting Then
-                    tempCutPnt = IntersectionVector(DirectCast(AreaClone(j), OOCGeomBaseXYZR), DirectCast(AreaClone((j + 1) Mod AreaClone.Count), OOCGeomBaseXYZR), DirectCast(HelpLine(i), OOCGeomBaseXYZR), DirectCast(HelpLine((i + 1) Mod HelpLine.Count), OOCGeomBaseXYZR), False, False, True)
+                    ' The first crossing of this cut-line segment is kept; later edges it
+                    ' misses must not overwrite it.
+                    If tempCutPnt Is Nothing Then
+                        tempCutPnt = IntersectionVector(DirectCast(AreaClone(j), OOCGeomBaseXYZR), DirectCast(AreaClone((j + 1) Mod AreaClone.Count), OOCGeomBaseXYZR), DirectCast(HelpLine(i), OOCGeomBaseXYZR), DirectCast(HelpLine((i + 1) Mod HelpLine.Count), OOCGeomBaseXYZR), False, False, True)
+                        ' Like a shared vertex below, the crossing carries the outline edge and
+                        ' cut-line segment it lies on.
+                        If tempCutPnt IsNot Nothing Then tempCutPnt.TempDbl = j : tempCutPnt.TempStr = i.ToString
+                    End If
                 Else
                     If CmpPoint(DirectCast(AreaClone(j), OOCGeomBaseXYZR), DirectCast(HelpLine(i), OOCGeomBaseXYZR)) Then
                         ' A shared vertex counts as a cut point only where the two paths split:
@@ -187,7 +194,8 @@ Partial Public Module M_Math
                         Dim lastlaufnumber As Integer = i + 1
                         ' On a closed cut line the last vertex repeats the first. So the neighbour
                         ' before index 0 is Count-2 and the one after the end is 1. On an open
-                        ' line a missing neighbour gets MaxValue, which makes that pairing lose.
+                        ' line a missing neighbour's terms count 0 in both pairings, so only the
+                        ' existing neighbour decides.
                         If laufrichtungistgleich Then
                             If laufnumber < 0 Then laufnumber = HelpLine.Count - 2
                             If lastlaufnumber > HelpLine.Count - 1 Then lastlaufnumber = 1
@@ -214,6 +222,8 @@ Partial Public Module M_Math
                         Dim asw2 As Double = Math.Abs(angleCutHelpLineBefore - angleCutHelpLineAfter)
                         Dim asw3 As Double = Math.Abs(angleCutHelpLine - angleCutHelpLineAfter)
                         Dim asw4 As Double = Math.Abs(angleCutHelpLineBefore - lastHelpLineAng)
+                        If laufnumber < 0 Then asw1 = 0 : asw4 = 0
+                        If lastlaufnumber < 0 Then asw2 = 0 : asw3 = 0
                         Dim differenz As Double
                         ' Both pairings are tried, forward outline edge with either cut-line edge,
                         ' and the smaller sum is kept. This way the winding direction of the

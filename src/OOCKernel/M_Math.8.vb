@@ -195,7 +195,7 @@ Partial Public Module M_Math
                     For A As Integer = 1 To tInLinePoints.Count - 2
                         GeomBack.Add(tInLinePoints(A))
                     Next
-                    PolygonVertizesCorrection(newPoly_A)
+                    PolygonVertizesCorrection(GeomBack)
                     If Loop_Find(GeomBack) = True Then
                         tInLinePoints.Reverse()
                     End If

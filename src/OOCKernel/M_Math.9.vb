@@ -215,8 +215,12 @@ Partial Public Module M_Math
             PolyMinusCircles = AreaCut(CircleSegment, tINTs, Nothing, False, False, 0)
 
             ' When AreaCut returns Nothing the loop stops and only the strips cut so far are
-            ' returned.
+            ' returned. A single piece means the cut line only shaved a sliver off the rest: that
+            ' piece is kept as the last strip and the loop stops too.
             If PolyMinusCircles Is Nothing Then
+                Exit For
+            ElseIf PolyMinusCircles.Count = 1 Then
+                ResultPoly.Add(PolyMinusCircles(0))
                 Exit For
             ElseIf PolyMinusCircles.Count > 1 Then
                 Call PolygonVertizesCorrection(CType(PolyMinusCircles(0), TORTERIOArray))
