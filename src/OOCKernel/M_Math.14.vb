@@ -348,6 +348,8 @@ Partial Public Module M_Math
 
         maxval = maxval / nCnt
         maxvalInner = maxvalInner / nCntInner
+        nCnt = 0
+        nCntInner = 0
 
         For i As Integer = 0 To tVerts.Count - 2
             Dist2 = NormalDist(tVerts(i), tVerts(i + 1), tPnt, NearPnt, False)
@@ -416,7 +418,7 @@ Partial Public Module M_Math
             For Each tInner As TORTERIOArray In TestLines
                 tlines = SplitLine(tInner, tLin.Vertizes)
                 If tlines IsNot Nothing AndAlso tlines.Count > 1 Then
-                    treta.Remove(tLine)
+                    treta.Remove(tInner)
                     For Each tpoly As TORTERIOArray In tlines
 
                         treta.Add(tpoly)
