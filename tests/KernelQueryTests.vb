@@ -292,7 +292,7 @@ Public Class KernelQueryTests
     Public Sub K40_CutNearAPointedEndKeepsTheRestAsLastStrip()
         Dim app As Application = Kernel()
         Add(app, 21, 1, R(0, 0, 100, 0, 110, 5, 100, 10, 0, 10))
-        Add(app, 22, 5, R(0, 5, 130, 5))
+        Add(app, 22, 5, R(0, 5, 20, 5, 130, 5))
         Dim d As New TORTERIOArray : d.Add(50.0) : d.Add(59.99)
         Dim areas As New List(Of Double)
         For Each piece As TORTERIOArray In app.GetSegmentetPoly(Nothing, 22, 21, 1, d)
