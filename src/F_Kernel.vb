@@ -410,7 +410,7 @@ Public Class F_Kernel
         On Error Resume Next
         For Each ThemeObj As OOCKernel.cOOCTheme In BaseApp.Themes
             ' Only themes with Type 3 are summed; all others contribute nothing.
-            If ThemeObj.Type = 3 Then
+            If ThemeObj.Type = OOCKernel.OOCThemeTypes.Polygon Then
                 For Each GeomObj As Object In ThemeObj.GeomObjects
                     iSum = iSum + TryCast(GeomObj, OOCKernel.OOCGeom.OOCGeomPoly).AreaNetto
                 Next
@@ -445,7 +445,7 @@ Public Class F_Kernel
         Dim StartTime As Double = Microsoft.VisualBasic.DateAndTime.Timer
         On Error Resume Next
         For Each ThemeObj As OOCKernel.cOOCTheme In BaseApp.Themes
-            If ThemeObj.Type = 3 Then
+            If ThemeObj.Type = OOCKernel.OOCThemeTypes.Polygon Then
                 For Each GeomObj As Object In ThemeObj.GeomObjects
                     MainCenterLine = OOCKernel.M_Math.CenterLine(TryCast(GeomObj, OOCKernel.OOCGeom.OOCGeomPoly).Vertizes)
                     If Not MainCenterLine Is Nothing Then
@@ -466,7 +466,7 @@ Public Class F_Kernel
         Dim SubObjects As OOCKernel.TORTERIOArray = Nothing
 
         For Each ThemeObj As OOCKernel.cOOCTheme In BaseApp.Themes
-            If ThemeObj.Type = 3 Then
+            If ThemeObj.Type = OOCKernel.OOCThemeTypes.Polygon Then
                 For Each GeomObj As Object In ThemeObj.GeomObjects
                     ' Here every object in a Type 3 theme must be an OOCGeomPoly. CType raises
                     ' otherwise, and nothing in this sub catches it.
