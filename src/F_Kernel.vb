@@ -229,15 +229,15 @@ Public Class F_Kernel
                 OOCKernel.M_Math.MABaseApp.DissolvePolys(Nothing, OOCKernel.TORTERIOArray.Theme_GetByName(OOCKernel.M_Math.MABaseApp.Themes, "GV_A__OOE_FLWI_FLWI").ID, Nothing, True, Nothing)
             Case TB_Main_FindIslands.Text
                 Dim ThIDs As New OOCKernel.TORTERIOArray
-                ThIDs.Add(Int(4000001))
+                ThIDs.Add(4000001)
                 OOCKernel.M_Math.MABaseApp.DebugDrawEnable = True
                 OOCKernel.M_Math.MABaseApp.GetIslandPoints(New OOCKernel.OOCKernelMessage, ThIDs, True)
             Case TB_AngleSegment.Text
                 Dim subSegTolerance As New OOCKernel.TORTERIOArray
-                subSegTolerance.Add(CInt(5))
-                subSegTolerance.Add(CInt(10))
+                subSegTolerance.Add(5)
+                subSegTolerance.Add(10)
                 ' 0.785398163397448 is π/4 radians, i.e. 45°.
-                Dim SegPoint As OOCKernel.TORTERIOArray = OOCKernel.M_Math.MABaseApp.GetAngleSegmentedPoly(New OOCKernel.OOCKernelMessage, CInt(4000001), 1041, subSegTolerance, 0.785398163397448)
+                Dim SegPoint As OOCKernel.TORTERIOArray = OOCKernel.M_Math.MABaseApp.GetAngleSegmentedPoly(New OOCKernel.OOCKernelMessage, 4000001, 1041, subSegTolerance, 0.785398163397448)
                 OOCKernel.M_Math.MABaseApp.DebugDrawEnable = True
                 For iSeg As Integer = 0 To SegPoint.Count - 1
                     For iPoint As Integer = 0 To SegPoint(iSeg).Count - 1
@@ -251,13 +251,13 @@ Public Class F_Kernel
                 OOCKernel.M_Math.MABaseApp.DebugDrawEnable = False
 
             Case TB_CalcChilds.Text
-                Dim BaseTh As OOCKernel.cOOCTheme = OOCKernel.TORTERIOArray.Theme_GetByID(OOCKernel.M_Math.MABaseApp.Themes, CInt(3010000))
+                Dim BaseTh As OOCKernel.cOOCTheme = OOCKernel.TORTERIOArray.Theme_GetByID(OOCKernel.M_Math.MABaseApp.Themes, 3010000)
                 For Each PolyObj As OOCKernel.OOCGeom.OOCGeomPoly In BaseTh.GeomObjects
                     PolyObj.SetParentChildsInActive()
                     Dim Childs = PolyObj.ChildObjects
                 Next
             Case TB_PolyByPoint.Text
-                Dim BaseTh As OOCKernel.cOOCTheme = OOCKernel.TORTERIOArray.Theme_GetByID(OOCKernel.M_Math.MABaseApp.Themes, CInt(4000001))
+                Dim BaseTh As OOCKernel.cOOCTheme = OOCKernel.TORTERIOArray.Theme_GetByID(OOCKernel.M_Math.MABaseApp.Themes, 4000001)
                 Dim SearchPoint As New OOCKernel.OOCGeom.OOCGeomBaseXYZR(3, 2, 0)
                 Dim FoundElements As OOCKernel.TORTERIOArray
                 Dim StartTime As Double = Microsoft.VisualBasic.DateAndTime.Timer
@@ -269,7 +269,7 @@ Public Class F_Kernel
                 Next
                 MsgBox(Microsoft.VisualBasic.DateAndTime.Timer - StartTime)
             Case TB_ChildIslands.Text
-                OOCKernel.M_Math.MABaseApp.InsertChildIslands(New OOCKernel.OOCKernelMessage, CInt(4000001), True)
+                OOCKernel.M_Math.MABaseApp.InsertChildIslands(New OOCKernel.OOCKernelMessage, 4000001, True)
             Case TB_BPLUeb_Test.Text
                 OOCKernel.M_Math.TempCheckBPL()
             Case TB_SMALL_AREAS.Text
