@@ -375,11 +375,11 @@ Public Class UC_OOCKernel
     Private Sub CalcNormDist()
         ' P1 and P2 span the horizontal line y = 2, and P3 = (3,1) lies one unit below it. The
         ' perpendicular distance is therefore 1, with its foot at (3,2).
-        Dim afo As New OOCGeom.OOCGeomBaseXYZR(1, 2, 0) 'P1
+        Dim fst As New OOCGeom.OOCGeomBaseXYZR(1, 2, 0) 'P1
         Dim sec As New OOCGeom.OOCGeomBaseXYZR(5, 2, 0) 'P2
         Dim pnt As New OOCGeom.OOCGeomBaseXYZR(3, 1, 0) 'P3
         Dim int As OOCGeom.OOCGeomBaseXYZR = Nothing
-        Dim ret As Double = M_Math.NormalDist(afo, sec, pnt, int, False)
+        Dim ret As Double = M_Math.NormalDist(fst, sec, pnt, int, False)
         txt_OutputShort.Text = ret.ToString
     End Sub
 End Class
