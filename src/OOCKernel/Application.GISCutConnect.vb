@@ -1,13 +1,6 @@
 Option Explicit On
 Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
-Imports TORTERIO.Oracle.DBHelper
 Imports TORTERIO.OOC.OOCKernel.OOCGeom
-Imports TORTERIO.OOC.OOCKernel.OOCM_Math
-Imports TORTERIO.OOC.OOCKernel.OOCMirrorDef
-Imports TORTERIO.TORTERIOTools.TORTERIOStringTool.StringTool
-Imports TORTERIO.TORTERIOTools.TORTERIOStringTool
-Imports TORTERIO.OOC.OOCKernel.OOCM_AreaOperation
-Imports TORTERIO.TORTERIOTools.Solid_ShpWrapper
 
 Namespace OOCKernel
 Partial Public Class Application

@@ -1,11 +1,6 @@
 Imports TORTERIO.TORTERIOTools
 Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
-Imports TORTERIO.OOC.Interfaces
-Imports TORTERIO.OOC.IShapeHandling
 Imports TORTERIO.OOC.OOCKernel
-Imports MA.Kernel
-Imports MA.Math
-Imports MA.UserInterfaceImp
 Imports System.Windows
 
 Namespace OOCKernel

@@ -3,7 +3,6 @@ Option Explicit On
 
 Imports System.Math
 Imports TORTERIO.TORTERIOTools
-Imports OOCConfig_x64
 
 Namespace OOCKernel
 Partial Public Class Application
