@@ -2,7 +2,6 @@ Option Explicit On
 
 Imports TORTERIO.OOC.OOCKernel.OOCGeom
 Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
-Imports TORTERIO.TORTERIOTools.TORTERIOString
 
 Namespace OOCKernel
 	Partial Public Class Application

@@ -1,7 +1,4 @@
-Imports TORTERIO.TORTERIOTools
 Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
-Imports TORTERIO.OOC.OOCKernel
-Imports System.Windows
 
 Namespace OOCKernel
 Partial Public Class Application

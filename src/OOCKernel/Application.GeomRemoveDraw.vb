@@ -1,12 +1,7 @@
 #Region "Imports"
 
-Imports System.Windows.Forms
-Imports TORTERIO.OOC.OOCKernel.OOCKernelMessage
-Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
-Imports TORTERIO.OOC.OOCKernel
 Imports TORTERIO.OOC.OOCKernel.OOCGeom
 Imports TORTERIO.TORTERIOTools
-Imports Microsoft.visualbasic
 #End Region
 Namespace OOCKernel
 Partial Public Class Application

@@ -1,11 +1,6 @@
-Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
-
 Imports TORTERIO.OOC.OOCKernel.OOCGeom
 
-Imports System.Drawing
 Imports System.Math
-Imports TORTERIO.TORTERIOTools
-Imports System.Collections.Generic
 
 Namespace OOCKernel
     Partial Public Class Application
