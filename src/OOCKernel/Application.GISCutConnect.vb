@@ -30,7 +30,6 @@ Partial Public Class Application
         Dim tTheme As cOOCTheme = pThemes.Theme_GetByID(ThemeID)
         Dim i As Int32
         Dim tGeom As OOCGeomArc
-        Dim tNewGeom As OOCGeomArc
         Dim tVtz As TORTERIOArray
         Dim tAnnCol As New TORTERIOArray
 
@@ -108,8 +107,6 @@ ErrExit:
         Dim tColts As TORTERIOArray
         Dim tPoly As TORTERIOArray
         Dim PolyCol As TORTERIOArray
-        Dim tSplitText As String
-        Dim tmpTheme As cOOCTheme
 
         ' The cut line goes through GetSegmentedVertizes with pMAxBulgeDist once, before the loop,
         ' so every poly below is cut by the same segmented line.
@@ -117,13 +114,10 @@ ErrExit:
 
         If Not tTheme Is Nothing Then
             Dim i As Int32
-            Dim tOldExternalID As Int64
             Dim tDelCol As TORTERIOArray
-            Dim tParentPoly As OOCGeomPoly
             Dim tOldVertizes As TORTERIOArray
             Dim tAreaSplitCol As TORTERIOArray
             Dim tNewPoly As OOCGeomPoly
-            Dim tChildNewPolyCol As TORTERIOArray
             ' Each ExternalID is cut independently with the same line. IDs that resolve to no poly
             ' are skipped.
             For i = 0 To ExternalIDs.Count - 1
@@ -308,7 +302,6 @@ ErrExit:
                     tColts = AreaConnect2(tOld_Main_Poly.Vertizes, tOld_Sub_Poly.Vertizes, True, True)
                     Dim tTmpColts As TORTERIOArray
                     Dim tNuOldColts As TORTERIOArray
-                    Dim tColtsCheck As Boolean()
                     'test from above reverse
                     tNuOldColts = tOld_Main_Poly.Vertizes.ClonePAr
                     tNuOldColts.Reverse()

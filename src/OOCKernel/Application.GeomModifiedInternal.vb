@@ -22,7 +22,6 @@ Partial Public Class Application
         Dim tParentPolys As TORTERIOArray
         Dim i As Integer
         Dim tmpArr As New TORTERIOArray
-        Dim tmpArr3 As New TORTERIOArray
         Dim tPoly As OOCGeom.OOCGeomPoly
         Dim checkArr As TORTERIOArray
         Dim tpolyArr As TORTERIOArray
@@ -411,7 +410,6 @@ Partial Public Class Application
                             ' are left out of the draw.
                             tnewgeoms = M_Math.KillDoubleAreas(tnewgeoms, Nothing)
                             Dim ValidAreasArr As New TORTERIOArray
-                            Dim InvalidAreas As New TORTERIOArray
                             For Each tnewPoly As OOCGeom.OOCGeomPoly In tnewgeoms
                                 If tnewPoly.Area = 0 Then
                                     EventStarter_GeomDelete(MsgID, tnewPoly)

@@ -266,7 +266,6 @@ Err_:
     Public Function GeomRemoved(ByVal MsgID As OOCKernelMessage, ByVal ExternalIDs As TORTERIOArray, Optional ByVal doNeighbourUpdate As Boolean = True) As Integer
         '''<summary>Geometry wurde aus dem Kernel entfernt</summary>
         Dim i As Integer = -1
-        Dim tGeomBase As OOCGeomBase
         ' The flag is saved and set so that the inner removal overload skips its own flush of
         ' buffered draws; it is restored afterwards, and only the outermost call (flag False
         ' before entry) flushes once for the whole batch.
@@ -309,7 +308,6 @@ Err_:
         GeomRemoved = 0
         On Error Resume Next
         i = 0
-        Dim tGeomBases As New TORTERIOArray
         Dim tTheme As cOOCTheme
         Dim GeomBase As OOCGeomBase
 
@@ -355,7 +353,6 @@ Err_:
 
     Public Function GeomResetAtts(ByVal MsgID As OOCKernelMessage, ByVal ExternalIDs As TORTERIOArray) As Integer
         Dim i As Integer = -1
-        Dim tGeomBase As OOCGeomBase
         ' The same counting as in GeomRemoved applies: -1 plus one for each successful reset.
         For Each tArrElement As Long In ExternalIDs
             Dim tTheme As cOOCTheme = Me.pThemes.Theme_GetByExtenalID(CLng(tArrElement))
@@ -383,7 +380,6 @@ Err_:
         GeomResetAtts = 0
         On Error Resume Next
         i = 0
-        Dim tGeomBases As New TORTERIOArray
         Dim tTheme As cOOCTheme
         Dim GeomBase As OOCGeomBase
 
@@ -476,7 +472,7 @@ Err_:
     Public Overloads Function Draw_ID(ByVal MsgId As OOCKernelMessage, ByVal ExternalIDs As TORTERIOArray, Optional ByVal IsChanged As Boolean = False, Optional ByVal IsNew As Boolean = False) As Long
         Dim tDrawCount As Long = 0
         Dim GeomBase As OOCGeomBase
-        Dim tMerk As Integer = -1, i As Integer
+        Dim i As Integer
         Dim tGeomBases As New TORTERIOArray
         For i = 0 To ExternalIDs.Count - 1
             GeomBase = GetObjectByExternalID(CLng(ExternalIDs.Item(i)))

@@ -432,7 +432,6 @@ L_Err:
                 Dim tPolybase As OOCGeomPoly = Theme.GeomObjects.Geom_GetByExternalID(ExternalID)
                 If Theme.IsGisControlled = True Then
                     If tPolybase Is Nothing = False Then
-                        Dim tTimer As Double = DateAndTime.Timer
                         Dim tPoly As OOCGeomPoly = M_Math.DisolveOutlineAttAr(tPolybase, Theme.GeomObjects, AttributeColAr, 0, True, True, False)
                         ' The body result needs at least one vertex. Child outlines below need
                         ' more than two.

@@ -582,7 +582,6 @@ Partial Public Class Application : Implements IDisposable
         On Error Resume Next
         Dim tMsgId As OOCKernelMessage
         Dim tmpTorterioAr As New TORTERIOArray
-        Dim tGeomBase As OOCGeom.OOCGeomBase = Nothing
         If MsgID Is Nothing Then tMsgId = New OOCKernelMessage Else tMsgId = MsgID
 
 
@@ -736,7 +735,6 @@ Partial Public Class Application : Implements IDisposable
     ''' <remarks></remarks>
     Friend Sub EventStarter_GeomDrawTest(ByRef tVertizes As TORTERIOArray, ByRef AcadColorIndex As Integer, Optional ByVal Pointed As Boolean = False)
         On Error Resume Next
-        Dim tTmpArr As New TORTERIOArray
         Dim testTheme As cOOCTheme
         ' Each point goes back through the single-point overload, which calls this one with
         ' Pointed False, so the recursion is only one level deep.
