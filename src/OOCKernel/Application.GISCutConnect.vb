@@ -68,7 +68,7 @@ Partial Public Class Application
                                 ' Vertex positions shift after a join, so OnVertex is recomputed
                                 ' against the joined vertex list from each annotation's first
                                 ' vertex.
-                                tAnn.OnVertex = VertexPosOnLines(CType(tGeom, OOCGeomBase).Vertizes, CType(tAnn.Vertizes(0), OOCGeomBaseXYZR))
+                                tAnn.OnVertex = VertexPosOnLines(tGeom.Vertizes, CType(tAnn.Vertizes(0), OOCGeomBaseXYZR))
                             Next
                         End If
 
@@ -184,7 +184,7 @@ ErrExit:
                         Dim tOldIsNew As Boolean = GeomDrawEnable
                         GeomDrawEnable = False
 
-                        EventStarter_GeomDelete(MsgID, CType(tCutPoly, OOCGeomBase))
+                        EventStarter_GeomDelete(MsgID, tCutPoly)
 
                         GeomDrawEnable = tOldIsNew
 

@@ -421,7 +421,7 @@ Partial Public Class Application
                             ' Val only reads a dot as the decimal sign, so a comma is turned into
                             ' a dot first. For example, "1,5" becomes 1.5. Text that does not
                             ' parse gives 0, and 0 or a negative value falls back to 1.
-                            Dim tScaleFactor As Double = CDbl(Val(ScaleFactorArr(i).ToString.Replace(",", ".")))
+                            Dim tScaleFactor As Double = Val(ScaleFactorArr(i).ToString.Replace(",", "."))
                             If tScaleFactor > 0 Then
                                 tAKO.ScaleFactor = tScaleFactor
                             Else

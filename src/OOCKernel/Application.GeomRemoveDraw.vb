@@ -92,7 +92,7 @@ Err_:
                             If M_Math.UpdateVertizes(tOldVert, Vertizes, tMember.Vertizes, tMember.Extents) Then
                                 tMember.IsChanged = True
                                 tMember.SetParentChildsInActive()
-                                me.EventStarter_GeomDraw(MsgID, CType(tMember, OOCGeomBase), 1, False)
+                                me.EventStarter_GeomDraw(MsgID, tMember, 1, False)
                             End If
                         Next
                     End If
@@ -274,12 +274,12 @@ Err_:
 
         Dim tTheme As cOOCTheme
         For Each tArrElement As Long In ExternalIDs
-            tTheme = Me.pThemes.Theme_GetByExtenalID(CLng(tArrElement))
+            tTheme = Me.pThemes.Theme_GetByExtenalID(tArrElement)
             On Error Resume Next
-            If tTheme IsNot Nothing AndAlso (tTheme.GeomObjects.Geom_GetByExternalID(CLng(tArrElement)) IsNot Nothing AndAlso CInt(Err.Number) = 0) Then
+            If tTheme IsNot Nothing AndAlso (tTheme.GeomObjects.Geom_GetByExternalID(tArrElement) IsNot Nothing AndAlso Err.Number = 0) Then
                 ' The counter starts at -1 and rises for each removal that returns 0. Three
                 ' removed geoms give 2, and none gives -1.
-                If GeomRemoved(MsgID, tTheme.ID, CLng(tArrElement), doNeighbourUpdate) = 0 Then i += 1
+                If GeomRemoved(MsgID, tTheme.ID, tArrElement, doNeighbourUpdate) = 0 Then i += 1
             End If
         Next
 
@@ -355,10 +355,10 @@ Err_:
         Dim i As Integer = -1
         ' The same counting as in GeomRemoved applies: -1 plus one for each successful reset.
         For Each tArrElement As Long In ExternalIDs
-            Dim tTheme As cOOCTheme = Me.pThemes.Theme_GetByExtenalID(CLng(tArrElement))
+            Dim tTheme As cOOCTheme = Me.pThemes.Theme_GetByExtenalID(tArrElement)
             On Error Resume Next
-            If tTheme IsNot Nothing AndAlso (tTheme.GeomObjects.Geom_GetByExternalID(CLng(tArrElement)) IsNot Nothing AndAlso CInt(Err.Number) = 0) Then
-                If GeomResetAtts(MsgID, tTheme.ID, CLng(tArrElement)) = 0 Then i += 1
+            If tTheme IsNot Nothing AndAlso (tTheme.GeomObjects.Geom_GetByExternalID(tArrElement) IsNot Nothing AndAlso Err.Number = 0) Then
+                If GeomResetAtts(MsgID, tTheme.ID, tArrElement) = 0 Then i += 1
             End If
         Next
         GeomResetAtts = i
