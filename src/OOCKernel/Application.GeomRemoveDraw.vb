@@ -56,7 +56,7 @@ Err_:
         If Attributes IsNot Nothing Then
             tGeom.Attributes = Nothing
             tGeom.Attributes = Attributes
-            If UpdateNeighbours AndAlso tTheme.Type = 3 Then
+            If UpdateNeighbours AndAlso tTheme.Type = OOCThemeTypes.Polygon Then
                 Dim tPoly As OOCGeomPoly = CType(tGeom, OOCGeomPoly)
                 Dim tNeighbours As TORTERIOArray = M_Math.GetNeighbours(tPoly, tTheme.GeomObjects, Attributes, 1, True)
                 If tNeighbours IsNot Nothing Then

@@ -16,7 +16,7 @@ Namespace OOCKernel
             Dim theme As cOOCTheme
             theme = TORTERIOArray.Theme_GetByID(Themes, ThemeID)
             getMissingAnnotationsCoords = New TORTERIOArray
-            If theme.Type <> 1 Then
+            If theme.Type <> OOCThemeTypes.Node Then
                 ' The extent is ordered lower-left x, lower-left y, upper-right x, upper-right y.
                 Dim newEx(3) As Double
                 newEx(0) = LowerLeft(0)
@@ -31,7 +31,7 @@ Namespace OOCKernel
                 tArr = M_Math.GetObjsWithoutAnn(theme, New OOCGeomBaseXYZR(LowerLeft(0), LowerLeft(1), 0), New OOCGeomBaseXYZR(UpperRight(0), UpperRight(1), 0), seltheme, ExcludeAttributeColAr)
                 If Not tArr Is Nothing Then
                     Select Case theme.Type
-                        Case 3 'Poly
+                        Case OOCThemeTypes.Polygon
                             getMissingAnnotationsCoords = New TORTERIOArray
                             For Each p As OOCGeomPoly In tArr
                                 Dim ap As OOCGeomBaseXYZR = M_Math.GetPolyAnnpoint(p.Vertizes, p.ChildObjects)
@@ -39,7 +39,7 @@ Namespace OOCKernel
                                     getMissingAnnotationsCoords.Add(ap)
                                 End If
                             Next
-                        Case 2
+                        Case OOCThemeTypes.Arc
                             getMissingAnnotationsCoords = New TORTERIOArray
                             For Each p As OOCGeomArc In tArr
                                 Dim ap As OOCGeomBaseXYZR = M_Math.GetArcAnnpoint(p.Vertizes)
@@ -204,7 +204,7 @@ L_Err:
 
                     If tTheme Is Nothing = False Then
 
-                        If (tTheme.Type = 2) Then
+                        If (tTheme.Type = OOCThemeTypes.Arc) Then
 
                             If Not tTheme.GeomObjects Is Nothing Then
 
@@ -590,7 +590,7 @@ L_Err:
 
             For Each tTheme In Me.pThemes
 
-                If tTheme.Type = 3 Then 'Poly
+                If tTheme.Type = OOCThemeTypes.Polygon Then
                     If tTheme.GeomObjects Is Nothing = False Then
                         If tTheme.GeomObjects.Count > 0 Then
 
