@@ -17,34 +17,34 @@ Partial Public Class Application
 
         Try
 
-            Dim tisham As New TORTERIOArray
+            Dim tSmallAreas As New TORTERIOArray
 
 
-            For Each toomg As OOCGeomPoly In tTheme.GeomObjects
-                If toomg.Area < minsize Then
-                    Dim tfar As TORTERIOArray = toomg.Vertizes.ClonePAr
-                    tfar.TempDbl = tTheme.ID
-                    tisham.Add(tfar)
+            For Each tPoly As OOCGeomPoly In tTheme.GeomObjects
+                If tPoly.Area < minsize Then
+                    Dim tSmallArea As TORTERIOArray = tPoly.Vertizes.ClonePAr
+                    tSmallArea.TempDbl = tTheme.ID
+                    tSmallAreas.Add(tSmallArea)
                 End If
             Next
 
             ' The second pass checks every loop of every polygon and marks those entries "V". A
             ' polygon that is small as a whole can therefore appear twice: once unmarked and once
             ' for each small loop.
-            For Each toomg As OOCGeomPoly In tTheme.GeomObjects
-                Dim tflar As TORTERIOArray = M_Math.GetLoopsFromPoly(toomg.Vertizes)
-                For Each tLoop As TORTERIOArray In tflar
+            For Each tPoly As OOCGeomPoly In tTheme.GeomObjects
+                Dim tLoops As TORTERIOArray = M_Math.GetLoopsFromPoly(tPoly.Vertizes)
+                For Each tLoop As TORTERIOArray In tLoops
                     If M_Math.CalcArea(tLoop) < minsize Then
-                        Dim tfar As TORTERIOArray = tLoop.ClonePAr
-                        tfar.TempDbl = tTheme.ID
-                        tfar.TempStr = "V"
-                        tisham.Add(tfar)
+                        Dim tSmallArea As TORTERIOArray = tLoop.ClonePAr
+                        tSmallArea.TempDbl = tTheme.ID
+                        tSmallArea.TempStr = "V"
+                        tSmallAreas.Add(tSmallArea)
                     End If
 
                 Next
             Next
 
-            GetSmallAreas = tisham
+            GetSmallAreas = tSmallAreas
         Catch ex As Exception
             GetSmallAreas = Nothing
             MessageAdd2("Fehler beim Suchen der kleinst Flächen.", ex)
@@ -83,18 +83,18 @@ Partial Public Class Application
                     Case OOCThemeTypes.Node
                         Dim tarr As TORTERIOArray = New TORTERIOArray
                         For Each tgeomNd As OOCGeomNode In tTheme.GeomObjects
-                            Dim t As Boolean = False
+                            Dim tInside As Boolean = False
                             For Each tBoundary As TORTERIOArray In ClipBoundaries
                                 ' Only a result of 1 from PointInArea counts as inside.
                                 If M_Math.PointInArea(tgeomNd.Vertizes(0), tBoundary) = 1 Then
-                                    t = True
+                                    tInside = True
                                     Exit For
                                 End If
                             Next
                             ' The array collects the objects to delete, not the ones to keep.
-                            If t = True AndAlso ClipEraseOutside = False Then
+                            If tInside = True AndAlso ClipEraseOutside = False Then
                                 tarr.Add(tgeomNd)
-                            ElseIf t = False AndAlso ClipEraseOutside = True Then
+                            ElseIf tInside = False AndAlso ClipEraseOutside = True Then
                                 tarr.Add(tgeomNd)
                             End If
                         Next
@@ -127,42 +127,42 @@ Partial Public Class Application
                             BackupVertsAtts(tTheme)
                             GeomAdd(tMsgID, tThIDar, tIDar, ClipBoundaries, tStAr, Nothing, False, False, True, Nothing)
 
-                            Dim gec As TORTERIOArray = New TORTERIOArray
+                            Dim tDelGeoms As TORTERIOArray = New TORTERIOArray
                             'Themsenhaltigkeit des Themas auswerten
                             For Each tgeomAnot As OOCGeomAnnotation In tTheme.AnnotationObjects
-                                Dim t As Boolean = False
+                                Dim tInside As Boolean = False
                                 For Each tBoundary As TORTERIOArray In ClipBoundaries
                                     If M_Math.PointInArea(tgeomAnot.Vertizes(0), tBoundary) = 1 Then
-                                        t = True
+                                        tInside = True
                                         Exit For
                                     End If
                                 Next
-                                If t = True AndAlso ClipEraseOutside = False Then
-                                    gec.Add(tgeomAnot)
-                                ElseIf t = False AndAlso ClipEraseOutside = True Then
-                                    gec.Add(tgeomAnot)
+                                If tInside = True AndAlso ClipEraseOutside = False Then
+                                    tDelGeoms.Add(tgeomAnot)
+                                ElseIf tInside = False AndAlso ClipEraseOutside = True Then
+                                    tDelGeoms.Add(tgeomAnot)
                                 End If
                             Next
-                            EventStarter_GeomDelete(tMsgID, gec)
+                            EventStarter_GeomDelete(tMsgID, tDelGeoms)
 
 
-                            gec = New TORTERIOArray
+                            tDelGeoms = New TORTERIOArray
                             'Themsenhaltigkeit des Themas auswerten
                             For Each tGeomPoly As OOCGeomPoly In tTheme.GeomObjects
-                                Dim t As Boolean = False
+                                Dim tInside As Boolean = False
                                 For Each tBoundary As TORTERIOArray In ClipBoundaries
                                     If M_Math.IsInOnArea(tBoundary, tGeomPoly.Vertizes, tGeomPoly.Extents) Then
-                                        t = True
+                                        tInside = True
                                         Exit For
                                     End If
                                 Next
-                                If t = True AndAlso ClipEraseOutside = False Then
-                                    gec.Add(tGeomPoly)
-                                ElseIf t = False AndAlso ClipEraseOutside = True Then
-                                    gec.Add(tGeomPoly)
+                                If tInside = True AndAlso ClipEraseOutside = False Then
+                                    tDelGeoms.Add(tGeomPoly)
+                                ElseIf tInside = False AndAlso ClipEraseOutside = True Then
+                                    tDelGeoms.Add(tGeomPoly)
                                 End If
                             Next
-                            EventStarter_GeomDelete(tMsgID, gec)
+                            EventStarter_GeomDelete(tMsgID, tDelGeoms)
 
                         Else
                             MessageAdd2("Thema hat keine Standardattributes.(Thema: " & tTheme.Name & " ID: " & tTheme.ID & ")")
@@ -406,18 +406,18 @@ Partial Public Class Application
                 Next
                 GeomDrawEnable = True
 
-                Dim Reterr As New TORTERIOArray
+                Dim tPieces As New TORTERIOArray
                 For Each TgeoT2 As OOCGeomPoly In tErgTheme.GeomObjects
-                    Dim rar As TORTERIOArray = T1.GeomObjects.TreeGetElementsByArea(TgeoT2.Extents(0), TgeoT2.Extents(1))
+                    Dim tNearPolys As TORTERIOArray = T1.GeomObjects.TreeGetElementsByArea(TgeoT2.Extents(0), TgeoT2.Extents(1))
 
                     Dim b1, b2 As Boolean
-                    Dim m21 As OOCGeomPoly = Nothing
-                    For Each thteoT1 As OOCGeomPoly In rar
+                    Dim tEnclosingPoly As OOCGeomPoly = Nothing
+                    For Each thteoT1 As OOCGeomPoly In tNearPolys
                         If M_Math.IsInOnArea(thteoT1.Vertizes, TgeoT2.Vertizes) Then
                             ' The smallest enclosing polygon wins, so an inner polygon beats the
                             ' one around it.
-                            If m21 Is Nothing OrElse m21.Area > thteoT1.Area Then
-                                m21 = thteoT1
+                            If tEnclosingPoly Is Nothing OrElse tEnclosingPoly.Area > thteoT1.Area Then
+                                tEnclosingPoly = thteoT1
                             End If
                         End If
                     Next
@@ -426,8 +426,8 @@ Partial Public Class Application
                     ' count. CheckIslandsAlso makes every piece count.
                     If Not CheckIslandsAlso Then
 
-                        If m21 IsNot Nothing Then
-                            b1 = Not M_Math.MatchAttributes(T1.StandardValCol, m21.Attributes)
+                        If tEnclosingPoly IsNot Nothing Then
+                            b1 = Not M_Math.MatchAttributes(T1.StandardValCol, tEnclosingPoly.Attributes)
                         Else
                             b1 = False
                         End If
@@ -441,19 +441,19 @@ Partial Public Class Application
                     End If
 
                     If b1 Then
-                        m21 = Nothing
-                        rar = T2.GeomObjects.TreeGetElementsByArea(TgeoT2.Extents(0), TgeoT2.Extents(1))
-                        For Each thteoT2 As OOCGeomPoly In rar
+                        tEnclosingPoly = Nothing
+                        tNearPolys = T2.GeomObjects.TreeGetElementsByArea(TgeoT2.Extents(0), TgeoT2.Extents(1))
+                        For Each thteoT2 As OOCGeomPoly In tNearPolys
                             If M_Math.IsInOnArea(thteoT2.Vertizes, TgeoT2.Vertizes) Then
-                                If m21 Is Nothing OrElse m21.Area > thteoT2.Area Then
-                                    m21 = thteoT2
+                                If tEnclosingPoly Is Nothing OrElse tEnclosingPoly.Area > thteoT2.Area Then
+                                    tEnclosingPoly = thteoT2
                                 End If
                             End If
                         Next
                     End If
                     If Not CheckIslandsAlso Then
-                        If m21 IsNot Nothing Then
-                            b2 = Not M_Math.MatchAttributes(T2.StandardValCol, m21.Attributes)
+                        If tEnclosingPoly IsNot Nothing Then
+                            b2 = Not M_Math.MatchAttributes(T2.StandardValCol, tEnclosingPoly.Attributes)
                         Else
                             b2 = False
                         End If
@@ -464,7 +464,7 @@ Partial Public Class Application
                         b2 = True
                     End If
                     If b1 AndAlso b2 Then
-                        Reterr.Add(TgeoT2.Vertizes)
+                        tPieces.Add(TgeoT2.Vertizes)
                     End If
 
                 Next
@@ -492,7 +492,7 @@ Partial Public Class Application
 
                 Dim ret As TORTERIOArray = New TORTERIOArray
 
-                ret.Add(Reterr)
+                ret.Add(tPieces)
                 ret.Add(tbAr)
                 If tbAr IsNot Nothing AndAlso tbAr.Count > 0 Then
                     Eventstarter_DebugDrawPolyAr(tbAr, 4)

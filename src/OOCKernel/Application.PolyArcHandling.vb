@@ -140,20 +140,20 @@ Namespace OOCKernel
                 tPoly = tTheme.GeomObjects.Geom_GetByExternalID(ExternalID)
                 If tPoly Is Nothing = False Then
 
-                    Dim tArc As OOCGeomPoly
+                    Dim tOffsetPoly As OOCGeomPoly
                     Dim newID As Long = -ExternalID
                     ' This uses a fixed tolerance of 0.0001, while GetPolyOffset uses the
                     ' GeomTolerance field.
-                    tArc = New OOCGeomPoly(tTheme, newID, M_Math.PolyOffset(tPoly.Vertizes, Offset, 0.0001), tPoly.Attributes, 0)
+                    tOffsetPoly = New OOCGeomPoly(tTheme, newID, M_Math.PolyOffset(tPoly.Vertizes, Offset, 0.0001), tPoly.Attributes, 0)
 
                     '-------------------------------------------------------------------------------------
                     'Case Geometry could not be created
                     If Err.Number = 0 Then
-                        If tArc.Vertizes Is Nothing = False Then
-                            If tArc.Vertizes.Count > 0 Then
+                        If tOffsetPoly.Vertizes Is Nothing = False Then
+                            If tOffsetPoly.Vertizes.Count > 0 Then
                                 ' Geomids müssen eindeutig bleiben -> neue globale Id wird vergeben
                                 ' dafür wird der das negatvie Pendant zur eigentlichen ExternalID gewählt ...
-                                GetPolyOffset_OLD = tArc
+                                GetPolyOffset_OLD = tOffsetPoly
                             End If
                         End If
                     End If
@@ -191,7 +191,7 @@ L_Err:
         Public Function GetArcsInPolygon(ByRef Poly As OOCGeomPoly, ByVal ArcThemeID As Integer, ByVal CheckAllArcVertizes As Boolean) As TORTERIOArray
 
             'Default-Rückgabewert initialisieren
-            Dim tArchar As New TORTERIOArray
+            Dim tArcAr As New TORTERIOArray
 
             Dim tTheme As cOOCTheme
 
@@ -208,25 +208,25 @@ L_Err:
 
                             If Not tTheme.GeomObjects Is Nothing Then
 
-                                For Each f As OOCGeomArc In tTheme.GeomObjects
+                                For Each tArc As OOCGeomArc In tTheme.GeomObjects
 
-                                    If (f.Vertizes Is Nothing = False) Then
+                                    If (tArc.Vertizes Is Nothing = False) Then
 
                                         ' Arcs with fewer than two vertices are skipped.
-                                        If (Not 2 > f.Vertizes.Count) Then
+                                        If (Not 2 > tArc.Vertizes.Count) Then
 
                                             'Check ob es einen Vertize im Bodenpoly geben kann
-                                            Dim pInside As Boolean = False
+                                            Dim pOutside As Boolean = False
 
                                             If CheckAllArcVertizes Then
-                                                For Each pnt As OOCGeomBaseXYZR In f.Vertizes
+                                                For Each pnt As OOCGeomBaseXYZR In tArc.Vertizes
 
-                                                    ' pInside becomes True as soon as a tested vertex
+                                                    ' pOutside becomes True as soon as a tested vertex
                                                     ' lies outside the polygon. So the arc is kept only
                                                     ' when no tested vertex is outside.
                                                     If Poly.PointInside(pnt) = False Then
 
-                                                        pInside = True
+                                                        pOutside = True
                                                         Exit For
 
                                                     End If
@@ -236,15 +236,15 @@ L_Err:
                                                 ' Only the vertex at index 1 is tested in this mode.
                                                 ' The count check above guarantees at least two
                                                 ' vertices, so the index exists.
-                                                Dim cpnt As OOCGeomBaseXYZR = f.Vertizes(1)
+                                                Dim cpnt As OOCGeomBaseXYZR = tArc.Vertizes(1)
                                                 If Not Poly.PointInside(cpnt) Then
-                                                    pInside = True
+                                                    pOutside = True
                                                 End If
                                             End If
 
-                                            If pInside = False Then
+                                            If pOutside = False Then
 
-                                                tArchar.Add(f)
+                                                tArcAr.Add(tArc)
 
                                             End If
 
@@ -274,7 +274,7 @@ L_Err:
 
             ' An array is always returned, empty when the theme is missing or of the wrong type.
             ' Problems are reported through MessageAdd2 rather than raised.
-            Return tArchar
+            Return tArcAr
 
         End Function
 
@@ -389,10 +389,10 @@ L_Err:
                     Angle = Angle Mod (PI)
 
                     'gekippte(sic) vergabelung erstellen
-                    Dim tAngleGap As TORTERIOArray = M_Math.GetAngleFakeCenterline(tPoly, Angle)
+                    Dim tFakeCenterLine As TORTERIOArray = M_Math.GetAngleFakeCenterline(tPoly, Angle)
 
                     'Ergebnis berechnen und zurückgeben
-                    GetAngleSegmentedPoly = M_Math.SegmentPolyWithIslands(tAngleGap, tPoly, Distances)
+                    GetAngleSegmentedPoly = M_Math.SegmentPolyWithIslands(tFakeCenterLine, tPoly, Distances)
 
                 Else
                     Return Nothing
@@ -522,15 +522,15 @@ L_Err:
                                                     Dim tDeleteChilds As String()
                                                     tDeleteChilds = toDeleteChildStr.Split(";".ToCharArray)
                                                     If tDeleteChilds.Length > 0 Then
-                                                        For Each DCD In tDeleteChilds
-                                                            If Not DCD = String.Empty Then
+                                                        For Each tDeleteChild In tDeleteChilds
+                                                            If Not tDeleteChild = String.Empty Then
                                                                 ' Each id is removed together with its trailing ";"
                                                                 ' from all three TempStr values, so they stay in
                                                                 ' step. For example, "3;12;7;" with id "12" becomes
                                                                 ' "3;7;"; "112;" stays, as only whole ids match.
-                                                                GetDisolvedOutlineAttributeAr.TempStr = System.Text.RegularExpressions.Regex.Replace(GetDisolvedOutlineAttributeAr.TempStr, "(?<=^|;)" & DCD & ";", "")
-                                                                tPoly.Vertizes.TempStr = System.Text.RegularExpressions.Regex.Replace(tPoly.Vertizes.TempStr, "(?<=^|;)" & DCD & ";", "")
-                                                                tPoly.TempStr = System.Text.RegularExpressions.Regex.Replace(tPoly.TempStr, "(?<=^|;)" & DCD & ";", "")
+                                                                GetDisolvedOutlineAttributeAr.TempStr = System.Text.RegularExpressions.Regex.Replace(GetDisolvedOutlineAttributeAr.TempStr, "(?<=^|;)" & tDeleteChild & ";", "")
+                                                                tPoly.Vertizes.TempStr = System.Text.RegularExpressions.Regex.Replace(tPoly.Vertizes.TempStr, "(?<=^|;)" & tDeleteChild & ";", "")
+                                                                tPoly.TempStr = System.Text.RegularExpressions.Regex.Replace(tPoly.TempStr, "(?<=^|;)" & tDeleteChild & ";", "")
                                                             End If
                                                         Next
                                                     End If
@@ -604,15 +604,15 @@ L_Err:
                                     ' dissolve are not dissolved again.
                                     If InStr(tTotStr, ";" & Hex(tAKTObj.ExternalID) & ";") = 0 Then
 
-                                        Dim sPolyDissTempStr As OOCGeomPoly = M_Math.DisolveOutline(tAKTObj, tTheme.GeomObjects, tAKTObj.Attributes, 0, True, True, False)
+                                        Dim tDissPoly As OOCGeomPoly = M_Math.DisolveOutline(tAKTObj, tTheme.GeomObjects, tAKTObj.Attributes, 0, True, True, False)
 
-                                        If Not sPolyDissTempStr Is Nothing Then
+                                        If Not tDissPoly Is Nothing Then
 
                                             ' The TempStr of each dissolve is appended, so later
                                             ' polygons it lists are skipped by the check above.
-                                            tTotStr = tTotStr & ";" & sPolyDissTempStr.TempStr
+                                            tTotStr = tTotStr & ";" & tDissPoly.TempStr
 
-                                            tAllDiss.Add(sPolyDissTempStr.Vertizes)
+                                            tAllDiss.Add(tDissPoly.Vertizes)
 
                                         End If
 
