@@ -27,7 +27,7 @@ Partial Public Class Application
         ' Returns all ExternalIDs of all objects NOT in Theme
         Dim objCount As Integer = 0
         Dim Item As Object
-        Dim Path As cOOCTheme
+        Dim tTheme As cOOCTheme
         Dim IDs2Return As TORTERIOArray
 
         IDs2Return = New TORTERIOArray
@@ -35,12 +35,12 @@ Partial Public Class Application
 
         On Error GoTo Error_Handler
         'Count all objects
-        For Each Path In pThemes
+        For Each tTheme In pThemes
             ' Themes are skipped by ID equality, so any other instance with the same ID is
             ' excluded as well.
-            If Path.ID = Theme.ID Then
+            If tTheme.ID = Theme.ID Then
             Else
-                objCount += Path.GeomObjects.Count
+                objCount += tTheme.GeomObjects.Count
             End If
         Next
         ' With no objects outside Theme the result is Nothing, not an empty array.
@@ -51,10 +51,10 @@ Partial Public Class Application
             ' is Nothing.
             ReDim GetObjectsNotInTheme(objCount - 1)
             objCount = objCount - 1
-            For Each Path In pThemes
-                If Path.ID = Theme.ID Then
+            For Each tTheme In pThemes
+                If tTheme.ID = Theme.ID Then
                 Else
-                    For Each Item In Path.GeomObjects
+                    For Each Item In tTheme.GeomObjects
                         GetObjectsNotInTheme.SetValue(TryCast(Item, OOCGeomBase).ExternalID, objCount)
                         objCount = objCount - 1
                     Next

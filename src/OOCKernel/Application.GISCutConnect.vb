@@ -181,12 +181,12 @@ ErrExit:
                         ' The previous GeomDrawEnable value is restored right after the delete, so
                         ' only the delete runs with drawing disabled and the caller's setting is
                         ' kept.
-                        Dim tOldIsNew As Boolean = GeomDrawEnable
+                        Dim tOldDrawEnable As Boolean = GeomDrawEnable
                         GeomDrawEnable = False
 
                         EventStarter_GeomDelete(MsgID, tCutPoly)
 
-                        GeomDrawEnable = tOldIsNew
+                        GeomDrawEnable = tOldDrawEnable
 
                         For Each tPart As TORTERIOArray In tPoly
                             ' Pieces equal to an existing child are not added again; without a
@@ -390,13 +390,13 @@ ErrExit:
     ''' </summary>
     Public Function GeomAnnotationRemoved(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Int32, ByVal ExternalID As Int64) As Integer
         GeomAnnotationRemoved = 0
-        Dim tAnnCol As OOCGeomAnnotation = Nothing
+        Dim tAnn As OOCGeomAnnotation = Nothing
 
         Try
             Dim tTheme As cOOCTheme = pThemes.Theme_GetByID(ThemeID)
-            tAnnCol = CType(tTheme.AnnotationObjects.Geom_GetByExternalID(ExternalID), OOCGeomAnnotation)
-            If Not tAnnCol Is Nothing Then
-                tTheme.AnnotationObjects.Remove(tAnnCol)
+            tAnn = CType(tTheme.AnnotationObjects.Geom_GetByExternalID(ExternalID), OOCGeomAnnotation)
+            If Not tAnn Is Nothing Then
+                tTheme.AnnotationObjects.Remove(tAnn)
                 GeomAnnotationRemoved = 1
             End If
         Catch

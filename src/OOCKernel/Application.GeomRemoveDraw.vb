@@ -74,7 +74,7 @@ Err_:
                 Case OOCThemeTypes.Polygon
                     ' The smallest parent is read before the vertices change, so that the old and
                     ' new parents can be compared afterwards.
-                    Dim ParentExternalID As OOCGeomPoly = TryCast(tGeom, OOCGeomPoly).SmallestParent
+                    Dim ParentPoly As OOCGeomPoly = TryCast(tGeom, OOCGeomPoly).SmallestParent
                     M_Math.PolygonVertizesCorrection(Vertizes)
                     ' Neighbours are searched while the poly still has its old shape, and the old
                     ' vertices are kept, so that UpdateVertizes can move the vertices the
@@ -105,15 +105,15 @@ Err_:
                         me.EventStarter_GeomDraw(MsgID, tGeom, 1, False)
                     End If
                     'Falls poly editiert wird, werden der Ungebende Polygon und die Childpolys noch neu gezeichnet...
-                    Dim ParentExternalIDNew As OOCGeomPoly = TryCast(tGeom, OOCGeomPoly).SmallestParent
-                    If ParentExternalIDNew IsNot Nothing Then
-                        me.EventStarter_GeomDraw(MsgID, ParentExternalIDNew, 1, False)
+                    Dim ParentPolyNew As OOCGeomPoly = TryCast(tGeom, OOCGeomPoly).SmallestParent
+                    If ParentPolyNew IsNot Nothing Then
+                        me.EventStarter_GeomDraw(MsgID, ParentPolyNew, 1, False)
                     End If
                     ' The old parent is redrawn only when it differs from the new one, so a shared
                     ' parent is queued once here.
-                    If ParentExternalID IsNot Nothing AndAlso (ParentExternalIDNew Is Nothing OrElse ParentExternalID.ExternalID <> ParentExternalIDNew.ExternalID) Then
-                        ParentExternalID.IsChanged = True
-                        me.EventStarter_GeomDraw(MsgID, ParentExternalID, 1, False)
+                    If ParentPoly IsNot Nothing AndAlso (ParentPolyNew Is Nothing OrElse ParentPoly.ExternalID <> ParentPolyNew.ExternalID) Then
+                        ParentPoly.IsChanged = True
+                        me.EventStarter_GeomDraw(MsgID, ParentPoly, 1, False)
                     End If
                 Case OOCThemeTypes.Arc
                     '' A(Die zugehörigen Annottions auf dem entsprechendem Strichversatz halten...
