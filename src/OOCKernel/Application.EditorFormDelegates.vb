@@ -86,8 +86,8 @@ Namespace OOCKernel
 									' object, that object keeps its attributes.
 									Dim hasBlindCrossing As Boolean = False
 									'Prüfen ob man in ein Blindobjekt geschnitten hat
-									For Each g As OOCGeomPoly In GeomObjTemp.ChildObjects
-										If M_Math.IsInOnArea(g.Vertizes, GeomObjDest.Vertizes, Nothing) Then
+									For Each tChild As OOCGeomPoly In GeomObjTemp.ChildObjects
+										If M_Math.IsInOnArea(tChild.Vertizes, GeomObjDest.Vertizes, Nothing) Then
 											hasBlindCrossing = True
 											Exit For
 										End If
