@@ -100,7 +100,6 @@ Partial Public Class Application
                         Next
                         EventStarter_GeomDelete(tMsgID, tarr)
                     Case OOCThemeTypes.Arc
-                        Dim tarr As TORTERIOArray = New TORTERIOArray
                         For Each tBoundary As TORTERIOArray In ClipBoundaries
                             For Each tGeomArc As OOCGeomArc In tTheme.GeomObjects
                             Next
