@@ -153,7 +153,7 @@ Namespace OOCKernel
                                 If IsNumeric(RetFormulaStr) Then 'Vermeidung von unnötigen Rundungsfehlern bei Longs bzw Integers
                                     If RetFormulaStr.Contains(".") AndAlso RetFormulaStr.Contains("99999") Then 'Punkt: von JScript geschrieben, kulturunabhängig lesen und schreiben
                                         RetFormulaStr = Math.Round(Double.Parse(RetFormulaStr, Globalization.CultureInfo.InvariantCulture), 6).ToString(Globalization.CultureInfo.InvariantCulture)
-                                    ElseIf RetFormulaStr.ToString.Contains("99999") Then
+                                    ElseIf RetFormulaStr.Contains("99999") Then
                                         RetFormulaStr = CStr(Math.Round(CDbl(RetFormulaStr), 6)) 'Rundungsgefahr bei langen Zahleneinträgen
                                     End If
                                 End If

@@ -199,7 +199,7 @@ Namespace OOCKernel
                 Dim RetStr As String = ""
 
                 If FormulaStr IsNot Nothing AndAlso FormulaStr.Length > 0 Then
-                    Dim FuncIndex As Integer = FormulaStr.ToString.ToUpper.IndexOf(VBExtenderFunctionPrefix.ToUpper)
+                    Dim FuncIndex As Integer = FormulaStr.ToUpper.IndexOf(VBExtenderFunctionPrefix.ToUpper)
 
                     If FuncIndex >= 1 Then
 
@@ -222,7 +222,7 @@ Namespace OOCKernel
                                     ParamList(i) = evalVBExtenderFunctions(ParamList(i).Trim)
                                 Next
 
-                                Dim VBXfuncValue As String = evalVBExtenderFunctions(FuncNameStr & "(" & Join(ParamList, ",") & ")").ToString
+                                Dim VBXfuncValue As String = evalVBExtenderFunctions(FuncNameStr & "(" & Join(ParamList, ",") & ")")
 
                                 'Fehlertext zurückgeben: in die Formel eingesetzt würde sein VBX-Aufruf wieder ausgewertet
                                 If VBXfuncValue.StartsWith("TORTERIO_VBExtender SyntaxError") Then
