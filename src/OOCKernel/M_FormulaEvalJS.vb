@@ -25,7 +25,6 @@ Namespace OOCKernel
             'OOC-Überladung:
             Dim RetFormulaStr As String = ""
             Dim NumberFormatter As String = "ANFIxforMAT"
-            Dim ISHVBAttribute As Boolean = True 'z.B. für TORTERIO.ZEI etc. -> z.B. DBZ
 
             Dim tmpFormulaStr As String
             Dim i1 As Integer
