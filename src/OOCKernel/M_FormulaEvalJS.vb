@@ -128,7 +128,7 @@ Namespace OOCKernel
                             'MS55 keine Berücksichtigung von . in den Suchparametern
                             If tmpFormulaStr.IndexOfAny(",/-+*)%=?^ '".ToCharArray) >= 0 Then
                                 Dim tmpFormulaStr_ As String = tmpFormulaStr
-                                If tmpFormulaStr_.ToUpper.IndexOfAny({"'"c, "'"c, "'"c, "'"c, "'"c}) <> 0 Then
+                                If tmpFormulaStr_.ToUpper.IndexOfAny({"'"c}) <> 0 Then
                                     tmpFormulaStr_ = tmpFormulaStr_.Replace("'FALSE'", "'false'").Replace("'False'", "'false'")
                                     tmpFormulaStr_ = tmpFormulaStr_.Replace("'TRUE'", "'true'").Replace("'True'", "'true'")
                                     tmpFormulaStr = tmpFormulaStr_
