@@ -3,7 +3,6 @@
 Imports System.Math
 
 Imports TORTERIO.OOC.OOCKernel.OOCGeom
-Imports TORTERIO.XML.XMLIO
 
 #End Region
 

@@ -1,16 +1,5 @@
-Imports TORTERIO.OOC.OOCKernel.OOCKernel
-Imports TORTERIO.OOC.OOCKernel.OOCSystem
 Imports System.Math
-Imports TORTERIO.OOC.OOCInterface.OOCXMLSystem
-Imports TORTERIO.OOC.OOCInterface.OOCAccessSystem
-Imports TORTERIO.OOC.OOCInterface.OOCDOKSystem.OOCDOK
-Imports TORTERIO.OOC.OOCBase.OOCCOMT.OOCCOMTSystem
 Imports TORTERIO.OOC.OOCKernel.OOCGeom
-Imports TORTERIO.OOC.OOCKernel.OOCKernel.TORTERIORstkNest
-Imports TORTERIO.OOC.OOCKernel.OOCKernel.TORTERIOMat
-Imports TORTERIO.OOC.OOCKernel.OOCKernel.TORTERIOWzKa
-Imports TORTERIO.OOC.OOCKernel.OOCSystem.TORTERIOString
-Imports TORTERIO.Tools.Stringlib
 
 Namespace OOCKernel
 Partial Public Module M_Math

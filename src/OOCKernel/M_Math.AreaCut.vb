@@ -1,6 +1,5 @@
 Imports TORTERIO.OOC.OOCKernel.OOCGeom
 Imports TORTERIO.OOC.OOCKernel.M_Math
-Imports TORTERIO.OOC.OOCKernel.M_Base
 Imports TORTERIO.TORTERIOTools
 Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
 Imports System

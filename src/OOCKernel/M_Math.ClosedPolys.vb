@@ -1,7 +1,6 @@
 Option Explicit On
 
 Imports System.Math
-Imports systemwindowsformsclipboard = System.Windows.Forms.Clipboard
 
 Namespace OOCKernel
 Partial Public Module M_Math

@@ -1,5 +1,4 @@
 Imports TORTERIO.OOC.OOCKernel.OOCGeom
-Imports TORTERIO.Classes
 
 Namespace OOCKernel
 Partial Public Module M_Math

@@ -1,4 +1,3 @@
-Imports ClearScript
 Imports System.Runtime.InteropServices
 Imports System.Linq
 

@@ -1,5 +1,4 @@
 Imports System.Math
-Imports TORTERIO.SharedOOC.CSng
 Imports TORTERIO.OOC.OOCKernel
 Imports TORTERIO.OOC.OOCKernel.OOCGeom
 
