@@ -149,7 +149,6 @@ Partial Public Module M_Math
         Dim tRetPoint As OOCGeomBaseXYZR = Nothing
         Dim tMidPoint2 As OOCGeomBaseXYZR
         Dim nVal As Double = 0
-        Dim Dist2 As Double = FarEnd
 
         Dim CheckPnts As New TORTERIOArray
 
@@ -161,7 +160,6 @@ Partial Public Module M_Math
             tMidPoint2 = GetMidPoint(st, en)
 
 
-            Dim CheckVal As Double = 0
             Dim V2 As Double = GetPntBewertung(tMidPoint2, tPoly, Childs)
 
             ' This keeps points within 10% of the best clearance seen so far. While nVal is still
@@ -216,8 +214,6 @@ Partial Public Module M_Math
         ' An odd count is raised by one so that half the count stays whole.
         If (tAngCount Mod 2) <> 0 Then tAngCount = tAngCount + 1
         Dim param As Double = PI2 / tAngCount
-
-        Dim P1, P2 As OOCGeomBaseXYZR
 
         Dim RP As New OOCGeomBaseXYZR(tPnt.X + tRadius, tPnt.Y, tPnt.Z)
         Dim LP As New OOCGeomBaseXYZR(tPnt.X - tRadius, tPnt.Y, tPnt.Z)

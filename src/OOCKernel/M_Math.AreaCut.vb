@@ -104,7 +104,6 @@ Partial Public Module M_Math
         ' True when the cut line is closed, meaning its first and last points coincide.
         Dim laufrichtungistgleich As Boolean = CmpPoint(DirectCast(HelpLine(0), OOCGeomBaseXYZR), DirectCast(HelpLine(HelpLine.Count - 1), OOCGeomBaseXYZR))
 
-        Dim validcutpartfound As Boolean = False
         Dim cutSuccess As Integer
 
         Dim doaNewCalcAreaArea As TORTERIOArray = New TORTERIOArray

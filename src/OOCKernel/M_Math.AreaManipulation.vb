@@ -207,7 +207,6 @@ Partial Public Module M_Math
             For A As Integer = 1 To tInLinePoints.Count - 2
                 newPoly_B.Add(tInLinePoints(A))
             Next
-            Dim order As Integer = 0
 
             pointBack = IIf(CmpPoint(tInLinePoints(0), tInLinePoints(tInLinePoints.Count - 1)), tInLinePoints(tInLinePoints.Count - 2), tInLinePoints(tInLinePoints.Count - 1))
 

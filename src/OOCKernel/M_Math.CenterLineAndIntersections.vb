@@ -47,7 +47,7 @@ Partial Public Module M_Math
 		Dim InterSec As OOCGeomBaseXYZR = Nothing
 		Dim HelpAngle As OOCGeomBaseXYZR = New OOCGeomBaseXYZR(0, 0, 0)
 
-		Dim v1, v2, w1, w2 As OOCGeomBaseXYZR
+		Dim v1, v2 As OOCGeomBaseXYZR
 		Dim LastTempCenterPoint As OOCGeomBaseXYZR = Nothing
 
 		' This search is for a maximum, so it starts at -FarEnd. Afterwards Minimum holds the
@@ -270,9 +270,8 @@ ErrHandler:
 	''' </summary>
 	Public Function CenterLine(p1 As OOCGeomBaseXYZR, p2 As OOCGeomBaseXYZR, tVertizes As TORTERIOArray) As TORTERIOArray
 
-		Dim CurVertex, NextVertex, i, j As Integer
+		Dim NextVertex, i As Integer
 		Dim bfHelpAngle As Double
-		Dim Streckentest As Double
 
 		Dim Center As OOCGeomBaseXYZR = New OOCGeomBaseXYZR(0, 0, 0)
 		Dim InterSec As OOCGeomBaseXYZR = Nothing

@@ -92,9 +92,7 @@ Partial Public Module M_Math
             For ie As Integer = ia To Vertizes.Count - 2
                 If ie <> ia Then
                     If CmpPoint(Vertizes.Item(ia), Vertizes.Item(ie)) Then 'Schleife
-                        Dim TempPolys As New TORTERIOArray
                         Dim TempPoly As New TORTERIOArray
-                        Dim RevPoly As New TORTERIOArray
                         For s = ia To ie
                             TempPoly.Add(Vertizes.Item(s))
                         Next

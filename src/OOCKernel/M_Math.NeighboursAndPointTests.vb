@@ -471,7 +471,6 @@ UpdateVertizes_Error:
 		Return PointArr
 	End Function
 	Public Function CmpPoint(ByVal Pnt1 As OOCGeomBaseXYZR, ByVal Pnt2 As OOCGeomBaseXYZR) As Boolean
-		Dim bla = MABaseApp.GeomTolerance
 		Return GetDist2d(Pnt1, Pnt2) < MABaseApp.GeomTolerance
 	End Function
 	''' <summary>

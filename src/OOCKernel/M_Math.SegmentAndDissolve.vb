@@ -299,7 +299,6 @@ Partial Public Module M_Math
         ' Otherwise no strips are made and the whole outline is returned.
         If Val(Distances(0)) < GetDist2d(CType(Line(0), OOCGeom.OOCGeomBaseXYZR), CType(Line(1), OOCGeom.OOCGeomBaseXYZR)) Then
             Dim alpha As Double = AngleFromXAxis(CType(Line(0), OOCGeom.OOCGeomBaseXYZR), CType(Line(1), OOCGeom.OOCGeomBaseXYZR))
-            Dim abstand As Double = Val(Distances(ersterpnt))
             Dim winkel As Double = (alpha + PI / 2.0#) Mod PI2
 
             Dim pd1 As New OOCGeom.OOCGeomBaseXYZR(0, 0, 0)
@@ -501,7 +500,6 @@ Partial Public Module M_Math
             Dim tmpARDISO As OOCGeom.OOCGeomPoly
 
             Dim eID As Int64
-            Dim dos As Double = DateAndTime.Timer
 
             ' Works on a copy, so the caller's tOriPolys keeps all entries.
             For Each tmpARDISO In tOriPolys

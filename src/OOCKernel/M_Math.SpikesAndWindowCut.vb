@@ -95,7 +95,6 @@ Partial Public Module M_Math
             ' (0,0)-(4,3) it is 5, so a line drawn that far either side of ll spans the whole box
             ' at any angle.
             Dim tDist2Center As Double = GetDist2d(tExt(0), tExt(1))
-            Dim tPArr As New TORTERIOArray
 
             Dim ll, lr, ul As OOCGeom.OOCGeomBaseXYZR
 

@@ -157,10 +157,6 @@ Partial Public Module M_Math
                 KillDoubleLines(tmpSP1, tmpEP1)
 
                 If tmpSP1 IsNot Nothing AndAlso tmpSP1.Count > 0 Then
-                    Dim freeLinesSP As New TORTERIOArray
-                    Dim freeLinesEP As New TORTERIOArray
-                    Dim freeLinesSNExt As New TORTERIOArray
-                    Dim freeLinesENExt As New TORTERIOArray
                     GenerateVirtualChilds = GenerateClosedPolys(tmpSP1, tmpEP1)
                 End If
             End If
@@ -180,7 +176,6 @@ Partial Public Module M_Math
 
             Dim tmpSP As New TORTERIOArray
             Dim tmpEP As New TORTERIOArray
-            Dim tmpSNExt As New TORTERIOArray
 
             For Each ares As OOCGeomPoly In tTheme.GeomObjects
                 Dim freeLines As TORTERIOArray = GetFreeLinesFromPoly(ares, ares.NeighbourObjects, True)
@@ -195,10 +190,6 @@ Partial Public Module M_Math
             KillDoubleLines(tmpSP, tmpEP)
 
             If tmpSP IsNot Nothing AndAlso tmpSP.Count > 0 Then
-                Dim freeLinesSP As New TORTERIOArray
-                Dim freeLinesEP As New TORTERIOArray
-                Dim freeLinesSNExt As New TORTERIOArray
-                Dim freeLinesENExt As New TORTERIOArray
                 GenerateVirtualChilds = GenerateClosedPolys(tmpSP, tmpEP)
             End If
         Catch ex As Exception

@@ -104,7 +104,6 @@ Partial Public Module M_Math
 
             tRadius = GetDist2d(tIPnt, tMidPnt)
 
-            Dim tRotator As Double
             Dim tNextPnt As Double
             Dim tStartingPnt As Double
             Dim tAngle As Double
@@ -229,7 +228,6 @@ Partial Public Module M_Math
 
 
         Dim newPolysTmp As TORTERIOArray
-        Dim i As Integer
         Dim j As Integer
         Dim tPolysCopy As New TORTERIOArray
         Dim tPolysCopy2 As TORTERIOArray
@@ -515,7 +513,6 @@ Partial Public Module M_Math
                             iVertizeAr.Insert(newIntP.TempDbl, newIntP)
                             iVertizeAr.Insert(newIntPBck.TempDbl, newIntPBck)
                         End If
-                        Dim P1 As Double
                         Dim newArs As TORTERIOArray
                         newArs = AreaCut(iVertizeAr, newIntP, newIntPBck, Nothing)
 
