@@ -6,9 +6,6 @@ Imports TORTERIO.OOC.OOCKernel.OOCGeom
 
 Namespace OOCKernel
 Partial Public Module M_Math
-    ''' <summary>
-    ''' These constants wrap angle differences into (-PI, PI].
-    ''' </summary>
 
     'Loescht alle Flaechen die doppelt geclippt wurden
     Function KillDoubleAreasVert(ByRef tAreas As TORTERIOArray, ByRef OriPolys As TORTERIOArray, Optional ByVal NewVertizes As TORTERIOArray = Nothing) As TORTERIOArray

@@ -12,18 +12,11 @@ Partial Public Module M_Math
 
 #Region "Declarations"
 
-	''' <summary>
-	''' Sentinel for "nothing found yet": minimum searches start here, and a result still equal to
-	''' it means no hit.
-	''' </summary>
 	Private Const NearEnd As Double = 0.001
 	''' <summary>
 	''' Largest turn in radians allowed between consecutive centre-line segments in GetNextPoint.
 	''' </summary>
 	Private Const MaxCenterAngle As Double = 0.8975979010256552
-	''' <summary>
-	''' A full turn in radians, used to wrap angle differences.
-	''' </summary>
 
 #End Region
 

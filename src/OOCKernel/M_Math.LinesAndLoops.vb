@@ -5,10 +5,6 @@ Imports TORTERIO.TORTERIOTools
 
 Namespace OOCKernel
 Partial Public Module M_Math
-    ''' <summary>
-    ''' Start value for the shortest-distance searches in LineConnect and LineCut, so any real
-    ''' distance replaces it on the first comparison.
-    ''' </summary>
     '***************************************************************************
 
     '***************************************************************************

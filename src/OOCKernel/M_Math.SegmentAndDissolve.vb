@@ -10,11 +10,6 @@ Namespace OOCKernel
 Partial Public Module M_Math
 
     ''' <summary>
-    ''' Start value for nearest-distance searches, larger than any expected distance.
-    ''' </summary>
-
-
-    ''' <summary>
     ''' Segmentiert eine Polygon-Kante (Area) indem Koordinaten-Punkte Entlang des Polygon-Randes erzeugt werden.
     ''' Damit können weitere Geometry-Objekt an diesen Punkten erstellt werden. (Z.b. Zaunstützen).
     ''' </summary>

@@ -11,12 +11,18 @@ Partial Public Module M_Math
     Const URX As Short = 2
     Const URY As Short = 3
 
+    ''' <summary>
+    ''' Start value for nearest-distance searches, larger than any expected distance.
+    ''' </summary>
     Public Const FarEnd As Double = 99999999999999
 
 
     Public MABaseApp As Application
     Dim tRecNeighbours As TORTERIOArray
     Dim debugcolorcount As Integer
+    ''' <summary>
+    ''' These constants wrap angle differences into (-PI, PI].
+    ''' </summary>
     Const PI2 As Double = 6.283185307179586
     Const PI2Neg As Double = -6.283185307179586
     Const PINeg As Double = -3.141592653589793
