@@ -125,7 +125,7 @@ Partial Public Module M_Math
                 'the algorhytm works only for closed polys, for open ones with first and last point will be handled
                 For io = 0 To JustOnelist.Count - If(CmpPoint(JustOnelist(0), JustOnelist(JustOnelist.Count - 1)), 1, 2)
                     pnt1 = JustOnelist(io)
-                    pnt2 = JustOnelist(CInt((io + 1) Mod JustOnelist.Count))
+                    pnt2 = JustOnelist((io + 1) Mod JustOnelist.Count)
 
                     KeepArray.Add(New OOCGeomBaseXYZR(pnt1.X, pnt1.Y, pnt1.Z, pnt1.Rotation))
 
@@ -139,7 +139,7 @@ Partial Public Module M_Math
                     'for the diminishing algorhytm running by points in a closed loop the fist and lastpoint counts only as 1
                     For jo = 0 To JustOnelist2.Count - If(CmpPoint(JustOnelist2(0), JustOnelist2(JustOnelist2.Count - 1)), 1, 2)
                         spnt1 = JustOnelist2(jo)
-                        spnt2 = JustOnelist2(CInt((jo + 1) Mod JustOnelist2.Count))
+                        spnt2 = JustOnelist2((jo + 1) Mod JustOnelist2.Count)
                         TempArray2.Add(New OOCGeomBaseXYZR(spnt1.X, spnt1.Y, spnt1.Z))
                         Dim tnewpnt As OOCGeomBaseXYZR = Nothing, newIpnt As OOCGeomBaseXYZR = Nothing, newPntCorrected As Boolean = False
                         'checking if pnt1 is on spnt1-spnt2

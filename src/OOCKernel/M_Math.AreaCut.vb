@@ -406,11 +406,11 @@ Partial Public Module M_Math
 
             If cutTempArray IsNot Nothing AndAlso cutTempArray.Count > 0 Then
 
-                newAreas = AreaCut(AreaClone, DirectCast(cutPntArray(cutSuccess + 0), OOCGeomBaseXYZR), DirectCast(cutPntArray(cun(cutSuccess, 1, 0, cutPntArray.Count - 1)), OOCGeomBaseXYZR), cutTempArray)
+                newAreas = AreaCut(AreaClone, DirectCast(cutPntArray(cutSuccess), OOCGeomBaseXYZR), DirectCast(cutPntArray(cun(cutSuccess, 1, 0, cutPntArray.Count - 1)), OOCGeomBaseXYZR), cutTempArray)
             Else
 
                 ' A single straight segment has no vertex path, so Nothing is passed for it.
-                newAreas = AreaCut(AreaClone, DirectCast(cutPntArray(cutSuccess + 0), OOCGeomBaseXYZR), DirectCast(cutPntArray(cun(cutSuccess, 1, 0, cutPntArray.Count - 1)), OOCGeomBaseXYZR), Nothing)
+                newAreas = AreaCut(AreaClone, DirectCast(cutPntArray(cutSuccess), OOCGeomBaseXYZR), DirectCast(cutPntArray(cun(cutSuccess, 1, 0, cutPntArray.Count - 1)), OOCGeomBaseXYZR), Nothing)
 
             End If
 
@@ -455,7 +455,7 @@ Partial Public Module M_Math
                             Dim newbla As TORTERIOArray = Nothing
                             ' Cut the piece again with the whole line. If nothing comes back, the
                             ' piece itself is kept.
-                            newbla = AreaCut(ele, HelpLine, ChildstoCut, CBool(False), doCutting, Depth + 1)
+                            newbla = AreaCut(ele, HelpLine, ChildstoCut, False, doCutting, Depth + 1)
 
                             If Not newbla Is Nothing Then
                                 If AreaCut Is Nothing Then AreaCut = New TORTERIOArray

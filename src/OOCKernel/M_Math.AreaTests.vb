@@ -631,7 +631,7 @@ exl:
         ' Length unchanged.
         If Normal Then
             Dim tfak As Double
-            tfak = Math.Abs(Math.Sin(CType(rAngle - rAngle2, Double)))
+            tfak = Math.Abs(Math.Sin(rAngle - rAngle2))
             If Math.Abs(tfak) > 0 Then Length = Length / tfak
         End If
 

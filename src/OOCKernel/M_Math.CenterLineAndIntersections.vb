@@ -118,11 +118,11 @@ Partial Public Module M_Math
 								' (0,0) and hit (10,4) give (5,2). The Intersection result is a
 								' new object, so no input point moves.
 								Dim x, y As Double
-								x = (DirectCast(InterSec, OOCGeomBaseXYZR).X - (TryCast(tVertizes(NextVertex), OOCGeomBaseXYZR)).X) / 2
-								y = (DirectCast(InterSec, OOCGeomBaseXYZR).Y - (TryCast(tVertizes(NextVertex), OOCGeomBaseXYZR)).Y) / 2
+								x = (InterSec.X - (TryCast(tVertizes(NextVertex), OOCGeomBaseXYZR)).X) / 2
+								y = (InterSec.Y - (TryCast(tVertizes(NextVertex), OOCGeomBaseXYZR)).Y) / 2
 
-								DirectCast(InterSec, OOCGeomBaseXYZR).X = (TryCast(tVertizes(NextVertex), OOCGeomBaseXYZR)).X + x
-								DirectCast(InterSec, OOCGeomBaseXYZR).Y = (TryCast(tVertizes(NextVertex), OOCGeomBaseXYZR)).Y + y
+								InterSec.X = (TryCast(tVertizes(NextVertex), OOCGeomBaseXYZR)).X + x
+								InterSec.Y = (TryCast(tVertizes(NextVertex), OOCGeomBaseXYZR)).Y + y
 
 								' Only halfway points for which PointInArea returns 1 are kept, at
 								' most one per vertex.
@@ -304,11 +304,11 @@ ErrHandler:
 					If ((bfHelpAngle < Minimum) And (bfHelpAngle > NearEnd)) Then
 
 						Dim x, y As Double
-						x = (DirectCast(InterSec, OOCGeomBaseXYZR).X - (TryCast(tVertizes(NextVertex), OOCGeomBaseXYZR)).X) / 2
-						y = (DirectCast(InterSec, OOCGeomBaseXYZR).Y - (TryCast(tVertizes(NextVertex), OOCGeomBaseXYZR)).Y) / 2
+						x = (InterSec.X - (TryCast(tVertizes(NextVertex), OOCGeomBaseXYZR)).X) / 2
+						y = (InterSec.Y - (TryCast(tVertizes(NextVertex), OOCGeomBaseXYZR)).Y) / 2
 
-						DirectCast(InterSec, OOCGeomBaseXYZR).X = (TryCast(tVertizes(NextVertex), OOCGeomBaseXYZR)).X + x
-						DirectCast(InterSec, OOCGeomBaseXYZR).Y = (TryCast(tVertizes(NextVertex), OOCGeomBaseXYZR)).Y + y
+						InterSec.X = (TryCast(tVertizes(NextVertex), OOCGeomBaseXYZR)).X + x
+						InterSec.Y = (TryCast(tVertizes(NextVertex), OOCGeomBaseXYZR)).Y + y
 
 						If PointInArea(InterSec, tVertizes, Nothing) = 1 Then
 							Minimum = bfHelpAngle

@@ -259,9 +259,7 @@ Partial Public Module M_Math
             End If
         Next
 
-        Dim erg As New TORTERIOArray
-        erg = ResultPoly
-        Return erg
+        Return ResultPoly
     End Function
 
     ''' <summary>

@@ -277,7 +277,7 @@ Partial Public Module M_Math
             For Each tgeom As OOCGeom.OOCGeomPoly In Objs
                 Dim FitAttributes As Boolean
                 If ExcludeAttributeColAr IsNot Nothing AndAlso ExcludeAttributeColAr.Count <> 0 Then
-                    FitAttributes = Not MatchAttributeColAr(ExcludeAttributeColAr, CType(tgeom, OOCGeom.OOCGeomPoly).Attributes)
+                    FitAttributes = Not MatchAttributeColAr(ExcludeAttributeColAr, tgeom.Attributes)
                 Else
                     FitAttributes = True
                 End If
@@ -303,7 +303,7 @@ Partial Public Module M_Math
                     If tgeom.Attributes IsNot Nothing Then
                         ' Objects with matching exclusion attributes are dropped. Objects without
                         ' attributes are always kept.
-                        If ExcludeAttributeColAr Is Nothing OrElse ExcludeAttributeColAr.Count = 0 OrElse MatchAttributeColAr(ExcludeAttributeColAr, CType(tgeom, OOCGeom.OOCGeomPoly).Attributes) = False Then
+                        If ExcludeAttributeColAr Is Nothing OrElse ExcludeAttributeColAr.Count = 0 OrElse MatchAttributeColAr(ExcludeAttributeColAr, tgeom.Attributes) = False Then
                             TmpAll.Add(tgeom)
                         End If
                     Else

@@ -473,7 +473,7 @@ Partial Public Module M_Math
         For i As Integer = 0 To iVertizeAr.Count - 2
             For j As Integer = 0 To iVertizeAr.Count - 2
                 'NO Block Cut 
-                If (j < i - 2 OrElse j > i + 1) AndAlso (CInt(Abs(j - i)) - CInt(iVertizeAr.Count - 2) <> 0) Then
+                If (j < i - 2 OrElse j > i + 1) AndAlso (Abs(j - i) - (iVertizeAr.Count - 2) <> 0) Then
                     If PossibleIntersection(iVertizeAr(i), iVertizeAr(i + 1), iVertizeAr(j), iVertizeAr(j + 1), True, False, True) Then
                         newIntP = IntersectionVector(iVertizeAr(i), iVertizeAr(i + 1), iVertizeAr(j), iVertizeAr(j + 1), False, False, False)
                     Else
