@@ -451,7 +451,7 @@ Partial Public Module M_Math
     Dim tOutLine As TORTERIOArray = Nothing
     Dim tRemove As Boolean = False
 
-    If ttheme.Type = 3 Then
+    If ttheme.Type = OOCThemeTypes.Polygon Then
       Dim tPoly As OOCGeomPoly
       Dim tOutLinesStr As String
       tOutLinesStr = ""

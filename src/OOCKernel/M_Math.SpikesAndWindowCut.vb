@@ -169,7 +169,7 @@ Partial Public Module M_Math
             Next
             ' This branches on tmptheme.Type, while clipping used tTheme.Type, so both themes must
             ' have the same type. Other types give an empty list.
-            If tmptheme.Type = 3 Then
+            If tmptheme.Type = OOCThemeTypes.Polygon Then
                 For Each geom As OOCGeom.OOCGeomBase In tmptreeobjects
                     tmptheme.GeomObject_Add(New OOCKernelMessage, geom.ExternalID, geom.Vertizes, geom.Attributes)
                 Next
@@ -191,7 +191,7 @@ Partial Public Module M_Math
                         End If
                     End If
                 Next
-            ElseIf tmptheme.Type = 2 Then
+            ElseIf tmptheme.Type = OOCThemeTypes.Arc Then
                 ' Type 2 clipping returns bare vertex arrays, so each piece gets a new ID. The
                 ' objects returned belong to tmptheme, not tTheme.
                 For Each tParr As TORTERIOArray In tmptreeobjects
@@ -231,7 +231,7 @@ Partial Public Module M_Math
         windPar.Add(New OOCGeom.OOCGeomBaseXYZR(LL.X, LL.Y, 0))
 
         Dim TmpAll As New TORTERIOArray
-        If ttheme.Type = 2 Then
+        If ttheme.Type = OOCThemeTypes.Arc Then
             For index As Integer = 0 To Objs.Count - 1
                 Dim tmpArcvertizes As TORTERIOArray
                 Dim tmpWindvertizes As TORTERIOArray
@@ -264,13 +264,13 @@ Partial Public Module M_Math
                     End If
                 End If
             Next
-        ElseIf ttheme.Type = 3 Then
+        ElseIf ttheme.Type = OOCThemeTypes.Polygon Then
             Dim ExtentSorter(3) As Double
             ExtentSorter(0) = LL.X
             ExtentSorter(1) = LL.Y
             ExtentSorter(2) = UR.X
             ExtentSorter(3) = UR.Y
-            Dim clippingTheme As New cOOCTheme(CInt(-MABaseApp.GetNewObjID), "TempWindCutTheme", "", "", 3, ExtentSorter, Nothing)
+            Dim clippingTheme As New cOOCTheme(CInt(-MABaseApp.GetNewObjID), "TempWindCutTheme", "", "", OOCThemeTypes.Polygon, ExtentSorter, Nothing)
             Dim tmpDrawEnable As Boolean = MABaseApp.GeomDrawEnable
             Dim ObjOutlines As New TORTERIOArray
             MABaseApp.GeomDrawEnable = False

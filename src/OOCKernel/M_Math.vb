@@ -59,7 +59,7 @@ Partial Public Module M_Math
                                 If Not newVertTmp.Item(z) Is Nothing Then newVerts.Add(newVertTmp.Item(z))
                             Next z
                         Catch
-                            TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error while segmenting Poly. Attention: This could cause wrong Geometry!", Nothing, CType(255, TORTERIOTools.TORTERIOMessaging.MsgTypes), False, Nothing)
+                            TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error while segmenting Poly. Attention: This could cause wrong Geometry!", Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
                         End Try
                     End If
                 Next i
