@@ -24,13 +24,14 @@ Partial Public Module M_Math
         Dim tLine As New TORTERIOArray
         Dim Dist As Double
         Dim Ang As Double
-        ' The code uses (ff(0), ff(1)) and (ff(2), ff(3)) as opposite corners of the extents.
-        Dim ff As Double() = GetAreaExtents(tPoly)
+        ' The code uses (tExtents(0), tExtents(1)) and (tExtents(2), tExtents(3)) as opposite
+        ' corners of the extents.
+        Dim tExtents As Double() = GetAreaExtents(tPoly)
 
-        tLine.Add(New OOCGeomBaseXYZR(ff(0), ff(1), 0))
-        tLine.Add(New OOCGeomBaseXYZR(ff(2), ff(1), 0))
+        tLine.Add(New OOCGeomBaseXYZR(tExtents(0), tExtents(1), 0))
+        tLine.Add(New OOCGeomBaseXYZR(tExtents(2), tExtents(1), 0))
 
-        Dist = ff(3) - ff(1)
+        Dist = tExtents(3) - tExtents(1)
         Ang = 0
 
         Dim dX As Double
@@ -69,10 +70,10 @@ Partial Public Module M_Math
         Next
 
         tLine = New TORTERIOArray()
-        tLine.Add(New OOCGeomBaseXYZR(ff(0), ff(1), 0))
-        tLine.Add(New OOCGeomBaseXYZR(ff(0), ff(3), 0))
+        tLine.Add(New OOCGeomBaseXYZR(tExtents(0), tExtents(1), 0))
+        tLine.Add(New OOCGeomBaseXYZR(tExtents(0), tExtents(3), 0))
 
-        Dist = ff(2) - ff(0)
+        Dist = tExtents(2) - tExtents(0)
         Ang = PI / 2
 
         dX = GetDist2d(tLine(0), tLine(1))
@@ -178,7 +179,7 @@ Partial Public Module M_Math
         If CheckPnts.Count = 1 Then
             tRetPoint = CheckPnts(0)
         Else
-            Dim dd As Double = 0
+            Dim BestRating As Double = 0
             Dim V2 As Double
             For Each tCP As OOCGeomBaseXYZR In CheckPnts
                 ' nVal only grows during the first pass, so points kept against an early, lower
@@ -189,9 +190,9 @@ Partial Public Module M_Math
                     V2 = GetPntBewertung3(tCP, tPoly, 40)
                     ' The comparison is strict, so the first candidate wins a tie, and if no
                     ' candidate scores above zero the result stays Nothing.
-                    If V2 > dd Then
+                    If V2 > BestRating Then
                         tRetPoint = tCP
-                        dd = V2
+                        BestRating = V2
                     End If
                 End If
             Next
@@ -204,12 +205,12 @@ Partial Public Module M_Math
 
         Dim nSectR As Integer = 0
 
-        Dim ww As Double() = GetAreaExtents(tVerts)
+        Dim tExtents As Double() = GetAreaExtents(tVerts)
 
 
         ' The extents diagonal is the ray length, so every ray from a point inside reaches past
         ' the boundary.
-        Dim tRadius As Double = GetDist2d(New OOCGeomBaseXYZR(ww(0), ww(1), 0), New OOCGeomBaseXYZR(ww(2), ww(3), 0))
+        Dim tRadius As Double = GetDist2d(New OOCGeomBaseXYZR(tExtents(0), tExtents(1), 0), New OOCGeomBaseXYZR(tExtents(2), tExtents(3), 0))
 
         ' An odd count is raised by one so that half the count stays whole.
         If (tAngCount Mod 2) <> 0 Then tAngCount = tAngCount + 1
@@ -437,7 +438,7 @@ Partial Public Module M_Math
     Public Function IntersectionWithArea(tLine As TORTERIOArray, Area As TORTERIOArray) As OOCGeomBaseXYZR
         Dim tIntersection As OOCGeomBaseXYZR
         Dim retPnt As OOCGeomBaseXYZR = Nothing
-        Dim maxDist As Double = Double.MaxValue
+        Dim minDist As Double = Double.MaxValue
 
         Dim nDist As Double
         For i As Integer = 0 To Area.Count - 2
@@ -445,8 +446,8 @@ Partial Public Module M_Math
             If tIntersection IsNot Nothing AndAlso PointOnPolyVertize(tLine, tIntersection) = False Then
                 If PointOnLine(tLine(0), tLine(1), tIntersection) Then
                     nDist = GetDist2d(tLine(0), tIntersection)
-                    If nDist < maxDist Then
-                        maxDist = nDist
+                    If nDist < minDist Then
+                        minDist = nDist
                         retPnt = tIntersection
                     End If
                 End If

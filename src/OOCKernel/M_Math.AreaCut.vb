@@ -7,7 +7,7 @@ Imports System
 Namespace OOCKernel
 Partial Public Module M_Math
 
-    Private f As Integer
+    Private AreaCutCount As Integer
 
     ''' <summary>
     ''' Collapses runs of cut points that sit on neighbouring vertices of both the outline and the
@@ -100,19 +100,19 @@ Partial Public Module M_Math
         Dim i As Integer
         Dim j As Integer
         Dim abstand As Integer
-        Dim planarValue As Integer
+        Dim fromIndex As Integer
         ' True when the cut line is closed, meaning its first and last points coincide.
         Dim laufrichtungistgleich As Boolean = CmpPoint(DirectCast(HelpLine(0), OOCGeomBaseXYZR), DirectCast(HelpLine(HelpLine.Count - 1), OOCGeomBaseXYZR))
 
         Dim cutSuccess As Integer
 
-        Dim doaNewCalcAreaArea As TORTERIOArray = New TORTERIOArray
-        Dim dertempAreaArea As Double()
+        Dim tAreaExts As TORTERIOArray = New TORTERIOArray
+        Dim tExtents As Double()
 
         ' Both extents corners are passed to every point-in-area test below.
-        dertempAreaArea = GetAreaExtents(AreaClone)
-        doaNewCalcAreaArea.AddP(New OOCGeomBaseXYZR(dertempAreaArea(0), dertempAreaArea(1), 0))
-        doaNewCalcAreaArea.AddP(New OOCGeomBaseXYZR(dertempAreaArea(2), dertempAreaArea(3), 0))
+        tExtents = GetAreaExtents(AreaClone)
+        tAreaExts.AddP(New OOCGeomBaseXYZR(tExtents(0), tExtents(1), 0))
+        tAreaExts.AddP(New OOCGeomBaseXYZR(tExtents(2), tExtents(3), 0))
 
         ' Any runtime error jumps to AreaCutError, which discards partial results.
         On Error GoTo AreaCutError
@@ -126,8 +126,8 @@ Partial Public Module M_Math
             ' When the closed cut line starts strictly inside the area, rotate its vertices until
             ' the start lies on or outside the outline. Otherwise the first piece would begin in
             ' mid-air. rotationcount stops this after one full turn.
-            While CBool(IIf(PointInArea(DirectCast(HelpLine(0), OOCGeomBaseXYZR), AreaClone, doaNewCalcAreaArea) = 1, True, False)) AndAlso _
-                    Not PointOnArea(AreaClone, DirectCast(HelpLine(0), OOCGeomBaseXYZR), False, doaNewCalcAreaArea) AndAlso _
+            While CBool(IIf(PointInArea(DirectCast(HelpLine(0), OOCGeomBaseXYZR), AreaClone, tAreaExts) = 1, True, False)) AndAlso _
+                    Not PointOnArea(AreaClone, DirectCast(HelpLine(0), OOCGeomBaseXYZR), False, tAreaExts) AndAlso _
                     rotationcount < HelpLine.Count
 
                 For j = 1 To HelpLine.Count - 1
@@ -274,8 +274,8 @@ Partial Public Module M_Math
                 cutTempArray = New TORTERIOArray
                 cutTempArray = Nothing
                 Dim tempmiddle As OOCGeomBaseXYZR = GetMidPoint(DirectCast(cutPntArray(lcount), OOCGeomBaseXYZR), DirectCast(cutPntArray(cun(lcount, 1, 0, cutPntArray.Count - 1)), OOCGeomBaseXYZR))
-                If PointInArea(tempmiddle, AreaClone, doaNewCalcAreaArea) = 1 AndAlso _
-                        Not PointOnAreaOT(AreaClone, tempmiddle, False, doaNewCalcAreaArea) AndAlso _
+                If PointInArea(tempmiddle, AreaClone, tAreaExts) = 1 AndAlso _
+                        Not PointOnAreaOT(AreaClone, tempmiddle, False, tAreaExts) AndAlso _
                         Not PointOnPolyVertizeOT(AreaClone, tempmiddle) Then
                     cutSuccess = lcount
                     Exit For
@@ -283,24 +283,24 @@ Partial Public Module M_Math
             Else
                 ' Otherwise take the cut-line vertices between the two cut points and check that
                 ' path. The sign of the index difference gives the direction, and j becomes the
-                ' first vertex after planarValue. For indices 2 and 5, j = 3.
+                ' first vertex after fromIndex. For indices 2 and 5, j = 3.
                 j = CInt(TryCast(cutPntArray(cun(lcount, 1, 0, cutPntArray.Count - 1)), OOCGeomBaseXYZR).TempStr) - CInt(TryCast(cutPntArray(lcount), OOCGeomBaseXYZR).TempStr)
-                planarValue = CInt(TryCast(cutPntArray(lcount), OOCGeomBaseXYZR).TempStr)
+                fromIndex = CInt(TryCast(cutPntArray(lcount), OOCGeomBaseXYZR).TempStr)
                 abstand = CInt(TryCast(cutPntArray(cun(lcount, 1, 0, cutPntArray.Count - 1)), OOCGeomBaseXYZR).TempStr)
                 ' The last pair wraps around to the first cut point, so its direction is reversed.
                 If lcount = cutPntArray.Count - 1 Then _
                     j *= -1
 
                 If j > 0 Then
-                    j = planarValue + 1
+                    j = fromIndex + 1
                 ElseIf j < 0 Then
-                    j = planarValue - 1
+                    j = fromIndex - 1
                 Else
                     j = 0
                 End If
 
-                cutTempArray = VertizesBetween(HelpLine, planarValue, abstand, j, False, laufrichtungistgleich, True)
-                If LineGoesTrueArea(cutTempArray, AreaClone, doaNewCalcAreaArea) Then
+                cutTempArray = VertizesBetween(HelpLine, fromIndex, abstand, j, False, laufrichtungistgleich, True)
+                If LineGoesTrueArea(cutTempArray, AreaClone, tAreaExts) Then
                     cutSuccess = lcount
                     Exit For
                 End If
@@ -319,8 +319,8 @@ Partial Public Module M_Math
                     cutTempArray = New TORTERIOArray
                     cutTempArray = Nothing
                     Dim tempmiddle As OOCGeomBaseXYZR = GetMidPoint(DirectCast(cutPntArray(lcount), OOCGeomBaseXYZR), DirectCast(cutPntArray(cun(lcount, 1, 0, cutPntArray.Count - 1)), OOCGeomBaseXYZR))
-                    If PointInArea(tempmiddle, AreaClone, doaNewCalcAreaArea) = 1 AndAlso _
-                            Not PointOnAreaOT(AreaClone, tempmiddle, False, doaNewCalcAreaArea) AndAlso _
+                    If PointInArea(tempmiddle, AreaClone, tAreaExts) = 1 AndAlso _
+                            Not PointOnAreaOT(AreaClone, tempmiddle, False, tAreaExts) AndAlso _
                             Not PointOnPolyVertizeOT(AreaClone, tempmiddle) Then
                         cutSuccess = lcount
                         Exit For
@@ -340,7 +340,7 @@ Partial Public Module M_Math
 
                         cutTempArray = VertizesBetween(HelpLine, CInt(TryCast(cutPntArray(cun(lcount, 1, 0, cutPntArray.Count - 1)), OOCGeomBaseXYZR).TempStr), CInt(TryCast(cutPntArray(lcount), OOCGeomBaseXYZR).TempStr), abstand, False, laufrichtungistgleich, True)
                         cutTempArray.Reverse()
-                        If LineGoesTrueArea(cutTempArray, AreaClone, doaNewCalcAreaArea) Then
+                        If LineGoesTrueArea(cutTempArray, AreaClone, tAreaExts) Then
                             cutSuccess = lcount
                             Exit For
                         End If
@@ -358,7 +358,7 @@ Partial Public Module M_Math
                     End If
 
                     cutTempArray = VertizesBetween(HelpLine, CInt(TryCast(cutPntArray(lcount), OOCGeomBaseXYZR).TempStr), CInt(TryCast(cutPntArray(cun(lcount, 1, 0, cutPntArray.Count - 1)), OOCGeomBaseXYZR).TempStr), j, False, laufrichtungistgleich, True)
-                    If LineGoesTrueArea(cutTempArray, AreaClone, doaNewCalcAreaArea) Then
+                    If LineGoesTrueArea(cutTempArray, AreaClone, tAreaExts) Then
                         cutSuccess = lcount
                         Exit For
                     End If
@@ -378,14 +378,14 @@ Partial Public Module M_Math
                         cutTempArray = VertizesBetween(HelpLine, CInt(TryCast(cutPntArray(cun(lcount, 1, 0, cutPntArray.Count - 1)), OOCGeomBaseXYZR).TempStr), CInt(TryCast(cutPntArray(lcount), OOCGeomBaseXYZR).TempStr), abstand, False, laufrichtungistgleich, True)
                         If Not cutTempArray Is Nothing AndAlso cutTempArray.Count > 1 Then
                             cutTempArray.Reverse()
-                            If LineGoesTrueArea(cutTempArray, AreaClone, doaNewCalcAreaArea) Then
+                            If LineGoesTrueArea(cutTempArray, AreaClone, tAreaExts) Then
                                 cutSuccess = lcount
                                 Exit For
                             End If
                         Else
                             Dim tempmiddle As OOCGeomBaseXYZR = GetMidPoint(DirectCast(cutPntArray(lcount), OOCGeomBaseXYZR), DirectCast(cutPntArray(cun(lcount, 1, 0, cutPntArray.Count - 1)), OOCGeomBaseXYZR))
-                            If PointInArea(tempmiddle, AreaClone, doaNewCalcAreaArea) = 1 AndAlso _
-                                                      Not PointOnArea(AreaClone, tempmiddle, False, doaNewCalcAreaArea) AndAlso _
+                            If PointInArea(tempmiddle, AreaClone, tAreaExts) = 1 AndAlso _
+                                                      Not PointOnArea(AreaClone, tempmiddle, False, tAreaExts) AndAlso _
                                                       Not PointOnPolyVertizeOT(AreaClone, tempmiddle) Then
                                 cutSuccess = lcount
                                 Exit For
@@ -416,7 +416,7 @@ Partial Public Module M_Math
 
 
             newAreas = KillDoubleAreasVert(newAreas, Nothing, Nothing)
-            f += 1
+            AreaCutCount += 1
 
             If newAreas IsNot Nothing AndAlso newAreas.Count > 0 Then
                 Dim nareas As New TORTERIOArray
@@ -452,14 +452,14 @@ Partial Public Module M_Math
 
                         Else
 
-                            Dim newbla As TORTERIOArray = Nothing
+                            Dim newPieces As TORTERIOArray = Nothing
                             ' Cut the piece again with the whole line. If nothing comes back, the
                             ' piece itself is kept.
-                            newbla = AreaCut(ele, HelpLine, ChildstoCut, False, doCutting, Depth + 1)
+                            newPieces = AreaCut(ele, HelpLine, ChildstoCut, False, doCutting, Depth + 1)
 
-                            If Not newbla Is Nothing Then
+                            If Not newPieces Is Nothing Then
                                 If AreaCut Is Nothing Then AreaCut = New TORTERIOArray
-                                TORTERIOArray.ArrayAdd(AreaCut, newbla)
+                                TORTERIOArray.ArrayAdd(AreaCut, newPieces)
                             Else
                                 If AreaCut Is Nothing Then AreaCut = New TORTERIOArray
                                 AreaCut.Add(ele)
@@ -491,9 +491,9 @@ AreaCutError:
     ''' </summary>
     Private Function LineGoesTrueArea(ByVal tLine As TORTERIOArray, ByVal tArea As TORTERIOArray, ByVal tAreaExts As TORTERIOArray) As Boolean
         Dim first As Boolean = True
-        Dim i As Boolean
+        Dim pntInside As Boolean
         Dim points As Integer = 1
-        Dim true2 As Integer = 0
+        Dim insideCount As Integer = 0
 
         LineGoesTrueArea = False
         If Not tLine Is Nothing AndAlso tLine.Count > 1 Then
@@ -517,19 +517,19 @@ AreaCutError:
                 If PointInArea(DirectCast(tLine(points), OOCGeomBaseXYZR), tArea, tAreaExts) = 1 Then
                     testpoint1 = DirectCast(tLine(points), OOCGeomBaseXYZR)
                     If Not PointOnPolyVertize(tArea, testpoint1) Then
-                        i = True
+                        pntInside = True
                     Else
-                        i = False
+                        pntInside = False
                     End If
                 Else
-                    i = False
+                    pntInside = False
                 End If
 
                 ' A vertex inside the area, or the next segment's midpoint inside but not on an
                 ' outline edge, counts as passing through.
-                If i OrElse _
+                If pntInside OrElse _
                         (PointInArea(testmiddle, tArea, tAreaExts) <> 0 AndAlso Not PointOnArea(tArea, testmiddle, False, Nothing)) Then
-                    true2 += 1
+                    insideCount += 1
                 Else
 
                     testpoint1 = DirectCast(tLine(points), OOCGeomBaseXYZR)
@@ -545,7 +545,7 @@ AreaCutError:
                 points += 1
                 If points >= tLine.Count - 1 Then first = False
             End While
-            If true2 > 0 Then
+            If insideCount > 0 Then
                 LineGoesTrueArea = True
             End If
 

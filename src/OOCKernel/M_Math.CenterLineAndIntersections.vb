@@ -29,7 +29,7 @@ Partial Public Module M_Math
 	Public Function CenterLine(tVertizes As TORTERIOArray) As TORTERIOArray
 
 		Dim CurVertex, NextVertex, i, j As Integer
-		Dim bfHelpAngle As Double
+		Dim HitDist As Double
 
 		Dim Streckentest As Double
 		Dim p1, p2 As OOCGeomBaseXYZR
@@ -38,14 +38,14 @@ Partial Public Module M_Math
 
 		Dim Center As OOCGeomBaseXYZR = New OOCGeomBaseXYZR(0, 0, 0)
 		Dim InterSec As OOCGeomBaseXYZR = Nothing
-		Dim HelpAngle As OOCGeomBaseXYZR = New OOCGeomBaseXYZR(0, 0, 0)
+		Dim EdgeMid As OOCGeomBaseXYZR = New OOCGeomBaseXYZR(0, 0, 0)
 
 		Dim v1, v2 As OOCGeomBaseXYZR
 		Dim LastTempCenterPoint As OOCGeomBaseXYZR = Nothing
 
-		' This search is for a maximum, so it starts at -FarEnd. Afterwards Minimum holds the
+		' This search is for a maximum, so it starts at -FarEnd. Afterwards LongestDist holds the
 		' largest vertex-to-vertex distance.
-		Dim Minimum As Double = -FarEnd
+		Dim LongestDist As Double = -FarEnd
 		Dim dist2d As Double
 		Dim ProportionConst As Double = 6.7
 		Dim TempResult As TORTERIOArray = Nothing
@@ -60,10 +60,10 @@ Partial Public Module M_Math
 		For i = 0 To tVertizes.Count - 1
 			For j = 0 To tVertizes.Count - 1
 				dist2d = GetDist2d(tVertizes(i), tVertizes(j))
-				If Minimum < dist2d Then
+				If LongestDist < dist2d Then
 					LongestEndPoint1 = tVertizes(i)
 					LongestEndPoint2 = tVertizes(j)
-					Minimum = dist2d
+					LongestDist = dist2d
 				End If
 			Next
 		Next
@@ -77,16 +77,16 @@ Partial Public Module M_Math
 			p1 = tVertizes(CurVertex)
 			p2 = tVertizes(CurVertex + 1)
 
-			' An edge is tried as a start only if an endpoint lies within Minimum/6.7 of either
+			' An edge is tried as a start only if an endpoint lies within LongestDist/6.7 of either
 			' extreme vertex. With a diameter of 67 that radius is 10.
-			If ((GetDist2d(p1, LongestEndPoint1) < (Minimum / ProportionConst)) Or
-				(GetDist2d(p1, LongestEndPoint2) < (Minimum / ProportionConst)) Or
-				(GetDist2d(p2, LongestEndPoint1) < (Minimum / ProportionConst)) Or
-				(GetDist2d(p2, LongestEndPoint2) < (Minimum / ProportionConst))) Then
+			If ((GetDist2d(p1, LongestEndPoint1) < (LongestDist / ProportionConst)) Or
+				(GetDist2d(p1, LongestEndPoint2) < (LongestDist / ProportionConst)) Or
+				(GetDist2d(p2, LongestEndPoint1) < (LongestDist / ProportionConst)) Or
+				(GetDist2d(p2, LongestEndPoint2) < (LongestDist / ProportionConst))) Then
 
-				HelpAngle.X = p1.X + (p2.X - p1.X) / 2
-				HelpAngle.Y = p1.Y + (p2.Y - p1.Y) / 2
-				TempCenterVertizes.Add(New OOCGeomBaseXYZR(HelpAngle.X, HelpAngle.Y, 0))
+				EdgeMid.X = p1.X + (p2.X - p1.X) / 2
+				EdgeMid.Y = p1.Y + (p2.Y - p1.Y) / 2
+				TempCenterVertizes.Add(New OOCGeomBaseXYZR(EdgeMid.X, EdgeMid.Y, 0))
 
 				Streckentest = FarEnd
 
@@ -109,10 +109,10 @@ Partial Public Module M_Math
 						InterSec = Intersection(DirectCast(tVertizes(NextVertex), OOCGeomBaseXYZR), Center, v1, v2, False)
 
 						If Not InterSec Is Nothing Then
-							bfHelpAngle = GetDist2d(tVertizes(NextVertex), InterSec)
+							HitDist = GetDist2d(tVertizes(NextVertex), InterSec)
 							' Hits closer than NearEnd are ignored, so the vertex's own adjacent
 							' edges do not count. The nearest remaining hit wins.
-							If ((bfHelpAngle < Streckentest) And (bfHelpAngle > NearEnd)) Then
+							If ((HitDist < Streckentest) And (HitDist > NearEnd)) Then
 
 								' The hit is moved halfway back toward the vertex, e.g. vertex
 								' (0,0) and hit (10,4) give (5,2). The Intersection result is a
@@ -127,7 +127,7 @@ Partial Public Module M_Math
 								' Only halfway points for which PointInArea returns 1 are kept, at
 								' most one per vertex.
 								If PointInArea(InterSec, tVertizes, Nothing) = 1 Then
-									Streckentest = bfHelpAngle
+									Streckentest = HitDist
 									LastTempCenterPoint = InterSec
 
 								End If
@@ -173,11 +173,11 @@ Partial Public Module M_Math
 						InterSec = Intersection(Base, p, v1, v2, False)
 						If InterSec Is Nothing Then Continue For
 
-						bfHelpAngle = GetDist2d(p, InterSec)
+						HitDist = GetDist2d(p, InterSec)
 						' Distance 0 is excluded so the chain's own end point is not taken as its
 						' extension.
-						If ((bfHelpAngle < Streckentest) And (bfHelpAngle <> 0)) Then
-							Streckentest = bfHelpAngle
+						If ((HitDist < Streckentest) And (HitDist <> 0)) Then
+							Streckentest = HitDist
 							LastTempCenterPoint = InterSec
 						End If
 					Next
@@ -264,11 +264,11 @@ ErrHandler:
 	Public Function CenterLine(p1 As OOCGeomBaseXYZR, p2 As OOCGeomBaseXYZR, tVertizes As TORTERIOArray) As TORTERIOArray
 
 		Dim NextVertex, i As Integer
-		Dim bfHelpAngle As Double
+		Dim HitDist As Double
 
 		Dim Center As OOCGeomBaseXYZR = New OOCGeomBaseXYZR(0, 0, 0)
 		Dim InterSec As OOCGeomBaseXYZR = Nothing
-		Dim HelpAngle As OOCGeomBaseXYZR = New OOCGeomBaseXYZR(0, 0, 0)
+		Dim EdgeMid As OOCGeomBaseXYZR = New OOCGeomBaseXYZR(0, 0, 0)
 		Dim v1, v2, w1, w2 As OOCGeomBaseXYZR
 
 		Dim LastTempCenterPoint As OOCGeomBaseXYZR = Nothing
@@ -279,9 +279,9 @@ ErrHandler:
 		Dim Minimum As Double = FarEnd
 		CenterLine = Nothing
 
-		HelpAngle.X = p1.X + (p2.X - p1.X) / 2
-		HelpAngle.Y = p1.Y + (p2.Y - p1.Y) / 2
-		tempCenterVertizes1.Add(HelpAngle)
+		EdgeMid.X = p1.X + (p2.X - p1.X) / 2
+		EdgeMid.Y = p1.Y + (p2.Y - p1.Y) / 2
+		tempCenterVertizes1.Add(EdgeMid)
 
 		For NextVertex = 1 To tVertizes.Count - 1
 
@@ -300,8 +300,8 @@ ErrHandler:
 				InterSec = Intersection(tVertizes(NextVertex), Center, v1, v2)
 
 				If Not InterSec Is Nothing Then
-					bfHelpAngle = GetDist2d(tVertizes(NextVertex), InterSec)
-					If ((bfHelpAngle < Minimum) And (bfHelpAngle > NearEnd)) Then
+					HitDist = GetDist2d(tVertizes(NextVertex), InterSec)
+					If ((HitDist < Minimum) And (HitDist > NearEnd)) Then
 
 						Dim x, y As Double
 						x = (InterSec.X - (TryCast(tVertizes(NextVertex), OOCGeomBaseXYZR)).X) / 2
@@ -311,7 +311,7 @@ ErrHandler:
 						InterSec.Y = (TryCast(tVertizes(NextVertex), OOCGeomBaseXYZR)).Y + y
 
 						If PointInArea(InterSec, tVertizes, Nothing) = 1 Then
-							Minimum = bfHelpAngle
+							Minimum = HitDist
 							LastTempCenterPoint = InterSec
 
 						End If
@@ -346,12 +346,12 @@ ErrHandler:
 				' Unlike the first overload, a missing crossing counts as FarEnd.
 				InterSec = Intersection(v1, v2, w1, w2)
 				If Not InterSec Is Nothing Then
-					bfHelpAngle = GetDist2d(v2, InterSec)
+					HitDist = GetDist2d(v2, InterSec)
 				Else
-					bfHelpAngle = FarEnd
+					HitDist = FarEnd
 				End If
-				If ((bfHelpAngle < Minimum) And (bfHelpAngle <> 0)) Then
-					Minimum = bfHelpAngle
+				If ((HitDist < Minimum) And (HitDist <> 0)) Then
+					Minimum = HitDist
 					LastTempCenterPoint = InterSec
 				End If
 			Next

@@ -111,11 +111,11 @@ Partial Public Module M_Math
     ''' Fewer than two vertices give 0.
     ''' </summary>
     Public Function GetUmfang(ByVal Verts As TORTERIOArray) As Double
-        Dim DoubleVert As Double = 0.0
+        Dim tUmfang As Double = 0.0
         For d As Integer = 0 To Verts.Count - 2
-            DoubleVert += GetDist2d(Verts.Item(d), Verts.Item(d + 1))
+            tUmfang += GetDist2d(Verts.Item(d), Verts.Item(d + 1))
         Next
-        Return DoubleVert
+        Return tUmfang
     End Function
     ''' <summary>
     ''' Keeps only polygons that do not lie inside another polygon of the list. An empty list or

@@ -513,12 +513,12 @@ Partial Public Module M_Math
     Dim tFreePointsStart As TORTERIOArray
     Dim tFreePointsEND As TORTERIOArray
     Dim tMidPoint As OOCGeomBaseXYZR
-    Dim FreeLineFound As Boolean
+    Dim SharedLineFound As Boolean
 
     tFreePointsStart = New TORTERIOArray
     tFreePointsEND = New TORTERIOArray
 
-    FreeLineFound = False
+    SharedLineFound = False
     If WithParentObjs AndAlso tPoly.ParentObjects IsNot Nothing AndAlso tPoly.ParentObjects.Count > 0 Then
       GetFreeLinesFromPoly = Nothing
     Else
@@ -530,16 +530,16 @@ Partial Public Module M_Math
           tFreePointsEND.Add(New OOCGeomBaseXYZR(CType(tPoly.Vertizes(tpointNum + 1), OOCGeomBaseXYZR).X, CType(tPoly.Vertizes(tpointNum + 1), OOCGeomBaseXYZR).Y, CType(tPoly.Vertizes(tpointNum + 1), OOCGeomBaseXYZR).Z))
           Continue For
         End If
-        FreeLineFound = False
-        If Not FreeLineFound Then
+        SharedLineFound = False
+        If Not SharedLineFound Then
           For tpolycount As Integer = 0 To tNeighbourpolys.Count - 1
             If CType(tNeighbourpolys(tpolycount), OOCGeomPoly).ExternalID <> tPoly.ExternalID AndAlso PointOnArea(CType(tNeighbourpolys(tpolycount), OOCGeomPoly).Vertizes, tMidPoint, True, CType(tNeighbourpolys(tpolycount), OOCGeomPoly).Extents) Then
-              FreeLineFound = True
+              SharedLineFound = True
               Exit For
             End If
           Next
         End If
-        If Not FreeLineFound Then
+        If Not SharedLineFound Then
           tFreePointsStart.Add(New OOCGeomBaseXYZR(CType(tPoly.Vertizes(tpointNum), OOCGeomBaseXYZR).X, CType(tPoly.Vertizes(tpointNum), OOCGeomBaseXYZR).Y, CType(tPoly.Vertizes(tpointNum), OOCGeomBaseXYZR).Z))
           tFreePointsEND.Add(New OOCGeomBaseXYZR(CType(tPoly.Vertizes(tpointNum + 1), OOCGeomBaseXYZR).X, CType(tPoly.Vertizes(tpointNum + 1), OOCGeomBaseXYZR).Y, CType(tPoly.Vertizes(tpointNum + 1), OOCGeomBaseXYZR).Z))
         End If

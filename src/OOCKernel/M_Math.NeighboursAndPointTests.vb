@@ -478,9 +478,9 @@ UpdateVertizes_Error:
 	''' CmpPoint.
 	''' </summary>
 	Public Function CmpPointOT(ByVal Pnt1 As OOCGeomBaseXYZR, ByVal Pnt2 As OOCGeomBaseXYZR) As Boolean
-		Dim bla = MABaseApp.GeomTolerance / 10
-		Return (Pnt1.X - (bla) <= Pnt2.X AndAlso Pnt1.X + (bla) >= Pnt2.X AndAlso _
-			   Pnt1.Y - (bla) <= Pnt2.Y AndAlso Pnt1.Y + (bla) >= Pnt2.Y)
+		Dim tTol = MABaseApp.GeomTolerance / 10
+		Return (Pnt1.X - (tTol) <= Pnt2.X AndAlso Pnt1.X + (tTol) >= Pnt2.X AndAlso _
+			   Pnt1.Y - (tTol) <= Pnt2.Y AndAlso Pnt1.Y + (tTol) >= Pnt2.Y)
 	End Function
 	Public Function CmpVal(ByVal Val1 As Double, ByVal Val2 As Double) As Boolean
 		Return (Val1 > Val2 - MABaseApp.GeomTolerance AndAlso Val1 < Val2 + MABaseApp.GeomTolerance)
