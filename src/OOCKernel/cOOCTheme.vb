@@ -1,4 +1,3 @@
-Imports System.Math
 Imports TORTERIO.TORTERIOTools
 Imports TORTERIO.OOC.OOCKernel.M_Declarations
 Imports TORTERIO.OOC.OOCKernel.OOCGeom

@@ -1,5 +1,4 @@
 Option Explicit On
-Imports System.Math
 Namespace OOCKernel.OOCGeom
 ''' <summary>
 ''' Label bound to the shape found under its first vertex. The parent is held by external ID and
