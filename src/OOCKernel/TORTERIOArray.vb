@@ -203,7 +203,6 @@ Namespace OOCKernel
         Public Overrides Function Add(value As Object) As Integer
             Try
                 '
-                Dim Obj As Object = Nothing
                 If value Is Nothing Then
                     Add = -1
                 ElseIf TypeOf value Is OOCGeom.OOCGeomBase Then
@@ -585,7 +584,6 @@ err_P:
                 pTopNode = New cTORTERIO_TreeNode(tiefe)
                 Call TreeBEAdd(pTopNode, tiefe, pExtents)
 
-                Dim tGeomObject As Object
 
 
                 For Each tObj In Me
@@ -615,7 +613,6 @@ err_P:
 
             If Not tArr Is Nothing Then
                 If tArr.Count > 0 Then
-                    Dim tti As Double
                     Select Case Theme.Type
                         Case OOCThemeTypes.Node
                             Dim tGeomNode As OOCGeom.OOCGeomNode

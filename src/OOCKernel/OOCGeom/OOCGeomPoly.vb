@@ -349,7 +349,6 @@ Namespace OOCKernel.OOCGeom
             ' for which MatchAttributeColAr returns True are kept, the opposite sense of
             ' ChildObjectsFiltered.
             Dim tPoly As OOCGeomPoly
-            Dim tChilds As New TORTERIOArray
             '----------------------------------------------------------
             Dim tResult As TORTERIOArray
             Dim tAttzMatchOK As Boolean 'Attributsmatch or pass
@@ -540,7 +539,6 @@ Namespace OOCKernel.OOCGeom
             Dim tPGeomBase As OOCGeomPoly
             Dim WKG As OOCGeomPoly
             Dim hsubj As OOCGeomPoly
-            Dim tCol As TORTERIOArray
             Dim tAttzMatch As Boolean
             Dim tchildColz As TORTERIOArray
             Dim tht As New Hashtable
@@ -582,7 +580,6 @@ Namespace OOCKernel.OOCGeom
                     If WKG IsNot Nothing Then
                         If tResult Is Nothing Then tResult = New TORTERIOArray
                         tResult.Add(WKG.Vertizes)
-                        tCol = Nothing
                     End If
 
 
