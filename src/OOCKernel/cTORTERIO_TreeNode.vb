@@ -132,13 +132,8 @@ Public Class cTORTERIO_TreeNode
     Public ReadOnly Property Elements() As TORTERIOArray
         Get
 
-            Dim i As New TORTERIOArray
-            i.TreeToBuild = False
-
             ' Returns the stored collection itself, which is Nothing until the first AddElement.
-            i = pElements
-
-            Return i
+            Return pElements
 
         End Get
     End Property

@@ -298,7 +298,7 @@ Namespace OOCKernel.OOCGeom
         ''' </summary>
         Private Function GetChildsAndChildChilds() As TORTERIOArray
             '----------------------------------------------------------
-            Dim tResult As New TORTERIOArray
+            Dim tResult As TORTERIOArray
             ' Collects every polygon whose box and vertices lie within ours, nested ones included;
             ' the result is never Nothing and is empty when nothing qualifies.
             tResult = Theme.GeomObjects.TreeGetElementsByArea(Me.Extents.Item(0), Me.Extents.Item(1))
