@@ -574,7 +574,7 @@ Public Class cOOCTheme
         ' success.
         If Err.Number <> Nothing Then
             ErrNo = Err.Number
-            Call TORTERIOMessaging.MessageAdd2("An Error occured in function 'GeomObject_Add'", Err, CType(255, TORTERIOMessaging.MsgTypes), False, Nothing)
+            Call TORTERIOMessaging.MessageAdd2("An Error occured in function 'GeomObject_Add'", Err, TORTERIOMessaging.MsgTypes.All, False, Nothing)
         End If
         GeomObject_Add = ErrNo
         On Error GoTo 0
