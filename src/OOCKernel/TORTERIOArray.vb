@@ -71,11 +71,11 @@ Namespace OOCKernel
             Implements IComparer
             Friend Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements IComparer.Compare
                 ' CalcArea is run for each operand on every comparison.
-                Dim removeInnerArea1 As Double = CalcArea(CType(x, TORTERIOArray))
-                Dim removeInnerArea2 As Double = CalcArea(CType(y, TORTERIOArray))
+                Dim tArea1 As Double = CalcArea(CType(x, TORTERIOArray))
+                Dim tArea2 As Double = CalcArea(CType(y, TORTERIOArray))
                 ' Descending order, largest area first. With areas 5 and 9, the 9 sorts ahead.
-                If removeInnerArea1 < removeInnerArea2 Then Return 1
-                If removeInnerArea2 < removeInnerArea1 Then Return -1
+                If tArea1 < tArea2 Then Return 1
+                If tArea2 < tArea1 Then Return -1
                 Return 0
             End Function
         End Class
@@ -206,8 +206,8 @@ Namespace OOCKernel
                 If value Is Nothing Then
                     Add = -1
                 ElseIf TypeOf value Is OOCGeom.OOCGeomBase Then
-                    Dim tTheme As OOCGeom.OOCGeomBase = DirectCast(value, OOCGeom.OOCGeomBase)
-                    If Not pKeyTable.ContainsKey(tTheme.Key) Then
+                    Dim tGeom As OOCGeom.OOCGeomBase = DirectCast(value, OOCGeom.OOCGeomBase)
+                    If Not pKeyTable.ContainsKey(tGeom.Key) Then
                         Add = MyBase.Add(value)
                         Call pKeyTable.Add(DirectCast(Me.Item(Me.Count - 1), OOCGeom.OOCGeomBase).Key, Me.Item(Me.Count - 1))
 

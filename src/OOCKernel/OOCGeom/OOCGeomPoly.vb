@@ -206,14 +206,14 @@ Namespace OOCKernel.OOCGeom
         Public ReadOnly Property SmallestParent() As OOCGeomPoly
             Get
                 Dim tPGeomBase As OOCGeomPoly = Nothing 'PGeom helper
-                Dim ffs As Integer
+                Dim i As Integer
 
-                For ffs = 0 To ParentObjects.Count - 1
+                For i = 0 To ParentObjects.Count - 1
                     If tPGeomBase Is Nothing Then
-                        tPGeomBase = CType(ParentObjects(ffs), OOCGeomPoly)
+                        tPGeomBase = CType(ParentObjects(i), OOCGeomPoly)
                     End If
-                    If tPGeomBase.Area > TryCast(ParentObjects(ffs), OOCGeomPoly).Area Then
-                        tPGeomBase = CType(ParentObjects(ffs), OOCGeomPoly)
+                    If tPGeomBase.Area > TryCast(ParentObjects(i), OOCGeomPoly).Area Then
+                        tPGeomBase = CType(ParentObjects(i), OOCGeomPoly)
                     End If
                 Next
                 Return tPGeomBase
@@ -533,15 +533,15 @@ Namespace OOCKernel.OOCGeom
         ''' </summary>
         Public Function GetChildDisolvedOutline(Attributes As Collection, Optional AllChilds As Boolean = False) As TORTERIOArray
             ' Returns one vertex list per dissolved group of children, or Nothing when nothing was
-            ' dissolved. Every child swallowed by a group is marked in tht, so it cannot seed
+            ' dissolved. Every child swallowed by a group is marked in tGroupedIDs, so it cannot seed
             ' another group.
             Const TDir As String = "NE"
             Dim tPGeomBase As OOCGeomPoly
-            Dim WKG As OOCGeomPoly
-            Dim hsubj As OOCGeomPoly
+            Dim tDisolvedPoly As OOCGeomPoly
+            Dim tChild As OOCGeomPoly
             Dim tAttzMatch As Boolean
             Dim tchildColz As TORTERIOArray
-            Dim tht As New Hashtable
+            Dim tGroupedIDs As New Hashtable
             Dim tResult As TORTERIOArray = Nothing
             If Attributes IsNot Nothing Then
                 tchildColz = Me.ChildObjectsFiltered(Attributes)
@@ -551,8 +551,8 @@ Namespace OOCKernel.OOCGeom
 
             If tchildColz IsNot Nothing AndAlso tchildColz.Count > 1 Then
                 For Each tPGeomBase In tchildColz
-                    WKG = Nothing
-                    If Not tht.ContainsKey(tPGeomBase.ExternalID) Then
+                    tDisolvedPoly = Nothing
+                    If Not tGroupedIDs.ContainsKey(tPGeomBase.ExternalID) Then
 
                         If Not AllChilds Then
                             tAttzMatch = M_Math.MatchAttributes(Attributes, tPGeomBase.Attributes)
@@ -562,24 +562,24 @@ Namespace OOCKernel.OOCGeom
                             tAttzMatch = False
                         End If
                         If Not tAttzMatch Then
-                            WKG = M_Math.DisolveOutline(tPGeomBase, tchildColz, Attributes, 0, True, True, AllChilds)
-                            If WKG IsNot Nothing Then
-                                For Each hsubj In tchildColz
-                                    If Not tht.ContainsKey(hsubj.ExternalID) Then
-                                        If M_Math.IsInOnArea(WKG.Vertizes, hsubj.Vertizes) Then
-                                            hsubj.TempStr = TDir
+                            tDisolvedPoly = M_Math.DisolveOutline(tPGeomBase, tchildColz, Attributes, 0, True, True, AllChilds)
+                            If tDisolvedPoly IsNot Nothing Then
+                                For Each tChild In tchildColz
+                                    If Not tGroupedIDs.ContainsKey(tChild.ExternalID) Then
+                                        If M_Math.IsInOnArea(tDisolvedPoly.Vertizes, tChild.Vertizes) Then
+                                            tChild.TempStr = TDir
                                             ' The key is checked just before, so Hashtable.Add
                                             ' never meets a duplicate key.
-                                            tht.Add(hsubj.ExternalID, Nothing)
+                                            tGroupedIDs.Add(tChild.ExternalID, Nothing)
                                         End If
                                     End If
                                 Next
                             End If
                         End If
                     End If
-                    If WKG IsNot Nothing Then
+                    If tDisolvedPoly IsNot Nothing Then
                         If tResult Is Nothing Then tResult = New TORTERIOArray
-                        tResult.Add(WKG.Vertizes)
+                        tResult.Add(tDisolvedPoly.Vertizes)
                     End If
 
 
